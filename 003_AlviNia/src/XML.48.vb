@@ -1,0 +1,212 @@
+Imports System.Xml
+
+Namespace AlviNia
+Partial Public Class XML
+    Implements iXML, System.Runtime.Serialization.ISerializable, IDisposable
+
+    ''' <summary>
+    ''' Copies billed and package quantities, with their unit codes, into trade item ID. Errors are
+    ''' swallowed, so a bad ID or value leaves the fields as they were.
+    ''' </summary>
+    Private Sub Parse_SpecifiedSupplyChainTradeDelivery(ByVal Node As XmlNode, Optional ByVal ID As Integer = 0, Optional ByVal Count As Integer = 0)
+        On Error Resume Next
+
+        Dim xmlUnitCode As String = "unitCode"
+        Dim xmlUnitCodeValue As String = ""
+
+        Dim tmp As String
+        Dim tmp2 As String
+
+        Dim InnerText As String = ""
+        ' Prefixed tags are tried first. The unprefixed name is read only when the prefixed result
+        ' is blank.
+        tmp = GetXMLValue("ram:BilledQuantity", Node, "ram:BilledQuantity", xmlUnitCode, xmlUnitCodeValue)
+        tmp2 = GetXMLValue("ram:PackageQuantity", Node, "ram:PackageQuantity", xmlUnitCode, InnerText)
+        If Trim(tmp) = "" Then
+            tmp = GetXMLValue("BilledQuantity", Node, "BilledQuantity", xmlUnitCode, xmlUnitCodeValue)
+        End If
+        If Trim(tmp2) = "" Then
+            tmp2 = GetXMLValue("PackageQuantity", Node, "PackageQuantity", xmlUnitCode, InnerText)
+        End If
+
+        If tmp <> "" Then
+            ' Only the billed quantity gets a decimal comma turned into a point, e.g. "1,5"
+            ' becomes "1.5". The package quantity is stored as read.
+            tmp = tmp.Replace(",", ".")
+            ZUGFeRDData.TradeItems(ID).TradeDelivery.BilledQuantity.BasisQuantity = tmp
+            If xmlUnitCodeValue Is Nothing Then
+                xmlUnitCodeValue = ""
+            End If
+            ' An empty unit code never overwrites a unit code that is already stored.
+            If Not xmlUnitCodeValue = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeDelivery.BilledQuantity.UnitCode = xmlUnitCodeValue
+            End If
+        End If
+
+        If tmp2 <> "" Then
+            ZUGFeRDData.TradeItems(ID).TradeDelivery.PackageQuantity.BasisQuantity = tmp2
+            If InnerText Is Nothing Then
+                InnerText = ""
+            End If
+            If Not InnerText = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeDelivery.PackageQuantity.UnitCode = InnerText
+            End If
+        End If
+
+        ' Clears any error skipped by On Error Resume Next so the caller never sees it in Err.
+        Err.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Fills allowance or charge slot lcount of trade item ID. Each field is written only when a
+    ''' non-blank value was found.
+    ''' </summary>
+    Private Sub Parse_AppliedTradeAllowanceCharge(ByVal Node As XmlNode, ByVal ID As Integer, Optional ByVal lcount As Integer = 0, Optional ByVal Count As Integer = 0)
+        On Error Resume Next
+        Dim xmlAttrName As String = ""
+        Dim xmlAttrValue As String = ""
+
+        Dim xmlCurrencyID As String = ""
+
+        Dim Amount As String = ""
+        Dim Quantity As String = ""
+        Dim tmp As String = ""
+
+        ' These three fields are reset first, so a missing tag yields "" and not a value left from
+        ' an earlier parse of the same slot.
+        ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).Reason = ""
+        ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ReasonCode = ""
+        ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).CalculationPercent = ""
+
+        tmp = GetXMLValue("udt:Indicator", Node, "ram:ChargeIndicator", xmlAttrName, xmlAttrValue)
+        If tmp Is Nothing Then
+            tmp = ""
+        End If
+        If Trim(tmp) = "" Then
+            tmp = GetXMLValue("Indicator", Node, "ChargeIndicator", xmlAttrName, xmlAttrValue)
+        End If
+        If Not tmp = ""
+            ' A value that cannot convert to Boolean raises an error. On Error Resume Next skips
+            ' that error, so the previous indicator stays.
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ChargeIndicator = CType(tmp, Boolean)
+        Else
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ChargeIndicator = CType("", Boolean)
+
+        End If
+        tmp = GetXMLValue("ram:Reason", Node, "ram:AppliedTradeAllowanceCharge", xmlAttrName, xmlAttrValue)
+        If tmp Is Nothing Then
+            tmp = ""
+        End If
+        If Trim(tmp) = "" Then
+            tmp = GetXMLValue("Reason", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlAttrValue)
+        End If
+        If tmp Is Nothing Then
+            tmp = ""
+        End If
+        If Not Trim(tmp) = "" Then
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).Reason = tmp
+        End If
+        tmp = GetXMLValue("ram:CalculationPercent", Node, "ram:CalculationPercent", xmlAttrName, xmlAttrValue)
+        If tmp Is Nothing Then
+            tmp = ""
+        End If
+        If Trim(tmp) = "" Then
+            tmp = GetXMLValue("CalculationPercent", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlAttrValue)
+        End If
+        If tmp Is Nothing Then
+            tmp = ""
+        End If
+        If Not Trim(tmp) = "" Then
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).CalculationPercent = tmp
+        End If
+
+        Dim tmp2 As String = GetXMLValue("ram:ReasonCode", Node, "ram:CalculationPercent", xmlAttrName, xmlAttrValue)
+        If tmp2 Is Nothing Then
+            tmp2 = ""
+        End If
+        If Trim(tmp2) = "" Then
+            tmp2 = GetXMLValue("ReasonCode", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlAttrValue)
+        End If
+        If tmp2 Is Nothing Then
+            tmp2 = ""
+        End If
+        If Not Trim(tmp2) = "" Then
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ReasonCode = tmp2
+        End If
+        '###########################################################################################################################################
+        xmlCurrencyID = ""
+        xmlAttrName = "currencyID"
+        Quantity = GetXMLValue("ram:ActualAmount", Node, "ram:AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
+
+        If Quantity Is Nothing Then
+            Quantity = ""
+        End If
+        If Trim(Quantity) = "" Then
+            Quantity = GetXMLValue("ActualAmount", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
+        End If
+        If Quantity Is Nothing Then
+            Quantity = ""
+        End If
+        If Not Quantity = "" Then
+
+            NormalizeAmount(Quantity, 4, False)
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ActualAmount.f = Quantity
+            ' Without a currencyID attribute, the invoice currency is used. If that is also empty,
+            ' the stored currency is not changed.
+            If xmlCurrencyID = "" Then
+                xmlCurrencyID = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+            End If
+            If Not xmlCurrencyID = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ActualAmount.CurrencyID = xmlCurrencyID
+            End If
+        End If
+        '###############################################################################################################################################
+
+        xmlCurrencyID = ""
+        xmlAttrName = "currencyID"
+        Amount = GetXMLValue("ram:BasisAmount", Node, "ram:AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
+        If Amount Is Nothing Then
+            Amount = ""
+        End If
+        If Trim(Amount) = "" Then
+            Amount = GetXMLValue("BasisAmount", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
+        End If
+        If Amount Is Nothing Then
+            Amount = ""
+        End If
+        If Not Amount = "" Then
+            ' The basis amount is normalized with 2 where the actual amount above uses 4.
+            NormalizeAmount(Amount, 2, False)
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).BasisAmount.f = Amount
+            If xmlCurrencyID = "" Then
+                xmlCurrencyID = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+            End If
+            If Not xmlCurrencyID = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).BasisAmount.CurrencyID = xmlCurrencyID
+            End If
+        End If
+
+        ' xmlCurrencyID is reused here to carry the unit code. It is cleared first so the basis
+        ' amount's currency cannot end up as the unit.
+        xmlCurrencyID = ""
+        xmlAttrName = "unitCode"
+        ' The fallback context here is GrossPriceProductTradePrice, not
+        ' AppliedTradeAllowanceCharge as in the lookups above.
+        tmp = GetXMLValue("ram:BasisQuantity", Node, "ram:GrossPriceProductTradePrice", xmlAttrName, xmlCurrencyID)
+        If tmp Is Nothing Then
+            tmp = ""
+        End If
+        If Trim(tmp) = "" Then
+            tmp = GetXMLValue("BasisQuantity", Node, "GrossPriceProductTradePrice", xmlAttrName, xmlCurrencyID)
+        End If
+        If Not tmp = "" Then
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).BasisQuantity.BasisQuantity = tmp
+            If Not xmlCurrencyID = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).BasisQuantity.UnitCode = xmlCurrencyID
+            End If
+        End If
+        Err.Clear()
+    End Sub
+
+End Class
+End Namespace

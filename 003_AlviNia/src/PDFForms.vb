@@ -803,9 +803,9 @@ Namespace AlviNia
 
                     ' The document is written to a GUID-named temp file first and then moved onto
                     ' the target, so a failed save does not leave a half-written target.
-                    Dim tmpFileName As String = EldeRia.EldeRia.PlainHelper.TempFolder
+                    Dim tmpFileName As String = PlainHelper.TempFolder
                     If Not Right(tmpFileName, 1) = "\" Then tmpFileName &= "\"
-                    tmpFileName &= Replace(Replace(EldeRia.EldeRia.PlainHelper.GUIDstr, " ", ""), "-", "") & ".pdf"
+                    tmpFileName &= Replace(Replace(PlainHelper.GUIDstr, " ", ""), "-", "") & ".pdf"
 
                     ' An existing target is never overwritten here. Without DoOverWrite an
                     ' existing file stops the save, yet Result is still True because only
@@ -1055,18 +1055,18 @@ Namespace AlviNia
                             End If
                         End If
 
-                        Dim tmpFileName As String = EldeRia.EldeRia.PlainHelper.TempFolder
+                        Dim tmpFileName As String = PlainHelper.TempFolder
                         ' If the temp folder is empty, nothing is saved or signed, and
                         ' LastSignError keeps whatever the caller passed in.
                         If Not tmpFileName = "" Then
                             If Not Right(tmpFileName, 1) = "\" Then tmpFileName &= "\"
                             Dim newPDFName As String = tmpFileName
-                            tmpFileName &= Replace(Replace(EldeRia.EldeRia.PlainHelper.GUIDstr, " ", ""), "-", "") & ".pdf"
+                            tmpFileName &= Replace(Replace(PlainHelper.GUIDstr, " ", ""), "-", "") & ".pdf"
 
                             ' newPDFName extends the full temp file name, extension included, with
                             ' a second GUID. For example "C:\T\abc.pdf" becomes
                             ' "C:\T\abc.pdfdef.pdf", which never equals the input temp file.
-                            newPDFName = tmpFileName & Replace(Replace(EldeRia.EldeRia.PlainHelper.GUIDstr, " ", ""), "-", "") & ".pdf"
+                            newPDFName = tmpFileName & Replace(Replace(PlainHelper.GUIDstr, " ", ""), "-", "") & ".pdf"
 
                             If CheckFormFieldFonts = True Then pdf.CheckEmbeddedFormFieldFonts()
                             ' All fields are made read-only before the copy to be signed is saved.

@@ -293,10 +293,10 @@ Partial Public Class XML
                                     ' without a dot uses the whole name as the extension.
                                     If MimeType Is Nothing = False Then
                                         If MimeType.Trim = "" Then
-                                            MimeType = PlainHelper.get_RegistryRW_STR("HKLM\SOFTWARE\CLASSES\." & FileNameWithExt.Split("."c)(FileNameWithExt.Split("."c).Length - 1) & "\Content Type", True, False)
+                                            MimeType = PlainHelper.RegistryRW_STR("HKLM\SOFTWARE\CLASSES\." & FileNameWithExt.Split("."c)(FileNameWithExt.Split("."c).Length - 1) & "\Content Type", True, False)
                                         End If
                                     Else
-                                        MimeType = PlainHelper.get_RegistryRW_STR("HKLM\SOFTWARE\CLASSES\." & FileNameWithExt.Split("."c)(FileNameWithExt.Split("."c).Length - 1) & "\Content Type", True, False)
+                                        MimeType = PlainHelper.RegistryRW_STR("HKLM\SOFTWARE\CLASSES\." & FileNameWithExt.Split("."c)(FileNameWithExt.Split("."c).Length - 1) & "\Content Type", True, False)
                                     End If
 
                                     tmpAttachment.AttachmentBinaryObject.MimeType = MimeType
@@ -391,7 +391,7 @@ Partial Public Class XML
                                     ' so an earlier source wins.
                                     If MimeType Is Nothing Then MimeType = ""
                                     If MimeType.Trim = "" Then
-                                        MimeType = PlainHelper.get_RegistryRW_STR("HKLM\SOFTWARE\CLASSES\." & FileNameWithExt.Split("."c)(FileNameWithExt.Split("."c).Length - 1) & "\Content Type", True, False)
+                                        MimeType = PlainHelper.RegistryRW_STR("HKLM\SOFTWARE\CLASSES\." & FileNameWithExt.Split("."c)(FileNameWithExt.Split("."c).Length - 1) & "\Content Type", True, False)
                                     End If
 
                                     If MimeType Is Nothing Then MimeType = ""

@@ -47,11 +47,11 @@ Partial Public Class XML
             If Trim(LicenseKey) = "" Then LicenseKey = LicenseString
 
             ' check global registered license
-            If Trim(LicenseKey) = "" Then LicenseKey = JalroMex.PlainHelper.DotNetLicenseKey
+            If Trim(LicenseKey) = "" Then LicenseKey = PlainHelper.DotNetLicenseKey
 
             ' The global key is only set while it is empty, so a key already registered globally
             ' is not replaced by the argument.
-            If Trim(JalroMex.PlainHelper.DotNetLicenseKey) = "" And Not LicenseKey = "" Then JalroMex.PlainHelper.DotNetLicenseKey = LicenseKey
+            If Trim(PlainHelper.DotNetLicenseKey) = "" And Not LicenseKey = "" Then PlainHelper.DotNetLicenseKey = LicenseKey
 
             If Trim(LicenseString) = "" And Not LicenseKey = "" Then LicenseString = LicenseKey
 
@@ -62,7 +62,7 @@ Partial Public Class XML
 
                     LicenseString = LicenseKey
 
-                    JalroMex.PlainHelper.DotNetLicenseKey = LicenseKey
+                    PlainHelper.DotNetLicenseKey = LicenseKey
                 End If
             End If
 
@@ -73,7 +73,7 @@ Partial Public Class XML
 
                     LicenseString = LicenseKey
 
-                    JalroMex.PlainHelper.DotNetLicenseKey = LicenseKey
+                    PlainHelper.DotNetLicenseKey = LicenseKey
                 End If
             End If
 
@@ -84,7 +84,7 @@ Partial Public Class XML
 
                     LicenseString = LicenseKey
 
-                    JalroMex.PlainHelper.DotNetLicenseKey = LicenseKey
+                    PlainHelper.DotNetLicenseKey = LicenseKey
                 End If
             End If
 
@@ -95,7 +95,7 @@ Partial Public Class XML
 
                         LicenseString = LicenseKey
 
-                        JalroMex.PlainHelper.DotNetLicenseKey = LicenseKey
+                        PlainHelper.DotNetLicenseKey = LicenseKey
                     End If
                 End If
             End If
@@ -433,9 +433,9 @@ Partial Public Class XML
             If Trim(Licensekey) = "" Then Licensekey = LicenseString
 
             ' check global registered license
-            If Trim(Licensekey) = "" Then Licensekey = JalroMex.PlainHelper.DotNetLicenseKey
+            If Trim(Licensekey) = "" Then Licensekey = PlainHelper.DotNetLicenseKey
 
-            If Trim(JalroMex.PlainHelper.DotNetLicenseKey) = "" And Not Licensekey = "" Then JalroMex.PlainHelper.DotNetLicenseKey = Licensekey
+            If Trim(PlainHelper.DotNetLicenseKey) = "" And Not Licensekey = "" Then PlainHelper.DotNetLicenseKey = Licensekey
 
             If Trim(LicenseString) = "" And Not Licensekey = "" Then LicenseString = Licensekey
 
@@ -446,7 +446,7 @@ Partial Public Class XML
 
                         LicenseString = Licensekey
 
-                        JalroMex.PlainHelper.DotNetLicenseKey = Licensekey
+                        PlainHelper.DotNetLicenseKey = Licensekey
                     End If
                 End If
             End If
@@ -667,7 +667,7 @@ Partial Public Class XML
                         ' More than two decimal places are rounded to two, e.g. "9.999" becomes
                         ' 10.00. The result is then forced back to a dot decimal sign.
                         If nk.Length > 2 Then
-                            q = JalroMex.PlainHelper.Double2Str(Math.Round(JalroMex.PlainHelper.Str2Double(q), 2), 2)
+                            q = PlainHelper.Double2Str(Math.Round(PlainHelper.Str2Double(q), 2), 2)
 
                             If q.Contains(",") Then q = q.Replace(",", ".")
                         End If

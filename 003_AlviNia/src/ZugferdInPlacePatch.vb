@@ -110,10 +110,10 @@ Public NotInheritable Class ZugferdInPlacePatch
         Next
 
         ' Re-emit canonical declarations at the root element.
-        root.SetAttribute("rsm", NS_XMLNS, NS_RSM)
-        root.SetAttribute("ram", NS_XMLNS, NS_RAM)
-        root.SetAttribute("udt", NS_XMLNS, NS_UDT)
-        root.SetAttribute("qdt", NS_XMLNS, NS_QDT)
+        root.SetAttribute("xmlns:rsm", NS_RSM)
+        root.SetAttribute("xmlns:ram", NS_RAM)
+        root.SetAttribute("xmlns:udt", NS_UDT)
+        root.SetAttribute("xmlns:qdt", NS_QDT)
 
         Return True
     End Function

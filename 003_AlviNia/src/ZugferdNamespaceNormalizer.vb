@@ -175,15 +175,15 @@ Public NotInheritable Class ZugferdNamespaceNormalizer
 
     Private Shared Sub DeclareRootNamespaces(root As XmlElement, rootNs As String)
         If rootNs = NS_RSM_12 Then
-            root.SetAttribute("rsm", NS_XMLNS, NS_RSM_12)
-            root.SetAttribute("ram", NS_XMLNS, NS_RAM_12)
-            root.SetAttribute("udt", NS_XMLNS, NS_UDT_12)
-            root.SetAttribute("qdt", NS_XMLNS, NS_QDT_12)
+            root.SetAttribute("xmlns:rsm", NS_RSM_12)
+            root.SetAttribute("xmlns:ram", NS_RAM_12)
+            root.SetAttribute("xmlns:udt", NS_UDT_12)
+            root.SetAttribute("xmlns:qdt", NS_QDT_12)
         Else
-            root.SetAttribute("rsm", NS_XMLNS, NS_RSM)
-            root.SetAttribute("ram", NS_XMLNS, NS_RAM)
-            root.SetAttribute("udt", NS_XMLNS, NS_UDT)
-            root.SetAttribute("qdt", NS_XMLNS, NS_QDT)
+            root.SetAttribute("xmlns:rsm", NS_RSM)
+            root.SetAttribute("xmlns:ram", NS_RAM)
+            root.SetAttribute("xmlns:udt", NS_UDT)
+            root.SetAttribute("xmlns:qdt", NS_QDT)
         End If
     End Sub
 

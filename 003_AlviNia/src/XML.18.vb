@@ -3,7 +3,6 @@ Option Strict On
 
 Imports System.Xml
 Imports System.Runtime.Serialization
-Imports AlviNia.iXML
 
 Namespace AlviNia
 
@@ -256,7 +255,7 @@ Partial Public Class XML
 			If Trim(value) <> "" Then
 				' A non-blank buyer ID always sets comfort, whatever the parameter held before,
 				' extended included.
-				ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.comfort
+				ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.comfort
 			End If
 		End Set
 	End Property
@@ -275,8 +274,8 @@ Partial Public Class XML
 			If Trim(value) <> "" Then
 				' Unlike the buyer ID, a seller ID only raises basic to comfort and leaves any
 				' other profile as it is.
-				If ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.basic Then
-					ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.comfort
+				If ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.basic Then
+					ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.comfort
 				End If
 			End If
 		End Set

@@ -3,7 +3,6 @@ Imports System.Xml
 Imports System.Security.Cryptography
 
 Imports System.Security.Cryptography.Pkcs
-Imports AlviNia.iXML
 
 Namespace AlviNia
 Partial Public Class XML
@@ -436,55 +435,55 @@ Partial Public Class XML
                 Me.NormalizeAmount(nettoline, 2, False)
                 ' Uses InvoiceCurrencyCode and not the local currency, so the currency step above
                 ' must run first.
-                Me.AddMonetarySummation(nettoline, SummationType.LineTotalAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(nettoline, iXML.SummationType.LineTotalAmount, Me.InvoiceCurrencyCode)
 
                 chargetotal = importer.TotalsItem("ChargeTotalAmount")
                 If chargetotal Is Nothing Then chargetotal = ""
                 If chargetotal.Trim = "" Then chargetotal = "0.00"
                 Me.NormalizeAmount(chargetotal, 2, False)
-                Me.AddMonetarySummation(chargetotal, SummationType.ChargeTotalAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(chargetotal, iXML.SummationType.ChargeTotalAmount, Me.InvoiceCurrencyCode)
 
                 allowancetotal = importer.TotalsItem("AllowanceTotalAmount")
                 If allowancetotal Is Nothing Then allowancetotal = ""
                 If allowancetotal.Trim = "" Then allowancetotal = "0.00"
                 Me.NormalizeAmount(allowancetotal, 2, False)
-                Me.AddMonetarySummation(allowancetotal, SummationType.AllowanceTotalAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(allowancetotal, iXML.SummationType.AllowanceTotalAmount, Me.InvoiceCurrencyCode)
 
                 taxbasistotalamount = importer.TotalsItem("TaxBasisTotalAmount")
                 If taxbasistotalamount Is Nothing Then taxbasistotalamount = ""
                 If taxbasistotalamount.Trim = "" Then taxbasistotalamount = "0.00"
                 Me.NormalizeAmount(taxbasistotalamount, 2, False)
-                Me.AddMonetarySummation(taxbasistotalamount, SummationType.TaxBasisTotalAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(taxbasistotalamount, iXML.SummationType.TaxBasisTotalAmount, Me.InvoiceCurrencyCode)
 
                 taxtotal = importer.TotalsItem("TaxTotalAmount")
                 If taxtotal Is Nothing Then taxtotal = ""
                 If taxtotal.Trim = "" Then taxtotal = "0.00"
                 Me.NormalizeAmount(taxtotal, 2, False)
-                Me.AddMonetarySummation(taxtotal, SummationType.TaxTotalAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(taxtotal, iXML.SummationType.TaxTotalAmount, Me.InvoiceCurrencyCode)
 
                 roundingamount = importer.TotalsItem("RoundingAmount")
                 If roundingamount Is Nothing Then roundingamount = ""
                 If roundingamount.Trim = "" Then roundingamount = "0.00"
                 Me.NormalizeAmount(roundingamount, 2, False)
-                Me.AddMonetarySummation(roundingamount, SummationType.RoundingAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(roundingamount, iXML.SummationType.RoundingAmount, Me.InvoiceCurrencyCode)
 
                 grand = importer.TotalsItem("GrandTotalAmount")
                 If grand Is Nothing Then grand = ""
                 If grand.Trim = "" Then grand = "0.00"
                 Me.NormalizeAmount(grand, 2, False)
-                Me.AddMonetarySummation(grand, SummationType.GrandTotalAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(grand, iXML.SummationType.GrandTotalAmount, Me.InvoiceCurrencyCode)
 
                 prepaid = importer.TotalsItem("TotalPrepaidAmount")
                 If prepaid Is Nothing Then prepaid = ""
                 If prepaid.Trim = "" Then prepaid = "0.00"
                 Me.NormalizeAmount(prepaid, 2, False)
-                Me.AddMonetarySummation(prepaid, SummationType.TotalPrepaidAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(prepaid, iXML.SummationType.TotalPrepaidAmount, Me.InvoiceCurrencyCode)
 
                 duepayable = importer.TotalsItem("DuePayableAmount")
                 If duepayable Is Nothing Then duepayable = ""
                 If duepayable.Trim = "" Then duepayable = "0.00"
                 Me.NormalizeAmount(duepayable, 2, False)
-                Me.AddMonetarySummation(duepayable, SummationType.DuePayableAmount, Me.InvoiceCurrencyCode)
+                Me.AddMonetarySummation(duepayable, iXML.SummationType.DuePayableAmount, Me.InvoiceCurrencyCode)
 
 
                 ' Set only when non-blank, so an earlier payment reference survives a blank

@@ -1,4 +1,3 @@
-Imports AlviNia.iXML
 
 Imports AlviNia.sXML
 

@@ -1,5 +1,4 @@
 Imports Microsoft.VisualBasic.ErrObject
-Imports AlviNia.iXML
 Imports System.Web.HttpUtility
 Imports System.Security.Principal
 Imports System.Security.AccessControl
@@ -52,44 +51,44 @@ Partial Public Class XML
                                 ' xInvoice standard the call set from the guideline or business
                                 ' process ID. The last master node matched decides the final
                                 ' standard.
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD
                             Case LCase("ExchangedDocumentContext") 'MUST
                                 Call Parse_SpecifiedExchangedDocumentContext(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
                                 If DocType Is Nothing Then
                                     DocType = ""
                                 End If
                             Case LCase("HeaderExchangedDocument") 'MUST
                                 Call Parse_HeaderExchangedDocument(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD
                             Case LCase("ExchangedDocument") 'MUST
                                 Call Parse_HeaderExchangedDocument(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
                             Case LCase("SpecifiedSupplyChainTradeTransaction") 'MUST
                                 Call Parse_SpecifiedSupplyChainTradeTransaction(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD
                             Case LCase("SupplyChainTradeTransaction") 'MUST
                                 Call Parse_SpecifiedSupplyChainTradeTransaction(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
 
                             Case LCase("rsm:SpecifiedExchangedDocumentContext") 'MUST
                                 Call Parse_SpecifiedExchangedDocumentContext(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD
                             Case LCase("rsm:ExchangedDocumentContext") 'MUST
                                 Call Parse_SpecifiedExchangedDocumentContext(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
                             Case LCase("rsm:HeaderExchangedDocument") 'MUST
                                 Call Parse_HeaderExchangedDocument(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD
                             Case LCase("rsm:ExchangedDocument") 'MUST
                                 Call Parse_HeaderExchangedDocument(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
                             Case LCase("rsm:SpecifiedSupplyChainTradeTransaction") 'MUST
                                 Call Parse_SpecifiedSupplyChainTradeTransaction(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD
                             Case LCase("rsm:SupplyChainTradeTransaction") 'MUST
                                 Call Parse_SpecifiedSupplyChainTradeTransaction(Node)
-                                Me.ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
+                                Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
                         End Select
 
                     End If
@@ -195,9 +194,9 @@ NoTestIndicatorNode:
             If BusinessProcessSpecifiedDocumentContextParameter <> "" Then
                 ZUGFeRDData.SpecifiedExchangedDocumentContext.BusinessProcessSpecifiedDocumentContextParameter = BusinessProcessSpecifiedDocumentContextParameter
                 Me.isKOSIT = True
-                ZUGfeRDStandard = ZUGFeRDVersion.xInvoice
-                If ZUGFeRD_Profile = ZUGFeRDProfile.basic Then
-                    ZUGFeRD_Profile = ZUGFeRDProfile.comfort
+                ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice
+                If ZUGFeRD_Profile = iXML.ZUGFeRDProfile.basic Then
+                    ZUGFeRD_Profile = iXML.ZUGFeRDProfile.comfort
                 End If
             End If
         End If
@@ -270,17 +269,17 @@ NoTestIndicatorNode:
 
                 Select Case DocType_Profile
                     Case LCase("basic")
-                        ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.basic
+                        ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.basic
                     Case LCase("comfort")
-                        ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.comfort
+                        ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.comfort
                     Case LCase("extended")
-                        ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.extended
+                        ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.extended
                     ' An unknown profile segment leaves the stored profile as it was and puts the
                     ' full guideline ID into DocType. The version is still derived below.
                     Case Else
                         If GuidelineSpecifiedDocumentContextParameterSTR Is Nothing Or GuidelineSpecifiedDocumentContextParameterSTR.Trim = "" Then
                             UsedDefaultBasicProfile = True
-                            ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.basic
+                            ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.basic
                         Else
                             Me.DocType = GuidelineSpecifiedDocumentContextParameterSTR
                         End If
@@ -485,13 +484,13 @@ NoTestIndicatorNode:
                 Err.Clear()
                 ZUGFeRDData.HeaderExchangedDocument.Document_Type = CLng(Trim(TypeCodeNode.InnerText))
                 If Err.Number <> 0 Then
-                    ZUGFeRDData.HeaderExchangedDocument.Document_Type = DocumentType.NotDefined
+                    ZUGFeRDData.HeaderExchangedDocument.Document_Type = iXML.DocumentType.NotDefined
                 End If
             End If
         Else
             ' A missing TypeCode element always gives NotDefined, whereas other fields keep their
             ' earlier value.
-            ZUGFeRDData.HeaderExchangedDocument.Document_Type = DocumentType.NotDefined
+            ZUGFeRDData.HeaderExchangedDocument.Document_Type = iXML.DocumentType.NotDefined
         End If
 
         XmlnodeList = Nothing

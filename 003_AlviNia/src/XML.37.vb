@@ -1,5 +1,4 @@
 Imports System.Xml
-Imports AlviNia.iXML
 
 Namespace AlviNia
 Partial Public Class XML

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports AlviNia.iXML
 Imports System.IO
 Imports System.Xml
 Imports PDFLibNet

@@ -1,6 +1,5 @@
 Imports System.Xml
 Imports System.Xml.Schema
-Imports AlviNia.iXML
 
 Namespace AlviNia
 Partial Public Class XML

@@ -5,7 +5,6 @@ Imports System.Security.Cryptography.Xml
 Imports System.Xml
 Imports System.Web
 Imports System.Runtime.Serialization
-Imports AlviNia.iXML
 
 Namespace AlviNia
     Partial Public Class XML
@@ -18,7 +17,7 @@ Namespace AlviNia
         ''' TradeItems. The ByRef outputs are never returned as Nothing. If nothing is found or
         ''' anything throws, they keep the caller's values with Nothing turned into "".
         ''' </summary>
-        Sub Read_ReferencedDocument(ByVal Doctype As WhichReferencedDocument, ByVal PositionNo As Long, ByRef IssuerAssignedID As String, ByRef ReferencedLineID As String, Optional ByRef IssueDateTime As String = "", Optional ByRef Document_DateFormat As String = "") Implements iXML.Read_ReferencedDocument
+        Sub Read_ReferencedDocument(ByVal Doctype As iXML.WhichReferencedDocument, ByVal PositionNo As Long, ByRef IssuerAssignedID As String, ByRef ReferencedLineID As String, Optional ByRef IssueDateTime As String = "", Optional ByRef Document_DateFormat As String = "") Implements iXML.Read_ReferencedDocument
             If IssuerAssignedID Is Nothing Then IssuerAssignedID = ""
             If ReferencedLineID Is Nothing Then ReferencedLineID = ""
             If IssueDateTime Is Nothing Then IssueDateTime = ""
@@ -30,18 +29,18 @@ Namespace AlviNia
                     If ZUGFeRDData.TradeItems.Length > 0 Then
                         i = PositionNo
                         If ZUGFeRDData.TradeItems.Length > i Then
-                            Dim ReDocRef As New OrderReferencedDocument
+                            Dim ReDocRef As New iXML.OrderReferencedDocument
                             ReDocRef = Nothing
                             Select Case Doctype
-                                Case WhichReferencedDocument.BuyerOrderReferencedDocument
+                                Case iXML.WhichReferencedDocument.BuyerOrderReferencedDocument
                                     ReDocRef = ZUGFeRDData.TradeItems(i).TradeAgreement.BuyerOrderReferencedDocument
-                                Case WhichReferencedDocument.ContractReferencedDocument
+                                Case iXML.WhichReferencedDocument.ContractReferencedDocument
                                     ReDocRef = ZUGFeRDData.TradeItems(i).TradeAgreement.ContractReferencedDocument
-                                Case WhichReferencedDocument.QuotationReferencedDocument
+                                Case iXML.WhichReferencedDocument.QuotationReferencedDocument
                                     ReDocRef = ZUGFeRDData.TradeItems(i).TradeAgreement.QuotationReferencedDocument
-                                Case WhichReferencedDocument.UltimateCustomerOrderReferencedDocument
+                                Case iXML.WhichReferencedDocument.UltimateCustomerOrderReferencedDocument
                                     ReDocRef = ZUGFeRDData.TradeItems(i).TradeAgreement.UltimateCustomerOrderReferencedDocument
-                                Case WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument
+                                Case iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument
                                     ' The global entry is read from the last slot of the buyer's
                                     ' list. It still needs TradeItems to be non-empty and
                                     ' PositionNo to be below its length.
@@ -80,10 +79,10 @@ Namespace AlviNia
         ''' returns True only when a Doctype case stored the entry. Errors never reach the caller
         ''' and only show up as False.
         ''' </summary>
-        Function Add_ReferencedDocument(ByVal Doctype As WhichReferencedDocument, ByVal PositionNo As Long, ByVal IssuerAssignedID As String, ByVal ReferencedLineID As String, Optional ByVal IssueDateTime As String = "", Optional ByVal Document_DateFormat As String = "") As Boolean Implements iXML.Add_ReferencedDocument
+        Function Add_ReferencedDocument(ByVal Doctype As iXML.WhichReferencedDocument, ByVal PositionNo As Long, ByVal IssuerAssignedID As String, ByVal ReferencedLineID As String, Optional ByVal IssueDateTime As String = "", Optional ByVal Document_DateFormat As String = "") As Boolean Implements iXML.Add_ReferencedDocument
             On Error Resume Next
             Dim Not_XRechnung As Boolean = False
-            Dim ReDocRef As New OrderReferencedDocument
+            Dim ReDocRef As New iXML.OrderReferencedDocument
             ReDocRef = Nothing
             Dim Added As Boolean
             Dim PosNo As Long = -1
@@ -102,7 +101,7 @@ Namespace AlviNia
             If Document_DateFormat Is Nothing Then Document_DateFormat = ""
             ' Line-item types need at least one trade item. The global type is let through here
             ' even when TradeItems is empty.
-            If ZUGFeRDData.TradeItems.Length > 0 Or Doctype = WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
+            If ZUGFeRDData.TradeItems.Length > 0 Or Doctype = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
                 ' A line item is addressed only when ReferencedLineID is non-blank. Without it
                 ' PosNo stays -1 and only the global type can continue.
                 If ReferencedLineID IsNot Nothing Then
@@ -116,7 +115,7 @@ Namespace AlviNia
                         End If
                     End If
                 End If
-                If PosNo > -1 Or Doctype = WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
+                If PosNo > -1 Or Doctype = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
                     ' Clears Err so the check below sees only failures from reading
                     ' TradeItems(PosNo).
                     Err.Clear()
@@ -141,19 +140,19 @@ Namespace AlviNia
                                         End If
                                     End If
                                     Select Case Doctype
-                                        Case WhichReferencedDocument.BuyerOrderReferencedDocument
+                                        Case iXML.WhichReferencedDocument.BuyerOrderReferencedDocument
                                             ZUGFeRDData.TradeItems(PosNo).TradeAgreement.BuyerOrderReferencedDocument = ReDocRef
                                             Added = True
-                                        Case WhichReferencedDocument.ContractReferencedDocument
+                                        Case iXML.WhichReferencedDocument.ContractReferencedDocument
                                             ZUGFeRDData.TradeItems(PosNo).TradeAgreement.ContractReferencedDocument = ReDocRef
                                             Added = True
-                                        Case WhichReferencedDocument.QuotationReferencedDocument
+                                        Case iXML.WhichReferencedDocument.QuotationReferencedDocument
                                             ZUGFeRDData.TradeItems(PosNo).TradeAgreement.QuotationReferencedDocument = ReDocRef
                                             Added = True
-                                        Case WhichReferencedDocument.UltimateCustomerOrderReferencedDocument
+                                        Case iXML.WhichReferencedDocument.UltimateCustomerOrderReferencedDocument
                                             ZUGFeRDData.TradeItems(PosNo).TradeAgreement.UltimateCustomerOrderReferencedDocument = ReDocRef
                                             Added = True
-                                        Case WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument
+                                        Case iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument
                                             If ZUGFeRDData.Buyer.UltimateCustomerOrderReferencedDocument Is Nothing Then
                                                 ' Grows the array by one slot. ReDim to the current
                                                 ' length gives Length + 1, so the new entry always
@@ -175,7 +174,7 @@ Namespace AlviNia
                                     End Select
                                     ' Reaching this point switches the profile to extended, also
                                     ' for a Doctype that matched no case.
-                                    Me.ZUGFeRD_Profile = ZUGFeRDProfile.extended
+                                    Me.ZUGFeRD_Profile = iXML.ZUGFeRDProfile.extended
                                 End If
                             End If
                         End If
@@ -222,7 +221,7 @@ Namespace AlviNia
             Try
                 If Index > -1 Then
                     Dim anz As Integer = 0
-                    Dim ReDocRef As New OrderReferencedDocument
+                    Dim ReDocRef As New iXML.OrderReferencedDocument
                     ReDocRef = Nothing
                     anz = ZUGFeRDData.Buyer.AdditionalReferencedDocument.Length
                     If anz > Index Then
@@ -268,7 +267,7 @@ Namespace AlviNia
                                              Optional ByVal ReferenceTypeCode As String = "", Optional ByVal MimeType As String = "") Implements iXML.Add_AdditionalReferencedDocument
             On Error Resume Next
             Dim anz As Integer = 0
-            Dim ReDocRef As New OrderReferencedDocument
+            Dim ReDocRef As New iXML.OrderReferencedDocument
             ReDocRef = Nothing
             ' Under On Error Resume Next, Length on a Nothing array fails and anz keeps 0. The
             ' next line makes that case explicit.
@@ -319,7 +318,7 @@ Namespace AlviNia
             End If
             ' Adding an additional document raises a basic profile to comfort. Any other profile
             ' is left as it is.
-            If Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.basic Then Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.comfort
+            If Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.basic Then Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.comfort
             ' Written last, into the slot opened by the ReDim above.
             ZUGFeRDData.Buyer.AdditionalReferencedDocument(ZUGFeRDData.Buyer.AdditionalReferencedDocument.Length - 1) = ReDocRef
             Err.Clear()
@@ -363,7 +362,7 @@ Namespace AlviNia
         Sub AddAdditionalReferencedDocument(ByVal ID As String, ByVal ReferenceTypeCode As String, Optional ByVal IssueDateTime As String = "", Optional ByVal Document_DateFormat As String = "", Optional ByVal LineID As String = "") Implements iXML.AddAdditionalReferencedDocument
             On Error Resume Next
             Dim anz As Integer
-            Dim ReDocRef As New OrderReferencedDocument
+            Dim ReDocRef As New iXML.OrderReferencedDocument
             ReDocRef = Nothing
             anz = 0
             anz = ZUGFeRDData.Buyer.AdditionalReferencedDocument.Length
@@ -397,7 +396,7 @@ Namespace AlviNia
             End If
 
             ' Raises a basic profile to comfort whether or not an entry was written.
-            If Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.basic Then Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.comfort
+            If Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.basic Then Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.comfort
             Err.Clear()
         End Sub
 

@@ -4,7 +4,6 @@ Imports System.Xml
 Imports System.Web
 Imports System.Security.Cryptography
 Imports System.Runtime.Serialization
-Imports AlviNia.iXML
 
 Namespace AlviNia
 Partial Public Class XML
@@ -57,7 +56,7 @@ Partial Public Class XML
                 If Err.Number = 0 Then
                     includedSupplyChainTradeLineItemsNode = xmlDoc.CreateElement(PrefixRAM, "IncludedSupplyChainTradeLineItem", PrefixRAMURI)
 
-                    If Me.DoSaveDebug Then SaveDebugStr = SaveDebugStr & vbCrLf & "Profile: " & ZUGFeRDProfile.Basic
+                    If Me.DoSaveDebug Then SaveDebugStr = SaveDebugStr & vbCrLf & "Profile: " & iXML.ZUGFeRDProfile.Basic
                     If Me.DoSaveDebug Then SaveDebugStr = SaveDebugStr & vbCrLf & "PositionNumber_LineID: " & Trim(TradeItem.PositionNumber_LineID)
                     Err.Clear()
 
@@ -92,7 +91,7 @@ Partial Public Class XML
                     '<!-- ################## -->
                     '<!-- AssociatedDocument -->
                     '<!-- ================== -->
-                    If Not (ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.Basic) Or Not (Trim(TradeItem.PositionNumber_LineID) = "") Then
+                    If Not (ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.Basic) Or Not (Trim(TradeItem.PositionNumber_LineID) = "") Then
                         ' Under the Basic profile the document line is written only when a line ID
                         ' exists. Every other profile always tries to build it.
                         tAssociatedDocumentLineDocument = AssociatedDocumentLineDocument(xmlDoc, TradeItem)
@@ -156,7 +155,7 @@ Partial Public Class XML
                     '<!-- ################# -->
                     '<!-- TradeAgreement -->
                     '<!-- ================= -->
-                    If Not (ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.Basic) Or Not (Trim(TradeItem.TradeAgreement.NetPriceProductTradePrice.ChargeAmount.f) = "") Then
+                    If Not (ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.Basic) Or Not (Trim(TradeItem.TradeAgreement.NetPriceProductTradePrice.ChargeAmount.f) = "") Then
                         Err.Clear()
                         ' Under Basic the agreement is written only when the net price is
                         ' non-blank. That check reads the value after the normalization above, so
@@ -199,7 +198,7 @@ Partial Public Class XML
                     '<!-- ################### -->
                     '<!-- SpecifiedSupplyChainTradeSettlement -->
                     '<!-- =================== -->
-                    If Not (ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = ZUGFeRDProfile.Basic) Or Not (Trim(TradeItem.TradeSettlement.Monetary_Summation.LineTotalAmount.f) = "") Then
+                    If Not (ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.Basic) Or Not (Trim(TradeItem.TradeSettlement.Monetary_Summation.LineTotalAmount.f) = "") Then
                         ' Under Basic the settlement is written only when the line total is
                         ' non-blank after normalization. Unlike the prices, the line total is not
                         ' passed through AddDoubleAfterdigits.

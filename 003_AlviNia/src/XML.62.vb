@@ -2,7 +2,6 @@ Imports System.Xml
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography.Xml
 Imports System.Security.Cryptography
-Imports AlviNia.iXML
 Namespace AlviNia
 Partial Public Class XML
     Implements iXML
@@ -13,7 +12,7 @@ Partial Public Class XML
     ''' it writes defaults into TradeItem's members: empty strings for Nothing, and borrowed
     ''' currency IDs and unit codes.
     ''' </summary>
-    Public ReadOnly Property SpecifiedSupplyChainTradeAgreement(ByVal xmlDoc As XmlDocument, ByVal TradeItem As TradeItem, Optional ByVal ItemNo As Long = -1) As XmlElement
+    Public ReadOnly Property SpecifiedSupplyChainTradeAgreement(ByVal xmlDoc As XmlDocument, ByVal TradeItem As iXML.TradeItem, Optional ByVal ItemNo As Long = -1) As XmlElement
         Get
             ' Any runtime error, such as a Nothing member deep in TradeItem, skips only the
             ' failing statement. That makes statement order matter more than usual, because a
@@ -52,11 +51,11 @@ Partial Public Class XML
                 ' Referenced documents are looked up by item number, so without a number none are
                 ' added.
                 If ItemNo > -1 Then
-                    xmlBuyerOrderReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, WhichReferencedDocument.BuyerOrderReferencedDocument)
-                    xmlQuotationReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, WhichReferencedDocument.QuotationReferencedDocument)
-                    xmlContractReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, WhichReferencedDocument.ContractReferencedDocument)
-                    xmlUltimateCustomerOrderReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, WhichReferencedDocument.UltimateCustomerOrderReferencedDocument)
-                    xmlAdditionalReferencedDocument = Me.ReferencedFile(xmlDoc, WhichReferencedFile.LineItem_AdditionalReferencedDocument, ItemNo)
+                    xmlBuyerOrderReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, iXML.WhichReferencedDocument.BuyerOrderReferencedDocument)
+                    xmlQuotationReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, iXML.WhichReferencedDocument.QuotationReferencedDocument)
+                    xmlContractReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, iXML.WhichReferencedDocument.ContractReferencedDocument)
+                    xmlUltimateCustomerOrderReferencedDocument = Me.ReferencedDocument(xmlDoc, ItemNo, iXML.WhichReferencedDocument.UltimateCustomerOrderReferencedDocument)
+                    xmlAdditionalReferencedDocument = Me.ReferencedFile(xmlDoc, iXML.WhichReferencedFile.LineItem_AdditionalReferencedDocument, ItemNo)
                     ' Clears errors raised by the referenced-document lookups. Otherwise the
                     ' Err.Number guard before the allowance loop would see them and skip every
                     ' allowance.
@@ -67,7 +66,7 @@ Partial Public Class XML
                 ' The wrapper element name depends on the standard. xInvoice uses
                 ' SpecifiedLineTradeAgreement and the other standard uses
                 ' SpecifiedSupplyChainTradeAgreement. The children are the same either way.
-                If ZUGfeRDStandard = ZUGFeRDVersion.xInvoice Then
+                If ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice Then
                     xmlSpecifiedLineTradeAgreement = xmlDoc.CreateElement(PrefixRAM, "SpecifiedLineTradeAgreement", PrefixRAMURI)
                 Else
                     xmlSpecifiedLineTradeAgreement = xmlDoc.CreateElement(PrefixRAM, "SpecifiedSupplyChainTradeAgreement", PrefixRAMURI)
@@ -103,7 +102,7 @@ Partial Public Class XML
 
                     ' The currencyID attribute on amounts is written only for the ZUGFeRD
                     ' standard. Under xInvoice the amounts carry no currency attribute.
-                    If ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD Then
+                    If ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                         If Not Trim(TradeItem.TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.CurrencyID) = "" Then
                             xmlGrossPriceChargeAmount.SetAttribute("currencyID", UCase(Trim(TradeItem.TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.CurrencyID)))
                         End If
@@ -209,7 +208,7 @@ Partial Public Class XML
                                         ' Nothing when .Replace runs, that assignment is skipped,
                                         ' the element stays empty and is not appended.
                                         xmlItemBasisAmount = xmlDoc.CreateElement(PrefixRAM, "BasisAmount", PrefixRAMURI)
-                                        If ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD Then
+                                        If ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                                             If Trim(TradeItem.TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(x).BasisAmount.CurrencyID) = "" Then
                                                 ' The allowance currency falls back to the net price
                                                 ' currency as it stands now. The net price's own
@@ -231,7 +230,7 @@ Partial Public Class XML
                                         foundActualAmount = True
                                         xmlitemActualAmount = xmlDoc.CreateElement(PrefixRAM, "ActualAmount", PrefixRAMURI)
 
-                                        If ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD Then
+                                        If ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                                             If Trim(TradeItem.TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(x).ActualAmount.CurrencyID) = "" Then
                                                 ' Same fallback as for BasisAmount, with the same
                                                 ' limit: the net currency is read before its own
@@ -285,7 +284,7 @@ Partial Public Class XML
                     NormalizeAmount(TradeItem.TradeAgreement.NetPriceProductTradePrice.ChargeAmount.f, 4)
                     xmlNetPriceProductTradePrice = xmlDoc.CreateElement(PrefixRAM, "NetPriceProductTradePrice", PrefixRAMURI)
                     xmlNetPriceChargeAmount = xmlDoc.CreateElement(PrefixRAM, "ChargeAmount", PrefixRAMURI)
-                    If ZUGfeRDStandard = ZUGFeRDVersion.ZUGFeRD Then
+                    If ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                         If Trim(TradeItem.TradeAgreement.NetPriceProductTradePrice.ChargeAmount.CurrencyID) = "" Then
                             ' First fallback is the first allowance's ActualAmount currency. If
                             ' the allowance array is Nothing or empty, the index throws, Resume

@@ -13,7 +13,6 @@ Imports System.Drawing.Text
 Imports System.Security.Cryptography.Xml
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Runtime.InteropServices
-Imports AlviNia.iXML
 
 
 Namespace AlviNia

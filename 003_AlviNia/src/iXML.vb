@@ -788,8 +788,8 @@ Public Interface iXML
 
     ''' <summary>
     ''' Entry point for callers that pass the reference kind as a plain integer: 0, 1, 2, 3, 4 and
-    ''' 14 map to the enum values below. Any other number leaves RefType at the enum's default
-    ''' value. The result is whatever Add_ReferencedFile returns.
+    ''' 14 map to the WhichReferencedDocument values of the same number; any other number counts as
+    ''' NotSpecified. The result is whatever Add_ReferencedFile returns.
     ''' </summary>
     Function Add_ReferencedFileVBA(ByVal ReferencedFileType As Integer, ByVal PositionNO As Integer, ByVal FilePath As String, ByVal IssuerAssignedID As String, ByVal URIID As String, ByVal LineID As String, ByVal TypeCode As String, ByVal Name As String, ByVal ReferenceTypeCode As String, ByVal IssueDateTime As String, ByVal Document_DateFormat As String, ByVal MimeType As String) As Boolean
 
@@ -847,8 +847,7 @@ Public Interface iXML
 
     ''' <summary>
     ''' Maps plain integer codes to WhichReferencedDocument so callers can pass numbers instead of
-    ''' the enum. Codes 0 to 4 and 14 are mapped. Any other number leaves tmpDoctype at the enum's
-    ''' default value.
+    ''' the enum. Codes 0 to 4 and 14 are mapped; any other number counts as NotSpecified.
     ''' </summary>
     Function Add_ReferencedDocumentVBA(ByVal Doctype As Integer, ByVal PositionNo As Integer, ByVal IssuerAssignedID As String, ByVal ReferencedLineID As String, ByVal IssueDateTime As String, ByVal Document_DateFormat As String) As Boolean
 

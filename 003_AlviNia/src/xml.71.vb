@@ -127,8 +127,7 @@ Partial Public Class XML
     End Sub
 
     <Serializable()> _
-<System.Runtime.InteropServices.ComVisible(True), ComClass(InvoiceTradeItems.ClassId, InvoiceTradeItems.InterfaceId, InvoiceTradeItems.EventsId), _
-    System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
+<System.Runtime.InteropServices.ComVisible(True), ComClass(InvoiceTradeItems.ClassId, InvoiceTradeItems.InterfaceId, InvoiceTradeItems.EventsId)> _
     Public Class InvoiceTradeItems
         Implements System.Runtime.Serialization.ISerializable
 
@@ -199,8 +198,7 @@ Partial Public Class XML
         End Sub
 
 
-        <Serializable(), ComVisible(True), ComClass(InvoiceTradeItem.ClassId, InvoiceTradeItem.InterfaceId, InvoiceTradeItem.EventsId),
-            ClassInterface(ClassInterfaceType.None)>
+        <Serializable(), ComVisible(True), ComClass(InvoiceTradeItem.ClassId, InvoiceTradeItem.InterfaceId, InvoiceTradeItem.EventsId)>
         Public Class InvoiceTradeItem
             Implements System.Runtime.Serialization.ISerializable
 

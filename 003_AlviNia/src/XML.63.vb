@@ -505,8 +505,8 @@ nextstep:
 
     Public Function Ascii2PDF(ByVal AsciiText As String, Optional ByVal OutputFile As String = "", Optional ByVal Font_name As String = "", Optional ByVal Font_Size As Double = 0, Optional ByVal Line_Distance As Double = 0, Optional ByVal LetterHeadPath As String = "", Optional ByVal LetterheadOnFirstPageOnly As Boolean = False) As Boolean Implements iXML.Ascii2PDF
         On Error Resume Next
-        Dim setPDF As PDF = Nothing
-        setPDF = New PDF(False, "")
+        Dim setPDF As JalroMex.NET.PDF = Nothing
+        setPDF = New JalroMex.NET.PDF(False, "")
 
         ' A blank LicenseString is replaced with the shared key, and that key stays stored for
         ' later calls.
@@ -533,7 +533,7 @@ nextstep:
             On Error Resume Next
             Dim i As Integer
             Dim Result() As iXML.PDFAttachment = {}
-            Dim FileAttachments() As PDF.File_Attachment = {}
+            Dim FileAttachments() As JalroMex.NET.PDF.File_Attachment = {}
             i = 0
             Dim Me_FileAttachments() As iXML.PDFAttachment = {}
 

@@ -24,8 +24,8 @@ Namespace AlviNia
         Private is_KOSIT As Boolean = False
 
         Private PDFFileName As String = ""
-        Private pdf As PDF = Nothing
-        Private PDFFileAttachments() As PDF.File_Attachment
+        Private pdf As JalroMex.NET.PDF = Nothing
+        Private PDFFileAttachments() As JalroMex.NET.PDF.File_Attachment
         Private _OwnerPass As String = ""
         Private AdditionalFiles() As String = New String() {}
 

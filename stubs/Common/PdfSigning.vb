@@ -181,7 +181,7 @@ Public Module StubPdfSigning
         End If
 
         If hasText Then
-            Dim font As New Font(BaseFont.CreateFont(BaseFont.Helvetica, BaseFont.Winansi, False), 0)
+            Dim font As New Font(BaseFont.CreateFont(BaseFont.HELVETICA, BaseFont.WINANSI, False), 0)
             font.Size = PdfSignatureAppearance.FitText(font, text, textBox, 12, PdfWriter.RUN_DIRECTION_DEFAULT)
             Dim ct As New ColumnText(layer)
             ct.SetSimpleColumn(New Phrase(text, font), textBox.Left, textBox.Bottom, textBox.Right, textBox.Top, font.Size, Element.ALIGN_LEFT)

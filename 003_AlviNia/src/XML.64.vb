@@ -113,6 +113,8 @@ Partial Public Class XML
                 ' This may set Last_Error itself. An empty result leaves every ByRef output empty
                 ' and the function returns False.
                 retStr = PDFMetaData_STR(InputPDF, Licensekey)
+                ' ZUGFeRD 2 and Factur-X name their tags fx:, so fx: is searched when zf: is absent.
+                If InStr(LCase(retStr), "zf:documentfilename", CompareMethod.Binary) = 0 Then xp = "fx" : fp = "zf"
 
                 If retStr <> "" Then
 

@@ -217,5 +217,50 @@ Namespace EldeRia.EldeRia
             File.WriteAllBytes(FilePath, _PDF)
         End Sub
 
+        ''' <summary>
+        ''' Signs the PDF file InputPDF into OutputPDF with the shared signing of the stand-ins
+        ''' (StubPdfSigning): with Sign_x509, or else the certificate of that serial number from the
+        ''' personal store; Usedx509 and CertficateEMailAddress come back from it. XMP, when given,
+        ''' becomes the metadata of the signed file. An earlier signature is always kept, so
+        ''' KeepSignatures is taken as given. This stand-in has no settings window, card, PIN, time
+        ''' stamp, CRL or existing-field placement: ForceSettingsGUI, StopIfCertNotFound, PIN, TSAURL,
+        ''' IncludeCRL, DoCAdES, StichOnTopOfEachOther and UseExistingSignatureField are taken as
+        ''' given. Not licensed, nothing is signed.
+        ''' </summary>
+        Public Function SignPDF(InputPDF As String, LicenseKey As String, CertificateSerialNumber As String, SignatureHashtype As HashTypes, SignReason As String, SignContact As String, SignLocation As String, OutputPDF As String, SignatureImagePath As String, SignatureLeft As Double, SignatureTop As Double, SignatureWidth As Double, SignatureHeight As Double, SignPage As Integer, InputPDFPassword As String, DoOverWrite As Boolean, TSAURL As String, signatureLength As Integer, SizeIsPercent As Boolean, ForceSettingsGUI As Boolean, StopIfCertNotFound As Boolean, ByRef Sign_x509 As X509Certificate2, ByRef LastSignError As String, DoCAdES As Boolean, IncludeCRL As Boolean, PIN As String, ByRef CertficateEMailAddress As String, RenderText As String, RenderOnImage As Boolean, StichOnTopOfEachOther As Boolean, ByRef Usedx509 As X509Certificate2, XMP As String, KeepSignatures As Boolean, UseExistingSignatureField As String) As Boolean
+            If Not Licensed(LicenseKey) Then
+                LastSignError = "Not licensed"
+                Return False
+            End If
+            If File.Exists(OutputPDF) And Not DoOverWrite Then
+                LastSignError = "Output PDF exists"
+                Return False
+            End If
+            Dim cert As X509Certificate2 = Sign_x509
+            If cert Is Nothing OrElse Not cert.HasPrivateKey Then cert = StubPdfSigning.FindCertificateBySerial(CertificateSerialNumber)
+            If cert Is Nothing Then
+                LastSignError = "Certificate not found: " & CertificateSerialNumber
+                Return False
+            End If
+
+            Dim input() As Byte = File.ReadAllBytes(InputPDF)
+            If Not String.IsNullOrEmpty(XMP) Then
+                Dim reader As PdfReader = If(String.IsNullOrEmpty(InputPDFPassword), New PdfReader(input), New PdfReader(input, Encoding.UTF8.GetBytes(InputPDFPassword)))
+                Using ms As New MemoryStream()
+                    Dim stamper As New PdfStamper(reader, ms)
+                    stamper.XmpMetadata = Encoding.UTF8.GetBytes(XMP.TrimStart(ChrW(&HFEFF)))
+                    stamper.Close()
+                    input = ms.ToArray()
+                End Using
+                reader.Close()
+            End If
+            If Not StubPdfSigning.Sign(input, OutputPDF, cert, SignReason, SignLocation, SignContact, RenderText, SignatureImagePath, SignPage,
+                                       SignatureLeft, SignatureTop, SignatureWidth, SignatureHeight, SizeIsPercent, RenderOnImage,
+                                       SignatureHashtype.ToString().Replace("SHA", "SHA-"), InputPDFPassword, signatureLength, LastSignError) Then Return False
+            Usedx509 = cert
+            CertficateEMailAddress = cert.GetNameInfo(X509NameType.EmailName, False)
+            Return True
+        End Function
+
     End Class
 End Namespace

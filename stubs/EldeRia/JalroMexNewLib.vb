@@ -57,9 +57,13 @@ Namespace EldeRia.EldeRia
             Return _Licensed
         End Function
 
+        Private Shared Function OpenReader(PDF() As Byte, Password As String) As PdfReader
+            If String.IsNullOrEmpty(Password) Then Return New PdfReader(PDF)
+            Return New PdfReader(PDF, Encoding.UTF8.GetBytes(Password))
+        End Function
+
         Private Function OpenReader() As PdfReader
-            If _Password = "" Then Return New PdfReader(_PDF)
-            Return New PdfReader(_PDF, Encoding.UTF8.GetBytes(_Password))
+            Return OpenReader(_PDF, _Password)
         End Function
 
         Private Sub ReadNames()
@@ -68,17 +72,22 @@ Namespace EldeRia.EldeRia
             reader.Close()
         End Sub
 
-        ''' <summary>One stamper pass over the document in memory.</summary>
-        Private Sub Change(Work As Action(Of PdfStamper), Optional XMP As String = "")
-            Dim reader As PdfReader = OpenReader()
+        ''' <summary>One stamper pass over PDF, with XMP as its metadata when given.</summary>
+        Private Shared Function Stamp(PDF() As Byte, Password As String, Work As Action(Of PdfStamper), XMP As String) As Byte()
+            Dim reader As PdfReader = OpenReader(PDF, Password)
             Using ms As New MemoryStream()
                 Dim stamper As New PdfStamper(reader, ms)
                 If Not String.IsNullOrEmpty(XMP) Then stamper.XmpMetadata = Encoding.UTF8.GetBytes(XMP.TrimStart(ChrW(&HFEFF)))
-                Work(stamper)
+                If Work IsNot Nothing Then Work(stamper)
                 stamper.Close()
-                _PDF = ms.ToArray()
+                reader.Close()
+                Return ms.ToArray()
             End Using
-            reader.Close()
+        End Function
+
+        ''' <summary>One stamper pass over the document in memory.</summary>
+        Private Sub Change(Work As Action(Of PdfStamper), Optional XMP As String = "")
+            _PDF = Stamp(_PDF, _Password, Work, XMP)
             ReadNames()
         End Sub
 
@@ -244,16 +253,7 @@ Namespace EldeRia.EldeRia
             End If
 
             Dim input() As Byte = File.ReadAllBytes(InputPDF)
-            If Not String.IsNullOrEmpty(XMP) Then
-                Dim reader As PdfReader = If(String.IsNullOrEmpty(InputPDFPassword), New PdfReader(input), New PdfReader(input, Encoding.UTF8.GetBytes(InputPDFPassword)))
-                Using ms As New MemoryStream()
-                    Dim stamper As New PdfStamper(reader, ms)
-                    stamper.XmpMetadata = Encoding.UTF8.GetBytes(XMP.TrimStart(ChrW(&HFEFF)))
-                    stamper.Close()
-                    input = ms.ToArray()
-                End Using
-                reader.Close()
-            End If
+            If Not String.IsNullOrEmpty(XMP) Then input = Stamp(input, InputPDFPassword, Nothing, XMP)
             If Not StubPdfSigning.Sign(input, OutputPDF, cert, SignReason, SignLocation, SignContact, RenderText, SignatureImagePath, SignPage,
                                        SignatureLeft, SignatureTop, SignatureWidth, SignatureHeight, SizeIsPercent, RenderOnImage,
                                        SignatureHashtype.ToString().Replace("SHA", "SHA-"), InputPDFPassword, signatureLength, LastSignError) Then Return False

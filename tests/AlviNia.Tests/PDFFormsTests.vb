@@ -120,10 +120,11 @@ Public Class PDFFormsTests
 
         Dim reader As New PdfReader(out)
         Assert.Equal(0, reader.AcroFields.Fields.Count)
+        ' The values are drawn by the forms that page 1 itself uses.
         Dim text As New StringBuilder()
-        For i As Integer = 1 To reader.XrefSize - 1
-            Dim s As PrStream = TryCast(reader.GetPdfObject(i), PrStream)
-            If s IsNot Nothing Then text.Append(Encoding.ASCII.GetString(PdfReader.GetStreamBytes(s)))
+        Dim forms As PdfDictionary = reader.GetPageN(1).GetAsDict(PdfName.Resources).GetAsDict(PdfName.Xobject)
+        For Each key As PdfName In forms.Keys
+            text.Append(Encoding.ASCII.GetString(PdfReader.GetStreamBytes(CType(PdfReader.GetPdfObject(forms.Get(key)), PrStream))))
         Next
         reader.Close()
         Assert.Contains("(Bonn)", text.ToString())

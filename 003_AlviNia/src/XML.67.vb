@@ -388,9 +388,11 @@ Partial Public Class XML
 
                     ' define KOSIT
                     Dim KOSIT As New XML
+                    KOSIT._licensed = _licensed
 
-                    ' The XML is loaded only when a fresh instance accepts the given key.
-                    ' Otherwise ret stays False and the function returns False.
+                    ' The XML is loaded only when the fresh instance, which takes this instance's
+                    ' licence state, accepts the given key. Otherwise ret stays False and the
+                    ' function returns False.
                     If KOSIT.Licensed(Licensekey) Then
 
                         KOSIT.isKOSIT = False

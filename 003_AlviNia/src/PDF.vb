@@ -435,9 +435,9 @@ ErrorHandler:
 
     Public Shared Function IsAnyThingLicensed(Optional ByRef Licensekey As String = "") As Boolean
         ' Same checks as IsAnyThing_Licensed, plus a positive highest user count over all stored
-        ' keys as an early success.
+        ' keys as an early success. A positive result that Sign_PDF cached in ZUGFeRDCache counts.
         On Error Resume Next
-        Dim SomethingLicensed As Boolean = LicKey.IsAnythingLicensed
+        Dim SomethingLicensed As Boolean = ZUGFeRDCache.SomethingIsLicensed OrElse LicKey.IsAnythingLicensed
         If Licensekey Is Nothing Then Licensekey = ""
 
         If Not SomethingLicensed Then
@@ -635,7 +635,7 @@ ErrorHandler:
         ' is loaded, and AttachmentCount returns 0 until a later load succeeds.
         CloseAll()
 
-        If pdfDocument.Licensed(_LicenseKey) = True Or Licensed(LicenseKey) = True Or _Licensed = True Then
+        If (Not pdfDocument Is Nothing AndAlso pdfDocument.Licensed(_LicenseKey) = True) Or Licensed(LicenseKey) = True Or _Licensed = True Then
             If Not PDFFilePath Is Nothing Then
                 If Not PDFFilePath = "" Then
                     If IO.File.Exists(PDFFilePath) Then

@@ -1374,17 +1374,61 @@ Public Interface iXML
     End Structure
 
     ''' <summary>
-    ''' An amount as text. f is the formatted value written to the XML; the other text slots are
-    ''' used by different code paths.
+    ''' An amount as text. The code writes and reads the one value under six names (f, Amount,
+    ''' Amount2, FormatedAmount, innerText, Value): AddMonetarySummation writes f, the XML writer
+    ''' and the compliance check read Amount and Amount2, so all six share one slot.
     ''' </summary>
     Structure Amount
-        Public f As String
+        Private _Text As String
         Public CurrencyID As String
-        Public Amount As String
-        Public Amount2 As String
-        Public FormatedAmount As String
-        Public innerText As String
-        Public Value As String
+        Public Property f As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
+        Public Property Amount As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
+        Public Property Amount2 As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
+        Public Property FormatedAmount As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
+        Public Property innerText As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
+        Public Property Value As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
     End Structure
 
     Structure PaymentMeans

@@ -1,15 +1,15 @@
 Imports System.Reflection
-Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography.Xml
 Imports System.Text
 Imports System.Xml
 Imports iTextSharp.text.pdf
 
-' Invoice and PDF jobs through class XML (J19-J24, J28-J31, J33, J34), on a PDF and a CII invoice
-' made here. Each test begins behind the licence check: it sets the instance's private _licensed
-' and, through PdfFixtures.SetLicensed, the engine stand-in's flag. Paths use backslashes as the
-' code expects (tests run with MONO_IOMAP=all).
+' Invoice and PDF jobs through class XML (J19-J23, J30, J31, J33; J24/J28/J29 are in
+' PdfEngineJobTests, J34 in PdfTests), on a PDF and a CII invoice made here. Each test begins
+' behind the licence check: it sets the instance's private _licensed and, through
+' PdfFixtures.SetLicensed, the engine stand-in's flag. Paths use backslashes as the code expects
+' (tests run with MONO_IOMAP=all).
 <Collection("LicenceState")>
 Public Class XmlPdfJobsTests
     Implements IDisposable
@@ -116,39 +116,6 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J24_ConvertPDF2PDFA_WritesAPdfA()
-        Dim x As AlviNia.XML = Licensed()
-        Assert.True(x.ConvertPDF2PDFA(Pdf, W & "a.pdf", "K1"), x.Last_Error)
-        Assert.Contains("pdfaid:part", Encoding.UTF8.GetString(New PdfReader(W & "a.pdf").Metadata))
-        Assert.False(x.ConvertPDF2PDFA(Pdf, Pdf, "K1"))
-    End Sub
-
-    <Fact>
-    Public Sub J28_Ascii2PDF_SetsTheTextIntoAPdf()
-        Assert.True(Licensed().Ascii2PDF("Hello", W & "h.pdf"))
-        Dim r As New PdfReader(W & "h.pdf")
-        Assert.Equal(1, r.NumberOfPages)
-        Assert.Contains("Hello", Encoding.ASCII.GetString(r.GetPageContent(1)))
-    End Sub
-
-    <Fact>
-    Public Sub J29_PrintPDFDocument_HandsTheFileToThePrinter()
-        Dim x As AlviNia.XML = Licensed()
-        Dim printer As String = "PDF-printer", title As String = ""
-        Assert.True(x.PrintPDFDocument(Pdf, "", printer, PrintTitle:=title), x.Last_Error)
-        Assert.Equal("in.pdf", title)
-        Assert.False(x.PrintPDFDocument(W & "missing.pdf", "", printer))
-    End Sub
-
-    <Fact>
-    Public Sub J34_ChangePDF_hashFingerPrint_GivesOtherBytes()
-        Dim before() As Byte = File.ReadAllBytes(Pdf)
-        Dim after() As Byte = New AlviNia.XML().ChangePDF_hashFingerPrint(before)
-        Assert.Equal("%PDF", Encoding.ASCII.GetString(after, 0, 4))
-        Assert.NotEqual(SHA256.Create().ComputeHash(before), SHA256.Create().ComputeHash(after))
-    End Sub
-
-    <Fact>
     Public Sub J30_Sign_XML_SignsWithTheCertificateFoundByItsHash()
         Dim cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=XML Test Signer")
         PdfFixtures.AddToStore(cert)
@@ -209,9 +176,6 @@ Public Class XmlPdfJobsTests
         Assert.Null(x.FileAttachments(Pdf))
         Assert.Equal(0, x.AttachmentCount(Pdf))
         Assert.False(x.AddAttachments2PDF(Pdf, {Inv}, W & "o.pdf", True, "K1"))
-        Assert.False(x.ConvertPDF2PDFA(Pdf, W & "a.pdf", "K1"))
-        Assert.False(x.Ascii2PDF("Hello", W & "h.pdf"))
-        Assert.False(x.PrintPDFDocument(Pdf, "K1"))
         x.Last_Error = ""
         Assert.Null(x.SignXML(Inv, "00"))
         Assert.False(x.Sign_XML(Inv, W & "s.xml", "00", True))

@@ -509,8 +509,8 @@ ByVal Licensekey As String, _
         CloseAll()
 
         ' A licence is accepted if it comes from the stored key, the given key, or an earlier
-        ' successful check.
-        If pdf.Licensed(LicenseString) Or Licensed(LicenseKey) Or _licensed Then
+        ' successful check. CloseAll has just dropped pdf, so it is asked only when present.
+        If (Not pdf Is Nothing AndAlso pdf.Licensed(LicenseString)) Or Licensed(LicenseKey) Or _licensed Then
             If Not PDFFilePath Is Nothing Then
                 If PDFFilePath <> "" Then
                     If System.IO.File.Exists(PDFFilePath) Then

@@ -174,6 +174,7 @@ Public Class XmlPdfJobsTests
         Assert.Equal("", x.PDFMetaData_STR(Pdf))
         Assert.False(x.PDFAMetaProperties(Pdf, "", "", ""))
         Assert.Null(x.FileAttachments(Pdf))
+        Assert.False(x.LoadPDF2Mem(Pdf))
         Assert.Equal(0, x.AttachmentCount(Pdf))
         Assert.False(x.AddAttachments2PDF(Pdf, {Inv}, W & "o.pdf", True, "K1"))
         x.Last_Error = ""

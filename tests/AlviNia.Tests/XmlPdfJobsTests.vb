@@ -51,10 +51,13 @@ Public Class XmlPdfJobsTests
     <Fact>
     Public Sub J19_MergeXMLIntoPDF_EmbedsTheInvoiceWithItsXmp()
         Dim x As AlviNia.XML = Licensed()
+        File.WriteAllText(W & "a.txt", "note")
+        x.AddFile2Attach(W & "a.txt")
         Assert.True(x.MergeXMLIntoPDF(Inv, Pdf, W & "out.pdf", True), x.Last_Error)
+        Assert.Empty(x.Files2Attach)
         Dim r As New PdfReader(W & "out.pdf")
         Assert.Contains("DocumentFileName>zugferd-invoice.xml<", Encoding.UTF8.GetString(r.Metadata))
-        Assert.NotNull(r.Catalog.Get(PdfName.Names))
+        Assert.Equal(2, CType(r.Catalog.Get(New PdfName("AF")), PdfArray).Size)
         Assert.True(x.MergeXMLIntoPDFWait4PDF(Inv, Pdf, W & "wait.pdf", True, 200), x.Last_Error)
         Assert.True(File.Exists(W & "wait.pdf"))
         Dim output As Stream = Nothing

@@ -72,6 +72,7 @@ Public Class XmlPdfJobsTests
         Dim length As Integer
         Assert.Equal(File.ReadAllBytes(Inv), x.GetZUGFeRD_XMLfromPDF(h, "", length))
         Assert.Equal(New FileInfo(Inv).Length, length)
+        Assert.Equal(length, x.ZUGFeRD_XMLfromPDFReadLength)
         Assert.Equal(File.ReadAllBytes(Inv), x.GetZUGFeRD_XMLfromPDFStream(File.OpenRead(h)))
         Assert.Equal(File.ReadAllText(Inv), x.ExtractXML(h))
         Assert.True(x.ExportZUGFeRDXML2Disk(h, W & "x.xml", "", True), x.Last_Error)
@@ -166,25 +167,27 @@ Public Class XmlPdfJobsTests
 
     <Fact>
     Public Sub Unlicensed_EachJobAnswersAsItsCodeSays()
+        Dim h As String = Hybrid()
+        PdfFixtures.SetLicensed(False)
         Dim x As New AlviNia.XML()
-        Assert.False(x.MergeXMLIntoPDF(Inv, Pdf, W & "out.pdf", True, "", "K1"))
+        Assert.False(x.MergeXMLIntoPDF(Inv, Pdf, W & "out.pdf", True))
         Assert.Equal({"License Problem", "2"}, {x.Last_Error, CStr(x.Last_Error_Code)})
         Assert.False(File.Exists(W & "out.pdf"))
-        Assert.Empty(x.GetZUGFeRD_XMLfromPDF(Pdf))
-        Assert.Equal("", x.ExtractXML(Pdf))
-        Assert.False(x.ExportZUGFeRDXML2Disk(Pdf, W & "x.xml"))
+        Assert.Empty(x.GetZUGFeRD_XMLfromPDF(h))
+        Assert.Equal("", x.ExtractXML(h))
+        Assert.False(x.ExportZUGFeRDXML2Disk(h, W & "x.xml"))
         Assert.Equal(25, x.Last_Error_Code)
-        Assert.Equal("", x.PDFMetaData_STR(Pdf))
-        Assert.False(x.PDFAMetaProperties(Pdf, "", "", ""))
-        Assert.Null(x.FileAttachments(Pdf))
-        Assert.False(x.LoadPDF2Mem(Pdf))
-        Assert.Equal(0, x.AttachmentCount(Pdf))
-        Assert.False(x.AddAttachments2PDF(Pdf, {Inv}, W & "o.pdf", True, "K1"))
+        Assert.Equal("", x.PDFMetaData_STR(h))
+        Assert.False(x.PDFAMetaProperties(h, "", "", ""))
+        Assert.Null(x.FileAttachments(h))
+        Assert.False(x.LoadPDF2Mem(h))
+        Assert.Equal(0, x.AttachmentCount(h))
+        Assert.False(x.AddAttachments2PDF(Pdf, {Inv}, W & "o.pdf", True, ""))
         x.Last_Error = ""
         Assert.Null(x.SignXML(Inv, "00"))
         Assert.False(x.Sign_XML(Inv, W & "s.xml", "00", True))
         Assert.Equal("License Problem", x.Last_Error)
-        Assert.Empty(Directory.GetFiles(Work, "*.*").Except({Work & "/in.pdf", Work & "/inv.xml"}))
+        Assert.Equal({"hybrid.pdf", "in.pdf", "inv.xml"}, Directory.GetFiles(Work).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
     End Sub
 
 End Class

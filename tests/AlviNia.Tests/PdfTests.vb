@@ -13,7 +13,7 @@ Imports iTextSharp.text.pdf
 Public Class PdfTests
     Implements IDisposable
 
-    Private Shared ReadOnly Cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=PDF Test Signer")
+    Private Shared ReadOnly Cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=PDF Test Signer, OU=" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Work As String = PdfFixtures.NewFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -175,7 +175,7 @@ Namespace JalroMex.NET
                 Dim stamper As New PdfStamper(reader, output)
                 For Each a As FileAttachment In If(Attachments, New FileAttachment() {})
                     If String.IsNullOrEmpty(a.FileCompletePath) OrElse Not File.Exists(a.FileCompletePath) Then Continue For
-                    Embed(stamper, File.ReadAllBytes(a.FileCompletePath), Path.GetFileName(a.FileCompletePath), "Unspecified", MimeOf(a.FileCompletePath))
+                    AssociatedFiles(reader).Add(Embed(stamper, File.ReadAllBytes(a.FileCompletePath), Path.GetFileName(a.FileCompletePath), "Unspecified", MimeOf(a.FileCompletePath)))
                 Next
                 SetInfo(stamper, reader, Author, Title, Subject, Keywords, Creator, Producer)
                 stamper.Close()
@@ -224,14 +224,13 @@ Namespace JalroMex.NET
                 Dim reader As PdfReader = OpenReader(InputPDF, Password)
                 Dim output As New MemoryStream()
                 Dim stamper As New PdfStamper(reader, output)
-                Dim af As New PdfArray()
+                Dim af As PdfArray = AssociatedFiles(reader)
                 af.Add(Embed(stamper, File.ReadAllBytes(XMLPath), fileName, "Alternative", "text/xml"))
                 Dim extra As New List(Of String)(If(AdditionalFiles, New String() {}))
                 If Not String.IsNullOrEmpty(AdditionalFile) Then extra.Insert(0, AdditionalFile)
                 For Each f As String In extra
                     If Not String.IsNullOrEmpty(f) AndAlso File.Exists(f) Then af.Add(Embed(stamper, File.ReadAllBytes(f), Path.GetFileName(f), "Supplement", MimeOf(f)))
                 Next
-                reader.Catalog.Put(New PdfName("AF"), af)
                 Dim info As IDictionary(Of String, String) = SetInfo(stamper, reader, Author, Title, Subject, Keywords, Creator, Producer)
                 Dim invoiceSchema As String =
                     "<rdf:Description rdf:about="""" xmlns:" & prefix & "=""" & ns & """>" &
@@ -260,6 +259,16 @@ Namespace JalroMex.NET
             spec.Put(New PdfName("AFRelationship"), New PdfName(relationship))
             stamper.AddFileAttachment(name, spec)
             Return spec.Reference
+        End Function
+
+        ''' <summary>The catalog's /AF array (associated files), made when missing.</summary>
+        Private Shared Function AssociatedFiles(reader As PdfReader) As PdfArray
+            Dim af As PdfArray = TryCast(PdfReader.GetPdfObject(reader.Catalog.Get(New PdfName("AF"))), PdfArray)
+            If af Is Nothing Then
+                af = New PdfArray()
+                reader.Catalog.Put(New PdfName("AF"), af)
+            End If
+            Return af
         End Function
 
         Private Shared Function MimeOf(path As String) As String

@@ -35,6 +35,8 @@ Public Class PdfTests
             Assert.True(AlviNia.PDF.Sign_PDF(input, "", Cert.SerialNumber, 2, "Approved", "me", "Berlin", output, LastErrorSTR:=err), err)
             Assert.False(AlviNia.PDF.Sign_PDF(Path.Combine(Work, "missing.pdf"), "", Cert.SerialNumber, 2, "x", "", "", Path.Combine(Work, "m.pdf"), LastErrorSTR:=err))
             Assert.Contains("missing.pdf", err)
+            Assert.False(AlviNia.PDF.Sign_PDF(input, "", "0BAD", 2, "x", "", "", Path.Combine(Work, "u.pdf"), StopIfCertNotFound:=True, LastErrorSTR:=err))
+            Assert.StartsWith("Could not find certificate: 0BAD", err)
         Finally
             PdfFixtures.RemoveFromStore(Cert)
         End Try

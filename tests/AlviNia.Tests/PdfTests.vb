@@ -37,6 +37,7 @@ Public Class PdfTests
             Assert.Contains("missing.pdf", err)
             Assert.False(AlviNia.PDF.Sign_PDF(input, "", "0BAD", 2, "x", "", "", Path.Combine(Work, "u.pdf"), StopIfCertNotFound:=True, LastErrorSTR:=err))
             Assert.StartsWith("Could not find certificate: 0BAD", err)
+            Assert.False(File.Exists(Path.Combine(Work, "u.pdf")))
         Finally
             PdfFixtures.RemoveFromStore(Cert)
         End Try

@@ -1374,17 +1374,52 @@ Public Interface iXML
     End Structure
 
     ''' <summary>
-    ''' An amount as text. f is the formatted value written to the XML; the other text slots are
-    ''' used by different code paths.
+    ''' An amount as text. f is the value; Amount, Amount2, FormatedAmount, innerText and Value are
+    ''' other names for it, under which the setters, checks and XML writers read and write it.
     ''' </summary>
     Structure Amount
         Public f As String
         Public CurrencyID As String
-        Public Amount As String
-        Public Amount2 As String
-        Public FormatedAmount As String
-        Public innerText As String
-        Public Value As String
+        Public Property Amount As String
+            Get
+                Return f
+            End Get
+            Set(value As String)
+                f = value
+            End Set
+        End Property
+        Public Property Amount2 As String
+            Get
+                Return f
+            End Get
+            Set(value As String)
+                f = value
+            End Set
+        End Property
+        Public Property FormatedAmount As String
+            Get
+                Return f
+            End Get
+            Set(value As String)
+                f = value
+            End Set
+        End Property
+        Public Property innerText As String
+            Get
+                Return f
+            End Get
+            Set(value As String)
+                f = value
+            End Set
+        End Property
+        Public Property Value As String
+            Get
+                Return f
+            End Get
+            Set(value As String)
+                f = value
+            End Set
+        End Property
     End Structure
 
     Structure PaymentMeans

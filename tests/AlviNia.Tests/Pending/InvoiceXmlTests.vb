@@ -76,4 +76,59 @@ Public Class InvoiceXmlTests
         Assert.False(File.Exists(f))
     End Sub
 
+    ' J13: CII:100 and CII 1.0 files written by SaveXML, and a UBL file, read back into the model.
+    <Fact>
+    Public Sub FillZUGFeRDStructureReadsCiiAndUbl()
+        Dim d As String = WinDir()
+        For Each v In {iXML.ZUGFeRDVersion.xInvoice, iXML.ZUGFeRDVersion.ZUGFeRD}
+            Dim f As String = d & v.ToString() & ".xml"
+            Assert.True(Invoice(v, iXML.ZUGFeRDProfile.comfort).SaveXML(f, "", v))
+            Dim x As XML = Licensed(New XML())
+            Assert.True(x.FillZUGFeRD_Structure(f), x.LastError)
+            Assert.Equal(v, x.ZUGfeRDStandard)
+            Assert.Equal("R-1", x.Document_ID)
+            Assert.Equal("Seller GmbH", x.SellerName)
+            Assert.Equal("Buyer AG", x.BuyerName)
+            Assert.Equal(1, x.TradeItemsCount)
+            Assert.Equal("Widget", x.TradeItemTradeProduct(0).Name.Value)
+            Assert.Equal("119.00", x.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
+            Assert.False(x.is_UBL)
+        Next
+
+        Dim ubl As String = d & "ubl.xml"
+        File.WriteAllText(ubl, "<Invoice xmlns=""urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"" " &
+            "xmlns:cac=""urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"" " &
+            "xmlns:cbc=""urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2"">" &
+            "<cbc:ID>U-9</cbc:ID><cbc:IssueDate>2024-01-31</cbc:IssueDate><cbc:DocumentCurrencyCode>EUR</cbc:DocumentCurrencyCode>" &
+            "<cac:AccountingSupplierParty><cac:Party><cac:PartyName><cbc:Name>Seller GmbH</cbc:Name></cac:PartyName></cac:Party></cac:AccountingSupplierParty>" &
+            "<cac:AccountingCustomerParty><cac:Party><cac:PartyName><cbc:Name>Buyer AG</cbc:Name></cac:PartyName></cac:Party></cac:AccountingCustomerParty>" &
+            "<cac:LegalMonetaryTotal><cbc:LineExtensionAmount currencyID=""EUR"">100.00</cbc:LineExtensionAmount>" &
+            "<cbc:TaxInclusiveAmount currencyID=""EUR"">119.00</cbc:TaxInclusiveAmount><cbc:PayableAmount currencyID=""EUR"">119.00</cbc:PayableAmount></cac:LegalMonetaryTotal>" &
+            "<cac:InvoiceLine><cbc:ID>1</cbc:ID><cbc:InvoicedQuantity unitCode=""H87"">2</cbc:InvoicedQuantity>" &
+            "<cbc:LineExtensionAmount currencyID=""EUR"">100.00</cbc:LineExtensionAmount><cac:Item><cbc:Name>Widget</cbc:Name></cac:Item>" &
+            "<cac:Price><cbc:PriceAmount currencyID=""EUR"">50.00</cbc:PriceAmount></cac:Price></cac:InvoiceLine></Invoice>")
+        Dim u As XML = Licensed(New XML())
+        Assert.True(u.FillZUGFeRD_Structure(ubl), u.LastError)
+        Assert.True(u.is_UBL)
+        Assert.Equal("U-9", u.Document_ID)
+        Assert.Equal("20240131", u.Document_Date)
+        Assert.Equal("Seller GmbH", u.SellerName)
+        Assert.Equal("Buyer AG", u.BuyerName)
+        Assert.Equal(1, u.TradeItemsCount)
+        Assert.Equal("Widget", u.TradeItemTradeProduct(0).Name.Value)
+        Assert.Equal("119.00", u.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
+    End Sub
+
+    ' J13: a file that is no invoice fills nothing; a missing file gives the code's own error.
+    <Fact>
+    Public Sub FillZUGFeRDStructureRefusesOtherFiles()
+        Dim f As String = WinDir() & "a.xml"
+        File.WriteAllText(f, "<a><b>1</b></a>")
+        Dim x As XML = Licensed(New XML())
+        Assert.False(x.FillZUGFeRD_Structure(f))
+        Assert.True(String.IsNullOrEmpty(x.Document_ID))
+        Assert.False(x.FillZUGFeRD_Structure(f & "x"))
+        Assert.Equal("File does not exist: " & f & "x", x.LastError)
+    End Sub
+
 End Class

@@ -131,4 +131,22 @@ Public Class InvoiceXmlTests
         Assert.Equal("File does not exist: " & f & "x", x.LastError)
     End Sub
 
+    ' J14: a valid and an invalid document against the test's own schema; a missing schema.
+    <Fact>
+    Public Sub ValidateXmlAgainstXsdReportsErrors()
+        Dim d As String = Path.Combine(Path.GetTempPath(), "xsd" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Dim xsd As String = Path.Combine(d, "a.xsd"), good As String = Path.Combine(d, "good.xml"), bad As String = Path.Combine(d, "bad.xml")
+        File.WriteAllText(xsd, "<xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema""><xs:element name=""a"" type=""xs:int""/></xs:schema>")
+        File.WriteAllText(good, "<a>1</a>")
+        File.WriteAllText(bad, "<a>x</a>")
+        Dim x As New XML()
+        Assert.True(x.ValidateXmlAgainstXsd(good, xsd))
+        Assert.Empty(x.GetXSDValidationErrors())
+        Assert.False(x.ValidateXmlAgainstXsd(bad, xsd))
+        Assert.StartsWith("Error: ", Assert.Single(x.GetXSDValidationErrors()))
+        Assert.False(x.ValidateXmlAgainstXsd(good, xsd & "x"))
+        Assert.StartsWith("Exception: ", Assert.Single(x.GetXSDValidationErrors()))
+    End Sub
+
 End Class

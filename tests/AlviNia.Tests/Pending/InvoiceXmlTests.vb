@@ -149,4 +149,44 @@ Public Class InvoiceXmlTests
         Assert.StartsWith("Exception: ", Assert.Single(x.GetXSDValidationErrors()))
     End Sub
 
+    ' Writes the J15 CSV files into a fresh folder and returns its path.
+    Private Shared Function CsvFiles() As String
+        Dim d As String = WinDir()
+        Dim files As New Dictionary(Of String, String) From {
+            {"Totals", "invoiceid,invoicedate,currency,LineTotalAmount,AllowanceTotalAmount,TaxBasisTotalAmount,TaxTotalAmount,GrandTotalAmount,DuePayableAmount,TAXBasisAmount,TAXCalculatedAmount,TAXRateApplicablePercent,TAXCategoryCode,TAXTypeCode" & vbCrLf &
+                       "R-1,20240131,EUR,100.00,10.00,90.00,17.10,107.10,107.10,90.00,17.10,19,S,VAT"},
+            {"Seller", "name,street1,postcode,city,country,vat" & vbCrLf & "Seller GmbH,Hauptstr. 1,10115,Berlin,DE,DE123456789"},
+            {"Buyer", "name,street1,postcode,city,country" & vbCrLf & "Buyer AG,Marienplatz 2,80331,Muenchen,DE"},
+            {"Items", "productname,quantity,unit,netprice,totalamount,taxpercent,taxcategorycode,taxtypecode" & vbCrLf & "Widget,2,H87,50.00,100.00,19,S,VAT"},
+            {"Allowances", "chargeindicator,actualamount,basisamount,reason,taxtypecode,taxcategorycode,taxpercent" & vbCrLf & "0,10.00,100.00,Rabatt,VAT,S,19"},
+            {"DeliverTo", "name,street1,postcode,city,country" & vbCrLf & "Lager Nord,Hafenweg 3,20457,Hamburg,DE"},
+            {"DeliverFrom", "name,street1,postcode,city,country" & vbCrLf & "Werk Sued,Am Werk 5,70173,Stuttgart,DE"}}
+        For Each kv In files
+            File.WriteAllText(d & kv.Key & ".csv", kv.Value & vbCrLf)
+        Next
+        Return d
+    End Function
+
+    ' J15: seller, buyer, items, totals, allowances and deliver-to/from come in from CSV and go out in the XML.
+    <Fact>
+    Public Sub ImportCsvBuildsTheInvoice()
+        Dim d As String = CsvFiles()
+        Dim x As XML = Licensed(New XML())
+        Assert.True(x.ImportCSV(d & "Seller.csv", d & "Buyer.csv", d & "Items.csv", d & "Totals.csv", d & "Allowances.csv", ",", "utf8", d & "DeliverTo.csv", d & "DeliverFrom.csv"))
+        Assert.Equal("R-1", x.Document_ID)
+        Assert.Equal(1, x.TradeItemsCount)
+        Assert.True(x.SaveXML(d & "inv.xml"), x.LastError)
+        Dim t As String = File.ReadAllText(d & "inv.xml")
+        For Each v In {"Seller GmbH", "Buyer AG", "Widget", "Rabatt", "Lager Nord", "Werk Sued", "107.10"}
+            Assert.Contains(v, t)
+        Next
+
+        ' without the buyer file the import still runs; the check before saving names what is missing
+        Dim y As XML = Licensed(New XML())
+        Assert.True(y.ImportCSV(d & "Seller.csv", d & "NoBuyer.csv", d & "Items.csv", d & "Totals.csv", d & "Allowances.csv"))
+        Assert.False(y.SaveXML(d & "no.xml"))
+        Assert.Equal("Buyer.Name is missing (BT-44)", y.LastError)
+        Assert.False(File.Exists(d & "no.xml"))
+    End Sub
+
 End Class

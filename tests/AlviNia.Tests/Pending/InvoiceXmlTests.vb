@@ -189,4 +189,33 @@ Public Class InvoiceXmlTests
         Assert.False(File.Exists(d & "no.xml"))
     End Sub
 
+    ' J16: CreateCSV writes files and hands back text; ImportCSV reads the files back into the same invoice.
+    <Fact>
+    Public Sub CreateCsvWritesWhatImportCsvReadsBack()
+        Dim src As String = CsvFiles()
+        Dim x As XML = Licensed(New XML())
+        x.ImportCSV(src & "Seller.csv", src & "Buyer.csv", src & "Items.csv", src & "Totals.csv", src & "Allowances.csv")
+
+        Dim d As String = WinDir()
+        Dim names = {"Seller", "Buyer", "Items", "Totals", "Allowances"}.Select(Function(n) d & n & ".csv").ToArray()
+        Assert.True(x.CreateCSV(names(0), names(1), names(2), names(3), names(4), True))
+        Dim texts = {"", "", "", "", ""}
+        Assert.True(x.CreateCSV(texts(0), texts(1), texts(2), texts(3), texts(4)))
+        For i = 0 To 4
+            Assert.Equal(texts(i), File.ReadAllText(names(i)))
+        Next
+        Assert.Contains("Seller GmbH", texts(0).Split({vbCrLf}, StringSplitOptions.None)(1))
+
+        Dim y As XML = Licensed(New XML())
+        Assert.True(y.ImportCSV(names(0), names(1), names(2), names(3), names(4)))
+        Assert.Equal("R-1", y.Document_ID)
+        Assert.Equal("Seller GmbH", y.SellerName)
+        Assert.Equal("Buyer AG", y.BuyerName)
+        Assert.Equal("Widget", y.TradeItemTradeProduct(0).Name.Value)
+        Assert.Equal("107.10", y.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
+        Assert.Equal("10.00", y.GetMonetarySummation(iXML.SummationType.AllowanceTotalAmount))
+        Assert.True(y.SaveXML(d & "inv.xml"), y.LastError)
+        Assert.Contains("Rabatt", File.ReadAllText(d & "inv.xml"))
+    End Sub
+
 End Class

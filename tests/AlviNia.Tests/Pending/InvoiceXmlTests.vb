@@ -218,4 +218,31 @@ Public Class InvoiceXmlTests
         Assert.Contains("Rabatt", File.ReadAllText(d & "inv.xml"))
     End Sub
 
+    ' J17: the accounting-package CSV has the header and one row per item, with buyer and header fields repeated.
+    <Fact>
+    Public Sub SaveAsXeroCsvWritesOneRowPerItem()
+        Dim d As String = CsvFiles()
+        Dim x As XML = Licensed(New XML())
+        x.ImportCSV(d & "Seller.csv", d & "Buyer.csv", d & "Items.csv", d & "Totals.csv", d & "Allowances.csv")
+        Assert.True(x.SaveAsXeroCSV(d & "o.csv", True))
+        Dim lines As String() = File.ReadAllLines(d & "o.csv")
+        Assert.Equal(2, lines.Length)
+        Dim head As String() = lines(0).Split(","c), row As String() = lines(1).Split(","c)
+        Assert.Equal(28, head.Length)
+        Assert.Equal(28, row.Length)
+        Dim col = Function(name As String) row(Array.IndexOf(head, name))
+        Assert.Equal("Buyer AG", col("*ContactName"))
+        Assert.Equal("Muenchen", col("POCity"))
+        Assert.Equal("R-1", col("*InvoiceNumber"))
+        Assert.Equal("31/01/2024", col("*InvoiceDate"))
+        Assert.Equal("107.10", col("Total"))
+        Assert.Equal("Widget", col("InventoryItemCode"))
+        Assert.Equal("2", col("*Quantity"))
+        Assert.Equal("VAT19", col("*TaxType"))
+        Assert.Equal("EUR", col("Currency"))
+        ' the name must end in lower-case .csv or .txt
+        Assert.False(x.SaveAsXeroCSV(d & "o2.CSV", True))
+        Assert.False(File.Exists(d & "o2.CSV"))
+    End Sub
+
 End Class

@@ -1374,50 +1374,59 @@ Public Interface iXML
     End Structure
 
     ''' <summary>
-    ''' An amount as text. f is the value; Amount, Amount2, FormatedAmount, innerText and Value are
-    ''' other names for it, under which the setters, checks and XML writers read and write it.
+    ''' An amount as text. The code writes and reads the one value under six names (f, Amount,
+    ''' Amount2, FormatedAmount, innerText, Value): AddMonetarySummation writes f, the XML writer
+    ''' and the compliance check read Amount and Amount2, so all six share one slot.
     ''' </summary>
     Structure Amount
-        Public f As String
+        Private _Text As String
         Public CurrencyID As String
+        Public Property f As String
+            Get
+                Return _Text
+            End Get
+            Set(ByVal v As String)
+                _Text = v
+            End Set
+        End Property
         Public Property Amount As String
             Get
-                Return f
+                Return _Text
             End Get
-            Set(value As String)
-                f = value
+            Set(ByVal v As String)
+                _Text = v
             End Set
         End Property
         Public Property Amount2 As String
             Get
-                Return f
+                Return _Text
             End Get
-            Set(value As String)
-                f = value
+            Set(ByVal v As String)
+                _Text = v
             End Set
         End Property
         Public Property FormatedAmount As String
             Get
-                Return f
+                Return _Text
             End Get
-            Set(value As String)
-                f = value
+            Set(ByVal v As String)
+                _Text = v
             End Set
         End Property
         Public Property innerText As String
             Get
-                Return f
+                Return _Text
             End Get
-            Set(value As String)
-                f = value
+            Set(ByVal v As String)
+                _Text = v
             End Set
         End Property
         Public Property Value As String
             Get
-                Return f
+                Return _Text
             End Get
-            Set(value As String)
-                f = value
+            Set(ByVal v As String)
+                _Text = v
             End Set
         End Property
     End Structure

@@ -119,6 +119,27 @@ Public Class InvoiceXmlTests
         Assert.Equal("119.00", u.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
     End Sub
 
+    ' J13: the invoice XML embedded in a PDF (as factur-x.xml) is read through the PDF engine.
+    <Fact>
+    Public Sub FillZUGFeRDStructureReadsTheXmlInAPdf()
+        Dim d As String = WinDir()
+        Dim x As XML = Invoice(iXML.ZUGFeRDVersion.xInvoice, iXML.ZUGFeRDProfile.comfort)
+        Assert.True(x.SaveXML(d & "inv.xml"))
+        Using fs As New FileStream(d & "inv.pdf", FileMode.Create)
+            Dim doc As New iTextSharp.text.Document()
+            Dim writer = iTextSharp.text.pdf.PdfWriter.GetInstance(doc, fs)
+            doc.Open()
+            doc.Add(New iTextSharp.text.Paragraph("Invoice R-1"))
+            writer.AddFileAttachment("factur-x.xml", File.ReadAllBytes(d & "inv.xml"), "factur-x.xml", "factur-x.xml")
+            doc.Close()
+        End Using
+        Dim y As XML = Licensed(New XML())
+        Assert.True(y.FillZUGFeRD_Structure(d & "inv.pdf"), y.LastError)
+        Assert.Equal("R-1", y.Document_ID)
+        Assert.Equal("Buyer AG", y.BuyerName)
+        Assert.Equal("119.00", y.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
+    End Sub
+
     ' J13: a file that is no invoice fills nothing; a missing file gives the code's own error.
     <Fact>
     Public Sub FillZUGFeRDStructureRefusesOtherFiles()

@@ -214,6 +214,7 @@ Partial Public Class XML
             Else
                 Err.Clear()
                 ZUGFeRDData.SupplyChain.DeliveryNote.ID = DocumentID
+                ZUGFeRDData.SupplyChain.DeliveryNote.IssuerAssignedID = DocumentID
                 ' This branch only runs when LineID is blank, so the header delivery note always
                 ' gets an empty line ID.
                 ZUGFeRDData.SupplyChain.DeliveryNote.LineID = LineID

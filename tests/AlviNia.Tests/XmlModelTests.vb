@@ -124,9 +124,10 @@ Public Class XmlModelTests
         x.ActualDeliveryDate_102 = "20240130"
         x.AddDeliveryNote("LS-1", "20240129", "")
         Assert.Equal("20240130", x.ActualDeliveryDate_102)
-        Dim note As iXML.DeliveryNoteReferencedDocument = x.ZUGFeRD_Structure.SupplyChain.DeliveryNote
-        Assert.Equal("LS-1", note.ID)
-        Assert.Equal("102", note.Document_DateFormat)
+        Dim dateRead As String = "", fmt As String = ""
+        Assert.Equal("LS-1", x.getDeliveryNoteReferencedDocument(dateRead, fmt))
+        Assert.Equal("20240129", dateRead)
+        Assert.Equal("102", fmt)
         Assert.Equal(iXML.ZUGFeRDProfile.extended, x.ZUGFeRD_Profile)
     End Sub
 

@@ -4,7 +4,6 @@ using Xunit;
 
 namespace AlviNia.CSharp.Tests
 {
-    // Pending until RemoteSigner.cs is in the build (it needs XML, iXML and PlainHelper of the VB library).
     public class RemoteSignerTests
     {
         [Fact]

@@ -510,7 +510,7 @@ ByVal Licensekey As String, _
 
         ' A licence is accepted if it comes from the stored key, the given key, or an earlier
         ' successful check.
-        If pdf.Licensed(LicenseString) Or Licensed(LicenseKey) Or _licensed Then
+        If (pdf IsNot Nothing AndAlso pdf.Licensed(LicenseString)) Or Licensed(LicenseKey) Or _licensed Then
             If Not PDFFilePath Is Nothing Then
                 If PDFFilePath <> "" Then
                     If System.IO.File.Exists(PDFFilePath) Then

@@ -435,9 +435,9 @@ ErrorHandler:
 
     Public Shared Function IsAnyThingLicensed(Optional ByRef Licensekey As String = "") As Boolean
         ' Same checks as IsAnyThing_Licensed, plus a positive highest user count over all stored
-        ' keys as an early success.
+        ' keys as an early success. A positive result cached process-wide by Sign_PDF counts too.
         On Error Resume Next
-        Dim SomethingLicensed As Boolean = LicKey.IsAnythingLicensed
+        Dim SomethingLicensed As Boolean = LicKey.IsAnythingLicensed Or ZUGFeRDCache.SomethingIsLicensed
         If Licensekey Is Nothing Then Licensekey = ""
 
         If Not SomethingLicensed Then

@@ -25,16 +25,16 @@ Public Module StubPdfSigning
 
     ''' <summary>
     ''' The certificate with that serial number (spaces ignored, any case) and a private key from
-    ''' the current user's personal store, or Nothing.
+    ''' the current user's personal store (for an empty serial the first one there with a private
+    ''' key: the default certificate), or Nothing.
     ''' </summary>
     Public Function FindCertificateBySerial(SerialNumber As String) As X509Certificate2
-        Dim serial As String = Replace(If(SerialNumber, ""), " ", "").ToUpperInvariant()
-        If serial = "" Then Return Nothing
+        Dim serial As String = If(SerialNumber, "").Replace(" ", "").ToUpperInvariant()
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
         Try
             For Each c As X509Certificate2 In store.Certificates
-                If c.SerialNumber.ToUpperInvariant().TrimStart("0"c) = serial.TrimStart("0"c) AndAlso c.HasPrivateKey Then Return c
+                If (serial = "" OrElse c.SerialNumber.ToUpperInvariant().TrimStart("0"c) = serial.TrimStart("0"c)) AndAlso c.HasPrivateKey Then Return c
             Next
         Finally
             store.Close()

@@ -6,7 +6,7 @@
 ' printing are renderer/device work: the stand-in writes a plain readable PDF from the input
 ' (it claims PDF/A-3B in the XMP but does not convert colours or fonts) and, for printing, only
 ' reports what it would print. Licensed answers "not licensed" for every key; the work members
-' check no licence of their own.
+' check no licence of their own but SignPDF, which XML.SignPDF calls without a gate.
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports iTextSharp.text
@@ -54,7 +54,7 @@ Namespace JalroMex.NET
             End Get
         End Property
 
-        ''' <summary>0 no error, 1 input missing, 3 output not allowed, 4 PDF work failed, 5 no certificate.</summary>
+        ''' <summary>0 no error, 1 input missing, 2 not licensed, 3 output not allowed, 4 PDF work failed, 5 no certificate.</summary>
         Public ReadOnly Property Last_Error_Code As Integer
             Get
                 Return _LastErrorCode
@@ -528,10 +528,11 @@ Namespace JalroMex.NET
 
 #Region "Signing"
         ''' <summary>
-        ''' Signs InputPDFPath into OutputPDFPath (empty: the input file) through StubPdfSigning with
-        ''' x509, or else the certificate with CertificateSerialNumber in the current user's
-        ''' personal store. Hash: SignatureHashtype 1 SHA-1, 2 SHA-256, 3 SHA-384, 5 SHA-512. The
-        ''' signature is visible with an image, RenderText or a size (see StubPdfSigning.Sign).
+        ''' Not licensed, nothing is signed. Signs InputPDFPath into OutputPDFPath (empty: the input
+        ''' file) through StubPdfSigning with x509, or else the certificate with
+        ''' CertificateSerialNumber (empty: the default one) in the current user's personal store.
+        ''' Hash: SignatureHashtype 1 SHA-1, 2 SHA-256, 3 SHA-384, 5 SHA-512. The signature is
+        ''' visible with an image, RenderText or a size (see StubPdfSigning.Sign).
         ''' Usedx509 and CertificateEmailAddress return the certificate used. Not used by the
         ''' stand-in: TSAURL (no time-stamp server is reached), ForceSettingsGUI, DoCAdES,
         ''' IncludeCRL, PIN (no card), StichOnTopOfEachOther (text goes under the image anyway).
@@ -544,6 +545,8 @@ Namespace JalroMex.NET
                                 DoCAdES As Boolean, IncludeCRL As Boolean, PIN As String, ByRef CertificateEmailAddress As String, RenderText As String,
                                 RenderOnImage As Boolean, StichOnTopOfEachOther As Boolean, ByRef Usedx509 As X509Certificate2) As Boolean
             ClearError()
+            ' The library's XML.SignPDF has no gate of its own: the engine checks the key it is given.
+            If Not Licensed(LicenseKey) Then LastErrorSTR = "Not licensed" : Return Fail(2, LastErrorSTR)
             If String.IsNullOrEmpty(OutputPDFPath) Then OutputPDFPath = InputPDFPath
             If Not CheckInOut(InputPDFPath, OutputPDFPath, DoOverWrite) Then LastErrorSTR = _LastError : Return False
 

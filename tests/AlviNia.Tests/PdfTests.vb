@@ -13,7 +13,7 @@ Imports iTextSharp.text.pdf
 Public Class PdfTests
     Implements IDisposable
 
-    Private Shared ReadOnly Cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=PDF Test Signer")
+    Private Shared ReadOnly Cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=PDF Test Signer, OU=" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Work As String = PdfFixtures.NewFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -35,6 +35,9 @@ Public Class PdfTests
             Assert.True(AlviNia.PDF.Sign_PDF(input, "", Cert.SerialNumber, 2, "Approved", "me", "Berlin", output, LastErrorSTR:=err), err)
             Assert.False(AlviNia.PDF.Sign_PDF(Path.Combine(Work, "missing.pdf"), "", Cert.SerialNumber, 2, "x", "", "", Path.Combine(Work, "m.pdf"), LastErrorSTR:=err))
             Assert.Contains("missing.pdf", err)
+            Assert.False(AlviNia.PDF.Sign_PDF(input, "", "0BAD", 2, "x", "", "", Path.Combine(Work, "u.pdf"), StopIfCertNotFound:=True, LastErrorSTR:=err))
+            Assert.StartsWith("Could not find certificate: 0BAD", err)
+            Assert.False(File.Exists(Path.Combine(Work, "u.pdf")))
         Finally
             PdfFixtures.RemoveFromStore(Cert)
         End Try

@@ -6,7 +6,7 @@
 ' printing are renderer/device work: the stand-in writes a plain readable PDF from the input
 ' (it claims PDF/A-3B in the XMP but does not convert colours or fonts) and, for printing, only
 ' reports what it would print. Licensed answers "not licensed" for every key; the work members
-' check no licence of their own.
+' check no licence of their own but SignPDF, which XML.SignPDF calls without a gate.
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports iTextSharp.text
@@ -54,7 +54,7 @@ Namespace JalroMex.NET
             End Get
         End Property
 
-        ''' <summary>0 no error, 1 input missing, 3 output not allowed, 4 PDF work failed, 5 no certificate.</summary>
+        ''' <summary>0 no error, 1 input missing, 2 not licensed, 3 output not allowed, 4 PDF work failed, 5 no certificate.</summary>
         Public ReadOnly Property Last_Error_Code As Integer
             Get
                 Return _LastErrorCode
@@ -175,7 +175,7 @@ Namespace JalroMex.NET
                 Dim stamper As New PdfStamper(reader, output)
                 For Each a As FileAttachment In If(Attachments, New FileAttachment() {})
                     If String.IsNullOrEmpty(a.FileCompletePath) OrElse Not File.Exists(a.FileCompletePath) Then Continue For
-                    Embed(stamper, File.ReadAllBytes(a.FileCompletePath), Path.GetFileName(a.FileCompletePath), "Unspecified", MimeOf(a.FileCompletePath))
+                    AssociatedFiles(reader).Add(Embed(stamper, File.ReadAllBytes(a.FileCompletePath), Path.GetFileName(a.FileCompletePath), "Unspecified", MimeOf(a.FileCompletePath)))
                 Next
                 SetInfo(stamper, reader, Author, Title, Subject, Keywords, Creator, Producer)
                 stamper.Close()
@@ -224,14 +224,13 @@ Namespace JalroMex.NET
                 Dim reader As PdfReader = OpenReader(InputPDF, Password)
                 Dim output As New MemoryStream()
                 Dim stamper As New PdfStamper(reader, output)
-                Dim af As New PdfArray()
+                Dim af As PdfArray = AssociatedFiles(reader)
                 af.Add(Embed(stamper, File.ReadAllBytes(XMLPath), fileName, "Alternative", "text/xml"))
                 Dim extra As New List(Of String)(If(AdditionalFiles, New String() {}))
                 If Not String.IsNullOrEmpty(AdditionalFile) Then extra.Insert(0, AdditionalFile)
                 For Each f As String In extra
                     If Not String.IsNullOrEmpty(f) AndAlso File.Exists(f) Then af.Add(Embed(stamper, File.ReadAllBytes(f), Path.GetFileName(f), "Supplement", MimeOf(f)))
                 Next
-                reader.Catalog.Put(New PdfName("AF"), af)
                 Dim info As IDictionary(Of String, String) = SetInfo(stamper, reader, Author, Title, Subject, Keywords, Creator, Producer)
                 Dim invoiceSchema As String =
                     "<rdf:Description rdf:about="""" xmlns:" & prefix & "=""" & ns & """>" &
@@ -260,6 +259,16 @@ Namespace JalroMex.NET
             spec.Put(New PdfName("AFRelationship"), New PdfName(relationship))
             stamper.AddFileAttachment(name, spec)
             Return spec.Reference
+        End Function
+
+        ''' <summary>The catalog's /AF array (associated files), made when missing.</summary>
+        Private Shared Function AssociatedFiles(reader As PdfReader) As PdfArray
+            Dim af As PdfArray = TryCast(PdfReader.GetPdfObject(reader.Catalog.Get(New PdfName("AF"))), PdfArray)
+            If af Is Nothing Then
+                af = New PdfArray()
+                reader.Catalog.Put(New PdfName("AF"), af)
+            End If
+            Return af
         End Function
 
         Private Shared Function MimeOf(path As String) As String
@@ -528,10 +537,11 @@ Namespace JalroMex.NET
 
 #Region "Signing"
         ''' <summary>
-        ''' Signs InputPDFPath into OutputPDFPath (empty: the input file) through StubPdfSigning with
-        ''' x509, or else the certificate with CertificateSerialNumber in the current user's
-        ''' personal store. Hash: SignatureHashtype 1 SHA-1, 2 SHA-256, 3 SHA-384, 5 SHA-512. The
-        ''' signature is visible with an image, RenderText or a size (see StubPdfSigning.Sign).
+        ''' Not licensed, nothing is signed. Signs InputPDFPath into OutputPDFPath (empty: the input
+        ''' file) through StubPdfSigning with x509, or else the certificate with
+        ''' CertificateSerialNumber (empty: the default one) in the current user's personal store.
+        ''' Hash: SignatureHashtype 1 SHA-1, 2 SHA-256, 3 SHA-384, 5 SHA-512. The signature is
+        ''' visible with an image, RenderText or a size (see StubPdfSigning.Sign).
         ''' Usedx509 and CertificateEmailAddress return the certificate used. Not used by the
         ''' stand-in: TSAURL (no time-stamp server is reached), ForceSettingsGUI, DoCAdES,
         ''' IncludeCRL, PIN (no card), StichOnTopOfEachOther (text goes under the image anyway).
@@ -544,6 +554,8 @@ Namespace JalroMex.NET
                                 DoCAdES As Boolean, IncludeCRL As Boolean, PIN As String, ByRef CertificateEmailAddress As String, RenderText As String,
                                 RenderOnImage As Boolean, StichOnTopOfEachOther As Boolean, ByRef Usedx509 As X509Certificate2) As Boolean
             ClearError()
+            ' The library's XML.SignPDF has no gate of its own: the engine checks the key it is given.
+            If Not Licensed(LicenseKey) Then LastErrorSTR = "Not licensed" : Return Fail(2, LastErrorSTR)
             If String.IsNullOrEmpty(OutputPDFPath) Then OutputPDFPath = InputPDFPath
             If Not CheckInOut(InputPDFPath, OutputPDFPath, DoOverWrite) Then LastErrorSTR = _LastError : Return False
 

@@ -145,8 +145,8 @@ Public Class XmlPdfJobsTests
         Dim err As String = ""
         PdfFixtures.AddToStore(cert)
         Try
-            Assert.True(New AlviNia.XML().SignPDF(Pdf, "", cert.SerialNumber, OutputPDFPath:=W & "s.pdf", LastErrorSTR:=err), err)
-            Assert.False(New AlviNia.XML().SignPDF(Pdf, "", "0BAD", OutputPDFPath:=W & "t.pdf", StopIfCertNotFound:=True, LastErrorSTR:=err))
+            Assert.True(Licensed().SignPDF(Pdf, "", cert.SerialNumber, OutputPDFPath:=W & "s.pdf", LastErrorSTR:=err), err)
+            Assert.False(Licensed().SignPDF(Pdf, "", "0BAD", OutputPDFPath:=W & "t.pdf", StopIfCertNotFound:=True, LastErrorSTR:=err))
             Assert.StartsWith("Could not find certificate: 0BAD", err)
         Finally
             PdfFixtures.RemoveFromStore(cert)
@@ -187,6 +187,7 @@ Public Class XmlPdfJobsTests
         Assert.Null(x.SignXML(Inv, "00"))
         Assert.False(x.Sign_XML(Inv, W & "s.xml", "00", True))
         Assert.Equal("License Problem", x.Last_Error)
+        Assert.False(x.SignPDF(Pdf, "", OutputPDFPath:=W & "s.pdf"))
         Assert.Equal({"hybrid.pdf", "in.pdf", "inv.xml"}, Directory.GetFiles(Work).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
     End Sub
 

@@ -164,10 +164,8 @@ Public Class ZugcmdTests
     <Fact>
     Public Sub SignsPdf()
         MakePdf("in.pdf")
-        Dim cert As X509Certificate2 = MakeCertificate()
-        Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
-        store.Open(OpenFlags.ReadWrite)
-        store.Add(cert)
+        Dim cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=zugcmd Test Signer")
+        PdfFixtures.AddToStore(cert)
         Try
             Dim args As String() = {"-cert", cert.SerialNumber, "-i", W("in.pdf"), "-o", W("signed.pdf"), "-reason", "Approved", "-contact", "billing@muster.example", "-location", "Berlin"}
 
@@ -176,37 +174,11 @@ Public Class ZugcmdTests
             Assert.False(File.Exists(R("signed.pdf")))
 
             Assert.Equal(0, Run(True, args))
-            Dim reader As New iTextSharp.text.pdf.PdfReader(R("signed.pdf"))
-            Assert.NotEmpty(reader.AcroFields.GetSignatureNames())
-            reader.Close()
+            Assert.Equal(cert.SerialNumber, PdfFixtures.Signatures(R("signed.pdf")).Single().SigningCertificate.SerialNumber.ToString(16).ToUpperInvariant().PadLeft(cert.SerialNumber.Length, "0"c))
         Finally
-            store.Remove(cert)
-            store.Close()
+            PdfFixtures.RemoveFromStore(cert)
         End Try
     End Sub
-
-    ''' <summary>A self-signed certificate with its private key (BouncyCastle, which comes with iTextSharp).</summary>
-    Private Shared Function MakeCertificate() As X509Certificate2
-        Dim random As New Org.BouncyCastle.Security.SecureRandom()
-        Dim keys As New Org.BouncyCastle.Crypto.Generators.RsaKeyPairGenerator()
-        keys.Init(New Org.BouncyCastle.Crypto.KeyGenerationParameters(random, 2048))
-        Dim pair As Org.BouncyCastle.Crypto.AsymmetricCipherKeyPair = keys.GenerateKeyPair()
-        Dim name As New Org.BouncyCastle.Asn1.X509.X509Name("CN=zugcmd test")
-        Dim gen As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
-        gen.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.ValueOf(DateTime.Now.Ticks))
-        gen.SetIssuerDN(name)
-        gen.SetSubjectDN(name)
-        gen.SetNotBefore(DateTime.UtcNow.AddDays(-1))
-        gen.SetNotAfter(DateTime.UtcNow.AddDays(1))
-        gen.SetPublicKey(pair.Public)
-        Dim bc As Org.BouncyCastle.X509.X509Certificate = gen.Generate(New Org.BouncyCastle.Crypto.Operators.Asn1SignatureFactory("SHA256WITHRSA", pair.Private))
-        Dim p12 As Org.BouncyCastle.Pkcs.Pkcs12Store = New Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build()
-        p12.SetKeyEntry("test", New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(pair.Private), {New Org.BouncyCastle.Pkcs.X509CertificateEntry(bc)})
-        Using ms As New MemoryStream()
-            p12.Save(ms, "pw".ToCharArray(), random)
-            Return New X509Certificate2(ms.ToArray(), "pw", X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.UserKeySet Or X509KeyStorageFlags.Exportable)
-        End Using
-    End Function
 
     <Fact>
     Public Sub ImportsTextFileThroughSap()
@@ -246,7 +218,8 @@ Public Class ZugcmdTests
         End Using
         Dim args As String() = {"-x", W("invoice.xml"), "-w", W("template.docx"), "-o", W("out.docx")}
 
-        Assert.Equal(12345, Run(False, args))
+        ' 12345; a process exit code on Unix keeps only its low byte.
+        Assert.Equal(If(Environment.OSVersion.Platform = PlatformID.Unix, 12345 And 255, 12345), Run(False, args))
         Assert.False(File.Exists(R("out.docx")))
 
         Assert.Equal(0, Run(True, args))

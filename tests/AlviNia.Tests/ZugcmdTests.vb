@@ -11,9 +11,10 @@ Imports DocumentFormat.OpenXml.Wordprocessing
 ''' The converter and the library take only paths with a backslash, so paths are passed with
 ''' backslashes; MONO_IOMAP=all maps them (it is set for the child processes here, and the README's
 ''' test command sets it for this process, where MakeInvoiceXml reads such paths too).
-''' Needs in AlviNia.Tests.vbproj: ProjectReference ../../002_zugcmd/src/zugcmd.vbproj and
-''' ../ZugcmdHost/ZugcmdHost.vbproj (both exes are then copied beside the tests).
+''' AlviNia.Tests references zugcmd and ZugcmdHost, so both exes lie beside the tests.
+''' In PdfTests' collection: both put certificates into the current user's store.
 ''' </summary>
+<Collection("LicenceState")>
 Public Class ZugcmdTests
     Implements IDisposable
 
@@ -148,7 +149,7 @@ Public Class ZugcmdTests
     Public Sub BuildsInvoiceXmlFromCsvAndEmbedsIt()
         MakeCsv()
         MakePdf("in.pdf")
-        Dim args As String() = {"-s", W("Seller.csv"), "-b", W("Buyer.csv"), "-p", W("Items.csv"), "-t", W("Totals.csv"), "-x", W("out.xml"), "-i", W("in.pdf"), "-o", W("out.pdf")}
+        Dim args As String() = {"-s", W("Seller.csv"), "-b", W("Buyer.csv"), "-p", W("Items.csv"), "-t", W("Totals.csv"), "-x", W("out.xml"), "-v", W("out.docx"), "-i", W("in.pdf"), "-o", W("out.pdf")}
 
         Assert.Equal(2, Run(False, args))
         Assert.Contains("Product not licensed", Output)
@@ -158,6 +159,9 @@ Public Class ZugcmdTests
         Dim xml As String = File.ReadAllText(R("out.xml"))
         Assert.Contains("R-1001", xml)
         Assert.Contains("Widget", xml)
+        Using doc As WordprocessingDocument = WordprocessingDocument.Open(R("out.docx"), False)
+            Assert.Contains("R-1001", doc.MainDocumentPart.Document.Body.InnerText)
+        End Using
         Assert.True(HasAttachment(R("out.pdf")))
     End Sub
 

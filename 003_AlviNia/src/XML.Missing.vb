@@ -38,6 +38,13 @@ Partial Public Class XML
             names.Add(s.ToString())
             values.Add(GetMonetarySummation(s))
         Next
+        ' Header taxes under the names the import reads: the first without a number, the next
+        ' ones numbered from 1.
+        For t As Integer = 0 To TradeTaxes - 1
+            Dim no As String = If(t = 0, "", CStr(t))
+            names.AddRange({"TAXTypeCode" & no, "TAXCategoryCode" & no, "TAXRateApplicablePercent" & no, "TAXBasisAmount" & no, "TAXCalculatedAmount" & no})
+            values.AddRange({TradeTaxType(t), TradeTaxCategory(t), TradeTaxPercent(t), TradeTaxBasisAmount(t), TradeTaxAmount(t)})
+        Next
 
         Dim any As Boolean = False
         For i As Integer = 0 To values.Count - 1

@@ -237,6 +237,9 @@ Public Class InvoiceXmlTests
         Assert.Equal("Widget", y.TradeItemTradeProduct(0).Name.Value)
         Assert.Equal("107.10", y.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
         Assert.Equal("10.00", y.GetMonetarySummation(iXML.SummationType.AllowanceTotalAmount))
+        Assert.Equal(x.TradeTaxes, y.TradeTaxes)
+        Assert.Equal(x.TradeTaxAmount(0), y.TradeTaxAmount(0))
+        Assert.Equal(x.TradeTaxCategory(0), y.TradeTaxCategory(0))
         Assert.True(y.SaveXML(d & "inv.xml"), y.LastError)
         Assert.Contains("Rabatt", File.ReadAllText(d & "inv.xml"))
     End Sub

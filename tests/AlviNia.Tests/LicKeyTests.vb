@@ -1,3 +1,5 @@
+' J02: no key is known, so a made-up key and an empty one are refused by the key check and by
+' each class that asks it.
 Public Class LicKeyTests
 
     <Theory>
@@ -6,11 +8,11 @@ Public Class LicKeyTests
     Public Sub RefusesKey(key As String)
         Dim lk As New AlviNia.LicKey("seed")
         Assert.Equal(AlviNia.LicKey.Products.unknown, lk.LicenseProduct(key, False))
-        Assert.Equal(AlviNia.LicKey.Products.unknown, AlviNia.LicKey.Licensed_Product(key, False))
-        Assert.Equal(0, AlviNia.LicKey.Licensed_User(key, AlviNia.LicKey.Products.ZUGFeRD))
         Assert.Equal(AlviNia.LicKey.LicenseType.none, AlviNia.LicKey.License_Type(key))
-        Assert.False(AlviNia.PlainHelper.SimpleLicenseValid(key))
-        Assert.False(AlviNia.LicKey.IsAnythingLicensed)
+        Assert.False(New AlviNia.XML().Licensed(key))
+        Assert.False(New AlviNia.XML().is_Licensed(key))
+        Assert.False(New AlviNia.PDF(key).Licensed(key))
+        Assert.False(New AlviNia.PDFForms().Licensed(key))
     End Sub
 
 End Class

@@ -42,9 +42,7 @@ Public Class DocxJobTests
 
     ' Tests begin behind the licence check: the instance's private flag (and the PDF engine's, for PDF output).
     Private Shared Function LicensedXml() As XML
-        Dim x As New XML()
-        GetType(XML).GetField("_licensed", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(x, True)
-        Return x
+        Return PdfFixtures.Licensed(New XML())
     End Function
 
     <Fact>

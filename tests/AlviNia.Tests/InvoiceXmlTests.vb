@@ -12,11 +12,6 @@ Public Class InvoiceXmlTests
         Return d.Replace("/", "\") & "\"
     End Function
 
-    ' The test begins behind the licence check.
-    Private Shared Function Licensed(x As XML) As XML
-        GetType(XML).GetField("_licensed", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(x, True)
-        Return x
-    End Function
 
     ' The J12 model: header, seller, buyer, one item, tax and totals, in the version and profile given.
     Private Shared Function Invoice(version As iXML.ZUGFeRDVersion, profile As iXML.ZUGFeRDProfile, Optional kosit As Boolean = False) As XML

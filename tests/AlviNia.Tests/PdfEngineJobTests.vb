@@ -21,9 +21,7 @@ Public Class PdfEngineJobTests
 
     Private Shared Function LicensedXml() As XML
         PdfFixtures.SetLicensed(True)
-        Dim x As New XML()
-        GetType(XML).GetField("_licensed", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(x, True)
-        Return x
+        Return PdfFixtures.Licensed(New XML())
     End Function
 
     <Fact>

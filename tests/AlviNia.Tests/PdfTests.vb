@@ -189,6 +189,12 @@ Friend Module PdfFixtures
         GetType(JalroMex.NET.PDF).GetField("_licensed", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, value)
     End Sub
 
+    ''' <summary>The instance, licensed the way a test may: its private flag.</summary>
+    Function Licensed(x As AlviNia.XML) As AlviNia.XML
+        GetType(AlviNia.XML).GetField("_licensed", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(x, True)
+        Return x
+    End Function
+
     Function NewFolder() As String
         Dim d As String = Path.Combine(Path.GetTempPath(), "pdftest_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)

@@ -37,9 +37,7 @@ Public Class XmlPdfJobsTests
 
     Private Shared Function Licensed() As AlviNia.XML
         PdfFixtures.SetLicensed(True)
-        Dim x As New AlviNia.XML()
-        GetType(AlviNia.XML).GetField("_licensed", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(x, True)
-        Return x
+        Return PdfFixtures.Licensed(New AlviNia.XML())
     End Function
 
     ''' <summary>in.pdf with inv.xml embedded (J19), as hybrid.pdf.</summary>

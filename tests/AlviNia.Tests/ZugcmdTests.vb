@@ -89,8 +89,7 @@ Public Class ZugcmdTests
     ''' </summary>
     Private Sub MakeInvoiceXml()
         MakeCsv("in/")
-        Dim invoice As New AlviNia.XML("")
-        GetType(AlviNia.XML).GetField("_licensed", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(invoice, True)
+        Dim invoice As AlviNia.XML = PdfFixtures.Licensed(New AlviNia.XML(""))
         invoice.ImportCSV(W("in\Seller.csv"), W("in\Buyer.csv"), W("in\Items.csv"), W("in\Totals.csv"), "", ",", "utf8")
         Assert.True(invoice.SaveXML(W("invoice.xml")), invoice.Last_Error)
     End Sub

@@ -58,16 +58,10 @@ Namespace AlviNia
             End Get
         End Property
 
-        ''' <summary>File name of the running program ("" when it can't be told).</summary>
+        ''' <summary>Name of a calling program that is exempt from the key check: none, "" for every program.</summary>
         Public Shared ReadOnly Property Calling_exe() As String
             Get
-                Try
-                    Dim Entry As Reflection.Assembly = Reflection.Assembly.GetEntryAssembly()
-                    If Entry IsNot Nothing Then Return IO.Path.GetFileName(Entry.Location)
-                    Return IO.Path.GetFileName(Process.GetCurrentProcess().MainModule.FileName)
-                Catch ex As Exception
-                    Return ""
-                End Try
+                Return ""
             End Get
         End Property
 

@@ -99,6 +99,7 @@ Public Module StubPdfSigning
                 Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, output, ControlChars.NullChar, Nothing, reader.AcroFields.GetSignatureNames().Count > 0)
                 Dim sap As PdfSignatureAppearance = stamper.SignatureAppearance
                 sap.SetCrypto(Nothing, chain, Nothing, PdfSignatureAppearance.SelfSigned)
+                sap.Acro6Layers = True
                 sap.Reason = Reason
                 sap.Location = Location
                 sap.Contact = Contact

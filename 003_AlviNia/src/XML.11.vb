@@ -156,7 +156,7 @@ Partial Public Class XML
                 ' The count is read again after the resize, so the write below sees the grown
                 ' array.
                 If NoteIndex < TradeItemNotesCount(TradeItemIndex) Then
-                    If NoteLine >= ZUGFeRDData.TradeItems(TradeItemIndex).Note(NoteIndex).Content.Length Then
+                    If ZUGFeRDData.TradeItems(TradeItemIndex).Note(NoteIndex).Content Is Nothing OrElse NoteLine >= ZUGFeRDData.TradeItems(TradeItemIndex).Note(NoteIndex).Content.Length Then
                         Array.Resize(Of String)(ZUGFeRDData.TradeItems(TradeItemIndex).Note(NoteIndex).Content, NoteLine + 1)
                     End If
                     If NoteLine < ZUGFeRDData.TradeItems(TradeItemIndex).Note(NoteIndex).Content.Length Then

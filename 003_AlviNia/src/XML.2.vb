@@ -250,6 +250,7 @@ Partial Public Class XML
                 If Not ZUGFeRDData.TradeItems Is Nothing Then
                     If Index < ZUGFeRDData.TradeItems.Length Then
                         ZUGFeRDData.TradeItems(Index).ReferencedDocument = value
+                        ZUGFeRDData.TradeItems(Index).TradeAgreement.AdditionalReferencedDocument = value
                     End If
                 End If
             Catch ex As Exception

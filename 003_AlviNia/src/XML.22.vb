@@ -586,10 +586,8 @@ Partial Public Class XML
     Public Property ItemBuyerID(ByVal ItemNo As Integer) As String
         Get
             On Error Resume Next
-            If ItemNo > 0 Then
+            If ItemNo >= 0 Then
 
-                ' Index 0 is never read. The getter only reads slots 1 to Length - 1 and returns
-                ' "" for any other number.
                 If Me.ZUGFeRDData.TradeItems.Length > ItemNo Then
                     ' The getter has a side effect: a Nothing buyer ID in the slot is replaced by
                     ' "" in the stored data.
@@ -620,7 +618,7 @@ Partial Public Class XML
     Public Property ItemSellerID(ByVal ItemNo As Integer) As String
         Get
             On Error Resume Next
-            If ItemNo > 0 Then
+            If ItemNo >= 0 Then
                 If Me.ZUGFeRDData.TradeItems.Length > ItemNo Then
                     ' The getter has a side effect: a Nothing seller ID in the slot is replaced by
                     ' "" in the stored data.

@@ -455,7 +455,7 @@ Partial Public Class XML
             'buyer
 
             ReadBuyerSellerItem(ZUGFeRDData.Buyer.GlobalID.Value, "globalid", Dict2Use)
-            ReadBuyerSellerItem(ZUGFeRDData.Buyer.GlobalID.Value, "globalidscheme", Dict2Use)
+            ReadBuyerSellerItem(ZUGFeRDData.Buyer.GlobalID.Type, "globalidscheme", Dict2Use)
 
             ReadBuyerSellerItem(ZUGFeRDData.Buyer.ID, "id", Dict2Use)
 
@@ -523,7 +523,7 @@ Partial Public Class XML
 
 
             ReadBuyerSellerItem(ZUGFeRDData.Seller.GlobalID.Value, "globalid", Dict2Use)
-            ReadBuyerSellerItem(ZUGFeRDData.Seller.GlobalID.Value, "globalidscheme", Dict2Use)
+            ReadBuyerSellerItem(ZUGFeRDData.Seller.GlobalID.Type, "globalidscheme", Dict2Use)
 
             ReadBuyerSellerItem(ZUGFeRDData.Seller.ID, "id", Dict2Use)
 

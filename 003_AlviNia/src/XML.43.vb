@@ -406,8 +406,6 @@ Partial Public Class XML
         If Trim(Rate) = "" Then Rate = GetXMLValue("RateApplicablePercent", Node, "RateApplicablePercent", "", "")
         If Rate <> "" Then
             ZUGFeRDData.TradeSettlement.TradeTAX(ID).RateApplicablePercent = Rate
-        Else
-            ZUGFeRDData.TradeSettlement.TradeTAX(ID).RateApplicablePercent = ""
         End If
 
         ' Fälligkeitsdatum

@@ -154,8 +154,8 @@ Partial Public Class XML
         End If
         If ApplicablePercent Is Nothing Then ApplicablePercent = ""
 
-        ' ApplicablePercent and RateApplicablePercent go to separate fields. A document carrying
-        ' both sets both, and neither replaces the other.
+        ' ApplicablePercent and RateApplicablePercent are one value: a document carrying both
+        ' keeps RateApplicablePercent.
         If ApplicablePercent <> "" Then
             If ZUGFeRDData.TradeSettlement.TradeAllowanceCharge(ID).CategoryTradeTax.Length < 1 Then
                 ReDim Preserve ZUGFeRDData.TradeSettlement.TradeAllowanceCharge(ID).CategoryTradeTax(0)

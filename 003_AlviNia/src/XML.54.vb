@@ -314,6 +314,7 @@ Partial Public Class XML
                                             ' out-of-range PositionNO.
                                             Err.Clear()
                                             ZUGFeRDData.TradeItems(CInt(PositionNO)).TradeAgreement.AdditionalReferencedDocument = tmpAttachment
+                                            ZUGFeRDData.TradeItems(CInt(PositionNO)).ReferencedDocument = tmpAttachment
                                             If Err.Number <> 0 Then
                                                 Err.Clear()
                                             Else

@@ -676,15 +676,15 @@ ErgPayment_Free_Text:
                         If tmpTradeTAX0.ApplicablePercent Is Nothing Then tmpTradeTAX0.ApplicablePercent = ""
                         If tmpTradeTAX0.RateApplicablePercent Is Nothing Then tmpTradeTAX0.RateApplicablePercent = ""
 
-                        'RateApplicablePercent muss in Version 2.0 vor ApplicablePercent übertragen werden, auch wenn das eigentlich nicht dem Schema entspricht
-                        If Trim(tmpTradeTAX0.RateApplicablePercent) <> "" Then
+                        ' The rate is one value under both names: ZUGFeRD 1.0 writes it as ApplicablePercent, the later versions as RateApplicablePercent.
+                        If Trim(tmpTradeTAX0.RateApplicablePercent) <> "" AndAlso ZUGfeRDStandard <> iXML.ZUGFeRDVersion.ZUGFeRD Then
                             NormalizeAmount(tmpTradeTAX0.RateApplicablePercent, 2, False)
                             xmlApplicableTradeTax_RateApplicablePercent = xmlDoc.CreateElement(PrefixRAM, "RateApplicablePercent", PrefixRAMURI)
                             xmlApplicableTradeTax_RateApplicablePercent.InnerText = Trim(tmpTradeTAX0.RateApplicablePercent)
                             xmlApplicableTradeTax.AppendChild(xmlApplicableTradeTax_RateApplicablePercent)
                         End If
 
-                        If Trim(tmpTradeTAX0.ApplicablePercent) <> "" Then
+                        If Trim(tmpTradeTAX0.ApplicablePercent) <> "" AndAlso ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                             NormalizeAmount(tmpTradeTAX0.ApplicablePercent, 2, False)
                             xmlApplicableTradeTax_ApplicablePercent = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
                             xmlApplicableTradeTax_ApplicablePercent.InnerText = Trim(tmpTradeTAX0.ApplicablePercent)
@@ -870,14 +870,14 @@ ErgPayment_Free_Text:
 
                                         'according the Italian requirements : O Code is absolutely forbidden
                                         If tmpCategoryTradeTax0.CategoryCode.ToLower <> "o" Then
-                                            If Trim(tmpCategoryTradeTax0.ApplicablePercent) <> "" Then
+                                            If Trim(tmpCategoryTradeTax0.ApplicablePercent) <> "" AndAlso ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                                                 NormalizeAmount(tmpCategoryTradeTax0.ApplicablePercent, 2, False)
                                                 xmlAllowanceChargeTradeTax_CalculatedAmount = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
                                                 xmlAllowanceChargeTradeTax_CalculatedAmount.InnerText = Trim(tmpCategoryTradeTax0.ApplicablePercent.Replace(",", "."))
                                                 xmlAllowanceChargeTradeTax.AppendChild(xmlAllowanceChargeTradeTax_CalculatedAmount)
                                             End If
 
-                                            If Trim(tmpCategoryTradeTax0.RateApplicablePercent) <> "" Then
+                                            If Trim(tmpCategoryTradeTax0.RateApplicablePercent) <> "" AndAlso ZUGfeRDStandard <> iXML.ZUGFeRDVersion.ZUGFeRD Then
                                                 NormalizeAmount(tmpCategoryTradeTax0.RateApplicablePercent, 2, False)
                                                 xmlAllowanceChargeTradeTax_RateApplicablePercent = xmlDoc.CreateElement(PrefixRAM, "RateApplicablePercent", PrefixRAMURI)
                                                 xmlAllowanceChargeTradeTax_RateApplicablePercent.InnerText = Trim(tmpCategoryTradeTax0.RateApplicablePercent.Replace(",", "."))
@@ -994,14 +994,14 @@ ErgPayment_Free_Text:
                         ' For category O, in any case, the percentage elements are left out, but
                         ' TypeCode and CategoryCode stay. The child order is TypeCode,
                         ' CategoryCode, ApplicablePercent, RateApplicablePercent.
-                        If Trim(tmpAppliedTradeTax0.ApplicablePercent) <> "" Then
+                        If Trim(tmpAppliedTradeTax0.ApplicablePercent) <> "" AndAlso ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                             NormalizeAmount(tmpAppliedTradeTax0.ApplicablePercent, 2, False)
                             xmlAppliedTradeTax_CalculatedAmount = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
                             xmlAppliedTradeTax_CalculatedAmount.InnerText = Trim(tmpAppliedTradeTax0.ApplicablePercent.Replace(",", "."))
                             xmlAppliedTradeTax.AppendChild(xmlAppliedTradeTax_CalculatedAmount)
                         End If
 
-                        If Trim(tmpAppliedTradeTax0.RateApplicablePercent) <> "" Then
+                        If Trim(tmpAppliedTradeTax0.RateApplicablePercent) <> "" AndAlso ZUGfeRDStandard <> iXML.ZUGFeRDVersion.ZUGFeRD Then
                             NormalizeAmount(tmpAppliedTradeTax0.RateApplicablePercent, 2, False)
                             xmlAppliedTradeTax_RateApplicablePercent = xmlDoc.CreateElement(PrefixRAM, "RateApplicablePercent", PrefixRAMURI)
                             xmlAppliedTradeTax_RateApplicablePercent.InnerText = Trim(tmpAppliedTradeTax0.RateApplicablePercent.Replace(",", "."))

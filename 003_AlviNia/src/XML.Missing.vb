@@ -46,11 +46,28 @@ Partial Public Class XML
             values.AddRange({TradeTaxType(t), TradeTaxCategory(t), TradeTaxPercent(t), TradeTaxBasisAmount(t), TradeTaxAmount(t)})
         Next
 
+        Dim core As Integer = values.Count
+        ' Header values the totals import reads: type, language, notes (the first without a
+        ' number, the next ones numbered from 1), payment terms, due date, billing period, delivery
+        ' date and creditor reference.
+        names.AddRange({"type", "LanguageID", "PaymentTerms", "DueDate", "DeliveryDate", "CreditorReferenceID"})
+        values.AddRange({CStr(Document_TypeINT), Document_Language, PaymentTermsDescription(0), PaymentTermsDate(0), ActualDeliveryDate_102, CreditorReferenceID})
+        Dim periodStart As String = "", periodEnd As String = ""
+        GetBillingPeriod(periodStart, periodEnd)
+        names.AddRange({"BillingPeriodStart", "BillingPeriodEnd"})
+        values.AddRange({periodStart, periodEnd})
+        For n As Integer = 0 To DocumentNotesCount - 1
+            Dim content As String = "", contentCode As String = "", subjectCode As String = ""
+            getDocumentNote(n, content, contentCode, subjectCode)
+            names.AddRange({"InvoiceNote" & If(n = 0, "", CStr(n)), "InvoiceNoteCode" & If(n = 0, "", CStr(n))})
+            values.AddRange({content, subjectCode})
+        Next
+
         Dim any As Boolean = False
         For i As Integer = 0 To values.Count - 1
             If values(i) Is Nothing Then values(i) = ""
             values(i) = values(i).Trim
-            If values(i) <> "" Then any = True
+            If values(i) <> "" AndAlso i < core Then any = True
         Next
         Err.Clear()
         If Not any Then Return ""

@@ -127,9 +127,9 @@ Namespace AlviNia
 				If _SeparationCharacter Is Nothing Then
 					_SeparationCharacter = ""
 				End If
-				' Trim removes whitespace, so a tab or space separator cannot be chosen this way
-				' and the comma stays in effect.
-				_SeparationCharacter = _SeparationCharacter.Trim()
+				' Only blanks are trimmed, so a tab separator is kept; a blank one leaves the comma
+				' in effect.
+				_SeparationCharacter = _SeparationCharacter.Trim(" "c)
 				If _SeparationCharacter <> "" Then
 					' Assigning a string to a Char keeps only its first character, so ";;" gives
 					' ';'.

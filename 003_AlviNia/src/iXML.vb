@@ -1475,13 +1475,29 @@ Public Interface iXML
     End Structure
 
     ''' <summary>
-    ''' Tax of a line item, an allowance or a logistics charge; amounts as plain text.
+    ''' Tax of a line item, an allowance or a logistics charge; amounts as plain text. The rate is
+    ''' one value under ApplicablePercent (ZUGFeRD 1.0) and RateApplicablePercent (later versions).
     ''' </summary>
     Structure Trade_Tax
         Public TypeCode As String
         Public CategoryCode As String
-        Public ApplicablePercent As String
-        Public RateApplicablePercent As String
+        Private _Percent As String
+        Public Property ApplicablePercent As String
+            Get
+                Return _Percent
+            End Get
+            Set(ByVal v As String)
+                _Percent = v
+            End Set
+        End Property
+        Public Property RateApplicablePercent As String
+            Get
+                Return _Percent
+            End Get
+            Set(ByVal v As String)
+                _Percent = v
+            End Set
+        End Property
         Public CalculatedAmount As String
         Public Reason As String
         Public ExemptionReasonCode As String
@@ -1494,13 +1510,28 @@ Public Interface iXML
     End Structure
 
     ''' <summary>
-    ''' A tax breakdown entry with its amounts.
+    ''' A tax breakdown entry with its amounts; the rate as in Trade_Tax.
     ''' </summary>
     Structure TradeTax
         Public TypeCode As String
         Public CategoryCode As String
-        Public ApplicablePercent As String
-        Public RateApplicablePercent As String
+        Private _Percent As String
+        Public Property ApplicablePercent As String
+            Get
+                Return _Percent
+            End Get
+            Set(ByVal v As String)
+                _Percent = v
+            End Set
+        End Property
+        Public Property RateApplicablePercent As String
+            Get
+                Return _Percent
+            End Get
+            Set(ByVal v As String)
+                _Percent = v
+            End Set
+        End Property
         Public CalculatedAmount As Amount
         Public BasisAmount As Amount
         Public LineTotalBasisAmount As Amount

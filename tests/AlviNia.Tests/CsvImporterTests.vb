@@ -28,6 +28,9 @@ Public Class CsvImporterTests
         Assert.Equal("20", csv("quantity", 2))
         Assert.Equal("", csv("NoSuchColumn", 1))
         Assert.Equal("", csv("ItemName", 3))
+        ' a tab separator is kept
+        Dim tabbed As New csvimporter(WinPath("s.csv", "Name" & vbTab & "City" & vbCrLf & "Acme GmbH" & vbTab & "Berlin"), none, none, none, none, vbTab)
+        Assert.Equal("Berlin", tabbed.SellerItem("city"))
 
         ' totals use their own separator: the comma of the parameterless route
         Dim t As New csvimporter()

@@ -59,6 +59,8 @@ Public Class InvoiceXmlTests
             Assert.Equal("Widget", doc.SelectSingleNode("//ram:SpecifiedTradeProduct/ram:Name", ns).InnerText)
             Assert.Equal("119.00", doc.SelectSingleNode("//ram:GrandTotalAmount", ns).InnerText)
             Assert.Equal("19.00", doc.SelectSingleNode("//ram:ApplicableTradeTax/ram:CalculatedAmount", ns).InnerText)
+            ' one rate element per tax, under the name of the version
+            Assert.Empty(doc.SelectNodes(If(c.Item1 = iXML.ZUGFeRDVersion.xInvoice, "//ram:ApplicablePercent", "//ram:RateApplicablePercent"), ns))
         Next
     End Sub
 
@@ -213,6 +215,16 @@ Public Class InvoiceXmlTests
         Dim src As String = CsvFiles()
         Dim x As XML = Licensed(New XML())
         x.ImportCSV(src & "Seller.csv", src & "Buyer.csv", src & "Items.csv", src & "Totals.csv", src & "Allowances.csv")
+        x.Document_TypeINT = 381
+        x.Document_Language = "de"
+        x.Add_Invoice_Document_Note("Danke", "AAI")
+        x.Add_Invoice_Document_Note("Zweite", "")
+        x.PaymentTermsDescription(0) = "Net 30"
+        x.PaymentTermsDate(0) = "20240301"
+        x.WriteBillingPeriod("20240101", "20240131")
+        x.ActualDeliveryDate_102 = "20240125"
+        x.CreditorReferenceID = "DE98ZZZ09999999999"
+        x.AddSellerGlobalID("4000001000005", "0088")
 
         Dim d As String = WinDir()
         Dim names = {"Seller", "Buyer", "Items", "Totals", "Allowances"}.Select(Function(n) d & n & ".csv").ToArray()
@@ -235,6 +247,22 @@ Public Class InvoiceXmlTests
         Assert.Equal(x.TradeTaxes, y.TradeTaxes)
         Assert.Equal(x.TradeTaxAmount(0), y.TradeTaxAmount(0))
         Assert.Equal(x.TradeTaxCategory(0), y.TradeTaxCategory(0))
+        Assert.Equal(381, y.Document_TypeINT)
+        Assert.Equal("DE", y.Document_Language.ToUpper())
+        Assert.Equal(2, y.DocumentNotesCount)
+        Dim note As String = "", code As String = "", subject As String = ""
+        y.getDocumentNote(1, note)
+        Assert.Equal("Zweite", note)
+        y.getDocumentNote(0, note, code, subject)
+        Assert.Equal("Danke/AAI", note & "/" & subject)
+        Assert.Equal("Net 30", y.PaymentTermsDescription(0))
+        Assert.Equal("20240301", y.PaymentTermsDate(0))
+        Dim periodStart As String = "", periodEnd As String = ""
+        y.GetBillingPeriod(periodStart, periodEnd)
+        Assert.Equal("20240101-20240131", periodStart & "-" & periodEnd)
+        Assert.Equal("20240125", y.ActualDeliveryDate_102)
+        Assert.Equal("DE98ZZZ09999999999", y.CreditorReferenceID)
+        Assert.Equal("0088", y.ZUGFeRD_Structure.Seller.GlobalID.Type)
         Assert.True(y.SaveXML(d & "inv.xml"), y.LastError)
         Assert.Contains("Rabatt", File.ReadAllText(d & "inv.xml"))
     End Sub

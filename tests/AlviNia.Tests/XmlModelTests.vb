@@ -77,6 +77,18 @@ Public Class XmlModelTests
         Assert.Equal("B-9", items.Item(1).TradeProductBuyerAssignedID)
         Dim item As iXML.TradeItem = x.GetTradeItemAsObject(0)
         Assert.Equal("2", item.TradeDelivery.BilledQuantity.BasisQuantity)
+        ' the rate is one value under ApplicablePercent and RateApplicablePercent
+        x.WriteItemTradeTax(0, "19", "S")
+        Dim rate As String = "", amount As String = "", type As String = "", category As String = "", reason As String = ""
+        x.TradeItemTaxValues(0, rate, amount, type, category, reason)
+        Assert.Equal("19", rate)
+        ' the first item's IDs and first note line
+        x.ItemBuyerID(0) = "B-1"
+        x.ItemSellerID(0) = "S-1"
+        Assert.Equal("B-1", x.ItemBuyerID(0))
+        Assert.Equal("S-1", x.ItemSellerID(0))
+        x.TradeItemNoteLine(0, 1) = "Second note"
+        Assert.Equal("Second note", x.TradeItemNoteLine(0, 1))
     End Sub
 
     <Fact>
@@ -109,12 +121,18 @@ Public Class XmlModelTests
         Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(dir, "t"))
         Dim file As String = dir & "/t\a.txt"
-        System.IO.File.WriteAllText(file, "hello")
+        System.IO.File.WriteAllText(file, "hello world")
         Dim x = Invoice()
         x.AddBuyerOrderReferencedDocument("PO-7", "20240115", "102", "PO-7")
         Assert.True(x.Add_AdditionalReferencedFile(file, "DOC-1", "", "916", "", "", "", "", "text/plain"))
         Assert.Equal("PO-7", x.OrderNumber(True))
         Assert.Equal(1, x.AdditionalReferencedFileCount)
+        ' an item's file reads back as soon as it is added
+        x.AddProduct_Basic("1", "H87", "Widget", "", "1.00", "1.00", "1", "EUR")
+        Assert.True(x.Add_ReferencedFile(iXML.WhichReferencedFile.LineItem_AdditionalReferencedDocument, 0, file, "L-1", "", "", "916", MimeType:="text/plain"))
+        Dim uri As String = "", name As String = "", mime As String = "", id As String = ""
+        Assert.Equal("hello world", Text.Encoding.UTF8.GetString(x.GetLineItemReferencedDocument(0, uri, name, mime, id)))
+        Assert.Equal("L-1", id)
         Directory.Delete(dir, True)
     End Sub
 

@@ -54,6 +54,7 @@ Public Class PDF
     ''' zero times before any thread was started.
     ''' </summary>
     Private SignThreads(-1) As Threading.Thread
+    Private SignWorkers(-1) As PDF
     Private PDFFileName As String = ""
     Private pdfDocument As JalroMex.NET.PDF = Nothing
     Private FileAttachments() As JalroMex.NET.PDF.File_Attachment
@@ -1183,7 +1184,8 @@ ErrorHandler:
 
         ' Does nothing unless StartSigning started work. Each thread gets up to 2222 ms to finish
         ' before it is aborted, so a stop can take about 2.2 s per running thread, and an abort
-        ' can interrupt a file in the middle of signing or moving.
+        ' can interrupt a file in the middle of signing or moving. Each worker's StopLoops is set
+        ' first: the abort only wakes a sleeping worker, which then sees it and ends its loop.
         If _CurrentlySigning Then
             StopLoops = True
             Thread.Sleep(99)
@@ -1191,6 +1193,7 @@ ErrorHandler:
 
             For x = LBound(SignThreads) To UBound(SignThreads)
                 If Not SignThreads(x) Is Nothing Then
+                    SignWorkers(x).StopLoops = True
                     SignThreads(x).Join(2222)
                     SignThreads(x).Abort()
                     SignThreads(x) = Nothing
@@ -1296,6 +1299,7 @@ ErrorHandler:
                                 ' This leaves one slot more than needed, because the upper bound
                                 ' equals Dirs.Length.
                                 ReDim Preserve SignThreads(Dirs.Length)
+                                ReDim Preserve SignWorkers(Dirs.Length)
                                 SignThreads(x) = Nothing
 
                                 Err.Clear()
@@ -1322,6 +1326,7 @@ ErrorHandler:
                                                 ' Each worker has its own PDF instance, with
                                                 ' TempSignFolder set to its folder.
                                                 Dim myPDF As New PDF(_LicenseKey)
+                                                SignWorkers(x) = myPDF
                                                 myPDF.TempSignFolder = xDir
 
 

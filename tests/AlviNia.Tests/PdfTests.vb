@@ -117,8 +117,11 @@ Public Class PdfTests
             While Not File.Exists(Path.Combine(watched, "org", "job.pdf")) AndAlso Now < deadline
                 Thread.Sleep(200)
             End While
+            Dim workers() As Thread = CType(GetType(AlviNia.PDF).GetField("SignThreads", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(p), Thread()).Clone()
             p.StopSigning()
             Assert.True(stopped, err)
+            ' the stop reaches each worker: its thread ends
+            Assert.All(workers, Sub(t) Assert.True(t Is Nothing OrElse t.Join(3000)))
             Assert.Single(PdfFixtures.Signatures(signed))
         Finally
             PdfFixtures.RemoveFromStore(Cert)

@@ -4,7 +4,8 @@ Namespace AlviNia
     ''' <summary>
     ''' An INI file ("[Section]" lines, "Key=Value" lines, ";" comments). Section and key names
     ''' match without regard to case. Writes go to disk at once unless Buffered, then on
-    ''' FlushObject2Disk.
+    ''' FlushObject2Disk. Like the INI functions, an unbuffered object reads and writes the file as
+    ''' it is on disk at each call, so two such objects on one file keep each other's writes.
     ''' </summary>
     Public Class INIDatei
         Private ReadOnly _FileName As String
@@ -31,6 +32,7 @@ Namespace AlviNia
         ''' </summary>
         Public Function WertLesen(ByVal Section As String, ByVal Key As String, Optional ByVal DefaultValue As String = "", Optional ByVal BufferSize As Integer = 10240, Optional ByRef Found As Boolean = False, Optional ByVal FileName As String = "") As String
             If Not String.IsNullOrEmpty(FileName) Then Return New INIDatei(FileName, True, False, _Encoding).WertLesen(Section, Key, DefaultValue, BufferSize, Found)
+            Reload()
             Dim Index As Integer = FindKey(Section, Key)
             Found = Index >= 0
             Dim Value As String = If(Found, ValueOf(_Lines(Index)), DefaultValue)
@@ -46,6 +48,7 @@ Namespace AlviNia
                 Exit Sub
             End If
             If Value Is Nothing Then Value = ""
+            Reload()
             Dim Line As String = Key & "=" & Value
             Dim Index As Integer = FindKey(Section, Key)
             If Index >= 0 Then
@@ -66,13 +69,20 @@ Namespace AlviNia
                     _Lines.Insert(Last + 1, Line)
                 End If
             End If
-            If Not _Buffered Then FlushObject2Disk()
+            If Not _Buffered And Not _ReadOnly Then File.WriteAllLines(_FileName, _Lines, _Encoding)
         End Sub
 
-        ''' <summary>Writes the file as it stands in memory.</summary>
+        ''' <summary>Writes the file as it stands in memory; an unbuffered object's writes are on disk already.</summary>
         Public Sub FlushObject2Disk()
-            If _ReadOnly Then Exit Sub
+            If _ReadOnly Or Not _Buffered Then Exit Sub
             File.WriteAllLines(_FileName, _Lines, _Encoding)
+        End Sub
+
+        ''' <summary>An unbuffered object that writes to disk takes the file as it is there now.</summary>
+        Private Sub Reload()
+            If _Buffered Or _ReadOnly Then Exit Sub
+            _Lines.Clear()
+            If File.Exists(_FileName) Then _Lines.AddRange(File.ReadAllLines(_FileName, _Encoding))
         End Sub
 
         Private Shared Function IsSection(ByVal Line As String) As Boolean

@@ -83,6 +83,7 @@ Public Class PdfTests
         Dim folder As String = Path.Combine(Work, "batch")
         Directory.CreateDirectory(folder)
         PdfFixtures.MakePdf(Path.Combine(folder, "a.pdf"), "A")
+        File.WriteAllText(Path.Combine(folder, "bad.pdf"), "no PDF")
         File.WriteAllText(Path.Combine(folder, "settings.ini"), "[Certificate]" & vbCrLf & "Serialnumber=" & Cert.SerialNumber & vbCrLf & "[Settings]" & vbCrLf & "SignReason=Batch" & vbCrLf)
         Dim err As String = ""
         PdfFixtures.AddToStore(Cert)
@@ -94,6 +95,8 @@ Public Class PdfTests
         Assert.Equal("Batch", PdfFixtures.OnlySignature(Path.Combine(folder, "done", "a.pdf")).Reason)
         Assert.True(File.Exists(Path.Combine(folder, "org", "a.pdf")))
         Assert.False(File.Exists(Path.Combine(folder, "a.pdf")))
+        ' the failed file is named in the [Error] section of the folder's settings.ini
+        Assert.EndsWith("bad.pdf", New AlviNia.INIDatei(Path.Combine(folder, "settings.ini")).WertLesen("Error", "LastSignErrorFile"))
     End Sub
 
     <Fact>

@@ -1502,7 +1502,7 @@ ErrorHandler:
 
                     If CertificateSerialNumber = "" Then
                         If Right(PDFSignFolder, 1) = "\" Then PDFSignFolder = Left(PDFSignFolder, Len(PDFSignFolder) - 1)
-                        CertificateSerialNumber = Split(PDFSignFolder, "\")(UBound(Split(PDFSignFolder, "\")))
+                        CertificateSerialNumber = Split(Replace(PDFSignFolder, "/", "\"), "\")(UBound(Split(Replace(PDFSignFolder, "/", "\"), "\")))
                         If CertificateSerialNumber Is Nothing Then CertificateSerialNumber = ""
                         ' Folder names containing sign, pdf or docu, in any case, are not used as
                         ' serials. Example: C:\Batch\1A2B3C\ gives the serial 1A2B3C, while

@@ -102,10 +102,9 @@ Public Class PdfTests
     <Fact>
     Public Sub StartSigning_WatchesTheSubfoldersUntilStopSigning()
         PdfFixtures.SetLicensed(True)
-        ' One watched subfolder; its settings.ini names the certificate.
-        Dim watched As String = Path.Combine(Work, "jobs")
+        ' One watched subfolder, named by the certificate's serial (its settings.ini names none).
+        Dim watched As String = Path.Combine(Work, Cert.SerialNumber)
         Directory.CreateDirectory(watched)
-        File.WriteAllText(Path.Combine(watched, "settings.ini"), "[Certificate]" & vbCrLf & "Serialnumber=" & Cert.SerialNumber & vbCrLf)
         PdfFixtures.MakePdf(Path.Combine(watched, "job.pdf"), "Job")
         Dim p As New AlviNia.PDF()
         p.PDF_SignFolder = Work

@@ -128,6 +128,7 @@ Partial Public Class XML
                     If File.Exists(PDFInputPath) And Me._licensed Then
 
                         KOSIT = New XML
+                        KOSIT._licensed = _licensed
 
                         KOSIT.is_KOSIT = False
 

@@ -55,6 +55,7 @@ Public Class XmlPdfJobsTests
         Assert.Empty(x.Files2Attach)
         Dim r As New PdfReader(W & "out.pdf")
         Assert.Contains("DocumentFileName>zugferd-invoice.xml<", Encoding.UTF8.GetString(r.Metadata))
+        Assert.Equal("Invoice: R-1", r.Info("Title"))
         Assert.Equal(2, CType(r.Catalog.Get(New PdfName("AF")), PdfArray).Size)
         Assert.True(x.MergeXMLIntoPDFWait4PDF(Inv, Pdf, W & "wait.pdf", True, 200), x.Last_Error)
         Assert.True(File.Exists(W & "wait.pdf"))

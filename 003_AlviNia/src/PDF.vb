@@ -1992,6 +1992,7 @@ ErrorHandler:
 
                 If Licensed(Licensekey) = True Then
                     Dim myXML As New AlviNia.XML(Licensekey, AlviNia.iXML.ZUGFeRDVersion.xInvoice)
+                    myXML._licensed = _Licensed
 
                     If Right(LCase(InputDOC), 5) = ".docx" Then
                         RetVal = myXML.ConvertDOCX2PDF(InputDOC, OutputPDF, True, Licensekey, ConverDecimalDot2Comma)

@@ -30,7 +30,7 @@ Namespace AlviNia
         Private AdditionalFiles() As String = New String() {}
 
         Private LK As New LicKey("LICENSE_PASSPHRASE")
-        Private _licensed As Boolean = False
+        Friend _licensed As Boolean = False
         Private Const isRC As Boolean = False
 
         Private Const Prefix As String = "rsm"

@@ -4,6 +4,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 Imports AlviNia
 Imports iTextSharp.text.pdf
+Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ' Jobs of class PDF (J22 attachments, J26 conversion, J31 signing, J32 folder signing, J34 re-hash).
 ' Each test begins behind the licence check: it sets the licensed state itself by reflection
@@ -142,6 +143,13 @@ Public Class PdfTests
         Dim err As String = ""
         Assert.True(p.ConvertDOC2PDFA(jpg, Path.Combine(Work, "scan.pdf"), "", err), p.LastError)
         Assert.Equal(1, New PdfReader(Path.Combine(Work, "scan.pdf")).NumberOfPages)
+        ' the .docx route, through an inner XML that takes this object's licence state
+        Dim docx As String = Path.Combine(Work, "offer.docx")
+        Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Create(docx, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+            d.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text("Offer 7")))))
+        End Using
+        Assert.True(p.ConvertDOC2PDFA(docx, Path.Combine(Work, "offer.pdf"), "", err), p.LastError)
+        Assert.Contains("Offer 7", DocxFiles.PdfText(Path.Combine(Work, "offer.pdf")))
 
         File.WriteAllText(Path.Combine(Work, "note.rtf"), "{\rtf1 x}")
         Assert.False(p.ConvertDOC2PDFA(Path.Combine(Work, "note.rtf"), Path.Combine(Work, "note.pdf"), "", err))

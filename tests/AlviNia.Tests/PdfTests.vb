@@ -4,6 +4,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 Imports AlviNia
 Imports iTextSharp.text.pdf
+Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ' Jobs of class PDF (J22 attachments, J26 conversion, J31 signing, J32 folder signing, J34 re-hash).
 ' Each test begins behind the licence check: it sets the licensed state itself by reflection
@@ -83,6 +84,7 @@ Public Class PdfTests
         Dim folder As String = Path.Combine(Work, "batch")
         Directory.CreateDirectory(folder)
         PdfFixtures.MakePdf(Path.Combine(folder, "a.pdf"), "A")
+        File.WriteAllText(Path.Combine(folder, "bad.pdf"), "no PDF")
         File.WriteAllText(Path.Combine(folder, "settings.ini"), "[Certificate]" & vbCrLf & "Serialnumber=" & Cert.SerialNumber & vbCrLf & "[Settings]" & vbCrLf & "SignReason=Batch" & vbCrLf)
         Dim err As String = ""
         PdfFixtures.AddToStore(Cert)
@@ -94,15 +96,16 @@ Public Class PdfTests
         Assert.Equal("Batch", PdfFixtures.OnlySignature(Path.Combine(folder, "done", "a.pdf")).Reason)
         Assert.True(File.Exists(Path.Combine(folder, "org", "a.pdf")))
         Assert.False(File.Exists(Path.Combine(folder, "a.pdf")))
+        ' the failed file is named in the [Error] section of the folder's settings.ini
+        Assert.EndsWith("bad.pdf", New AlviNia.INIDatei(Path.Combine(folder, "settings.ini")).WertLesen("Error", "LastSignErrorFile"))
     End Sub
 
     <Fact>
     Public Sub StartSigning_WatchesTheSubfoldersUntilStopSigning()
         PdfFixtures.SetLicensed(True)
-        ' One watched subfolder; its settings.ini names the certificate.
-        Dim watched As String = Path.Combine(Work, "jobs")
+        ' One watched subfolder, named by the certificate's serial (its settings.ini names none).
+        Dim watched As String = Path.Combine(Work, Cert.SerialNumber)
         Directory.CreateDirectory(watched)
-        File.WriteAllText(Path.Combine(watched, "settings.ini"), "[Certificate]" & vbCrLf & "Serialnumber=" & Cert.SerialNumber & vbCrLf)
         PdfFixtures.MakePdf(Path.Combine(watched, "job.pdf"), "Job")
         Dim p As New AlviNia.PDF()
         p.PDF_SignFolder = Work
@@ -117,8 +120,11 @@ Public Class PdfTests
             While Not File.Exists(Path.Combine(watched, "org", "job.pdf")) AndAlso Now < deadline
                 Thread.Sleep(200)
             End While
+            Dim workers() As Thread = CType(GetType(AlviNia.PDF).GetField("SignThreads", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(p), Thread()).Clone()
             p.StopSigning()
             Assert.True(stopped, err)
+            ' the stop reaches each worker: its thread ends
+            Assert.All(workers, Sub(t) Assert.True(t Is Nothing OrElse t.Join(3000)))
             Assert.Single(PdfFixtures.Signatures(signed))
         Finally
             PdfFixtures.RemoveFromStore(Cert)
@@ -137,6 +143,13 @@ Public Class PdfTests
         Dim err As String = ""
         Assert.True(p.ConvertDOC2PDFA(jpg, Path.Combine(Work, "scan.pdf"), "", err), p.LastError)
         Assert.Equal(1, New PdfReader(Path.Combine(Work, "scan.pdf")).NumberOfPages)
+        ' the .docx route, through an inner XML that takes this object's licence state
+        Dim docx As String = Path.Combine(Work, "offer.docx")
+        Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Create(docx, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+            d.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text("Offer 7")))))
+        End Using
+        Assert.True(p.ConvertDOC2PDFA(docx, Path.Combine(Work, "offer.pdf"), "", err), p.LastError)
+        Assert.Contains("Offer 7", DocxFiles.PdfText(Path.Combine(Work, "offer.pdf")))
 
         File.WriteAllText(Path.Combine(Work, "note.rtf"), "{\rtf1 x}")
         Assert.False(p.ConvertDOC2PDFA(Path.Combine(Work, "note.rtf"), Path.Combine(Work, "note.pdf"), "", err))

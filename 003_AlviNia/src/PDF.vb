@@ -1311,7 +1311,7 @@ ErrorHandler:
 
                                             temp = ""
 
-                                            temp = LCase(Trim(Split(xDir, "\")(UBound(Split(xDir, "\")))))
+                                            temp = LCase(Trim(Split(Replace(xDir, "/", "\"), "\")(UBound(Split(Replace(xDir, "/", "\"), "\")))))
 
                                             ' done, error and org are the default output folders
                                             ' of Sign_PDF_in_Folder. They are not watched, so

@@ -146,6 +146,12 @@ Namespace AlviNia
         ''' <summary>Files of Folder (not its sub-folders) that fit Pattern, sorted by name.</summary>
         Public Function FileList(ByVal Folder As String, Optional ByVal Pattern As String = "*.*") As String()
             Dim Files As String() = Directory.GetFiles(Folder, Pattern, SearchOption.TopDirectoryOnly)
+            ' A folder written with backslashes gets its files joined with one, as Windows does.
+            If Folder.Contains("\") Then
+                For i As Integer = 0 To Files.Length - 1
+                    Files(i) = Folder.TrimEnd("\"c) & "\" & Path.GetFileName(Files(i))
+                Next
+            End If
             Array.Sort(Files, StringComparer.OrdinalIgnoreCase)
             Return Files
         End Function

@@ -97,7 +97,7 @@ Public Class PdfTests
         Assert.True(File.Exists(Path.Combine(folder, "org", "a.pdf")))
         Assert.False(File.Exists(Path.Combine(folder, "a.pdf")))
         ' the failed file is named in the [Error] section of the folder's settings.ini
-        Assert.EndsWith("bad.pdf", New AlviNia.INIDatei(Path.Combine(folder, "settings.ini")).WertLesen("Error", "LastSignErrorFile"))
+        Assert.Equal("bad.pdf", New AlviNia.INIDatei(Path.Combine(folder, "settings.ini")).WertLesen("Error", "LastSignErrorFile"))
     End Sub
 
     <Fact>
@@ -233,7 +233,14 @@ Friend Module PdfFixtures
     Function MakeCertificate(subject As String) As X509Certificate2
         Dim gen As New Org.BouncyCastle.Crypto.Generators.RsaKeyPairGenerator()
         gen.Init(New Org.BouncyCastle.Crypto.KeyGenerationParameters(New Org.BouncyCastle.Security.SecureRandom(), 2048))
+        ' Mono's store drops the private key when a private part is a byte shorter than its full
+        ' length (the exponent as the modulus, the CRT parts as a prime); such a key is drawn again.
         Dim keys = gen.GenerateKeyPair()
+        Dim k = CType(keys.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)
+        While k.Exponent.BitLength <= 2040 OrElse {k.P, k.Q, k.DP, k.DQ, k.QInv}.Any(Function(v) v.BitLength <= 1016)
+            keys = gen.GenerateKeyPair()
+            k = CType(keys.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)
+        End While
         Dim name As New Org.BouncyCastle.Asn1.X509.X509Name(subject)
         Dim cg As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
         cg.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.ValueOf(Date.UtcNow.Ticks))

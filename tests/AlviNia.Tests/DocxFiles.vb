@@ -1,12 +1,15 @@
 Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>Makes and reads the small DOCX and PDF files of the DOCX tests.</summary>
 Friend Module DocxFiles
 
-    Function NewFolder() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "docx-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
+    ''' <summary>A Word document of two paragraphs, "Offer 7" and "Total 12.50 EUR".</summary>
+    Function MakeDocx(file As String) As String
+        Using doc As WordprocessingDocument = WordprocessingDocument.Create(file, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+            doc.AddMainDocumentPart().Document = New Document(New Body(New Paragraph(New Run(New Text("Offer 7"))), New Paragraph(New Run(New Text("Total 12.50 EUR")))))
+        End Using
+        Return file
     End Function
 
     ''' <summary>The document's text; each table row starts a line and each cell starts with "|".</summary>

@@ -1,7 +1,5 @@
 Imports System.Reflection
 Imports AlviNia
-Imports DocumentFormat.OpenXml.Packaging
-Imports DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>J27 CreateDocFromXML and J25 ConvertDOCX2PDF (XML.67-XML.70), begun behind the licence check.</summary>
 Public Class DocxJobTests
@@ -24,7 +22,7 @@ Public Class DocxJobTests
    <ram:SpecifiedLineTradeDelivery><ram:BilledQuantity unitCode=""C62"">3</ram:BilledQuantity></ram:SpecifiedLineTradeDelivery>
    <ram:SpecifiedLineTradeSettlement><ram:SpecifiedTradeSettlementLineMonetarySummation><ram:LineTotalAmount>6.00</ram:LineTotalAmount></ram:SpecifiedTradeSettlementLineMonetarySummation></ram:SpecifiedLineTradeSettlement></ram:IncludedSupplyChainTradeLineItem>"
 
-    Private ReadOnly dir As String = DocxFiles.NewFolder()
+    Private ReadOnly dir As String = PdfFixtures.NewFolder()
 
     Private Function InvoiceFile() As String
         Dim file As String = Path.Combine(dir, "inv.xml")
@@ -33,11 +31,7 @@ Public Class DocxJobTests
     End Function
 
     Private Function DocxFile() As String
-        Dim file As String = Path.Combine(dir, "a.docx")
-        Using doc As WordprocessingDocument = WordprocessingDocument.Create(file, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
-            doc.AddMainDocumentPart().Document = New Document(New Body(New Paragraph(New Run(New Text("Offer 7"))), New Paragraph(New Run(New Text("Total 12.50 EUR")))))
-        End Using
-        Return file
+        Return DocxFiles.MakeDocx(Path.Combine(dir, "a.docx"))
     End Function
 
     ' Tests begin behind the licence check: the instance's private flag (and the PDF engine's, for PDF output).

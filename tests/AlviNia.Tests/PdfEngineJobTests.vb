@@ -7,22 +7,7 @@ Imports iTextSharp.text.pdf
 ' stand-in's flag are set by reflection (PdfFixtures.SetLicensed).
 <Collection("LicenceState")>
 Public Class PdfEngineJobTests
-    Implements IDisposable
-
-    Private ReadOnly Work As String = PdfFixtures.NewFolder()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        PdfFixtures.SetLicensed(False)
-        Try
-            Directory.Delete(Work, True)
-        Catch
-        End Try
-    End Sub
-
-    Private Shared Function LicensedXml() As XML
-        PdfFixtures.SetLicensed(True)
-        Return PdfFixtures.Licensed(New XML())
-    End Function
+    Inherits LicenceStateTests
 
     <Fact>
     Public Sub Ascii2PDF_SetsTheTextIntoAPdf()

@@ -4,7 +4,6 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 Imports AlviNia
 Imports iTextSharp.text.pdf
-Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ' Jobs of class PDF (J22 attachments, J26 conversion, J31 signing, J32 folder signing, J34 re-hash).
 ' Each test begins behind the licence check: it sets the licensed state itself by reflection
@@ -12,18 +11,9 @@ Imports W = DocumentFormat.OpenXml.Wordprocessing
 ' The collection keeps these process-wide flags away from tests running in parallel.
 <Collection("LicenceState")>
 Public Class PdfTests
-    Implements IDisposable
+    Inherits LicenceStateTests
 
     Private Shared ReadOnly Cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=PDF Test Signer, OU=" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly Work As String = PdfFixtures.NewFolder()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        PdfFixtures.SetLicensed(False)
-        Try
-            Directory.Delete(Work, True)
-        Catch
-        End Try
-    End Sub
 
     <Fact>
     Public Sub Sign_PDF_SignsWithTheCertificateFoundInTheStoreBySerial()
@@ -144,10 +134,7 @@ Public Class PdfTests
         Assert.True(p.ConvertDOC2PDFA(jpg, Path.Combine(Work, "scan.pdf"), "", err), p.LastError)
         Assert.Equal(1, New PdfReader(Path.Combine(Work, "scan.pdf")).NumberOfPages)
         ' the .docx route, through an inner XML that takes this object's licence state
-        Dim docx As String = Path.Combine(Work, "offer.docx")
-        Using d = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Create(docx, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
-            d.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text("Offer 7")))))
-        End Using
+        Dim docx As String = DocxFiles.MakeDocx(Path.Combine(Work, "offer.docx"))
         Assert.True(p.ConvertDOC2PDFA(docx, Path.Combine(Work, "offer.pdf"), "", err), p.LastError)
         Assert.Contains("Offer 7", DocxFiles.PdfText(Path.Combine(Work, "offer.pdf")))
 
@@ -190,6 +177,31 @@ Public Class PdfTests
         Assert.False(AlviNia.PDF.DOC2PDFA(input, Path.Combine(Work, "a.pdf"), "", err))
         Assert.Equal("not licensed", err)
     End Sub
+
+End Class
+
+''' <summary>
+''' Tests that begin behind the licence check, each in a fresh folder: afterwards the licensed
+''' flags are cleared and the folder is deleted.
+''' </summary>
+Public MustInherit Class LicenceStateTests
+    Implements IDisposable
+
+    Protected ReadOnly Work As String = PdfFixtures.NewFolder()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        PdfFixtures.SetLicensed(False)
+        Try
+            Directory.Delete(Work, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>A new XML and the engines, licensed the way a test may.</summary>
+    Protected Shared Function LicensedXml() As AlviNia.XML
+        PdfFixtures.SetLicensed(True)
+        Return PdfFixtures.Licensed(New AlviNia.XML())
+    End Function
 
 End Class
 

@@ -12,9 +12,8 @@ Imports iTextSharp.text.pdf
 ' (tests run with MONO_IOMAP=all).
 <Collection("LicenceState")>
 Public Class XmlPdfJobsTests
-    Implements IDisposable
+    Inherits LicenceStateTests
 
-    Private ReadOnly Work As String = PdfFixtures.NewFolder()
     Private ReadOnly W As String = Work.Replace("/", "\") & "\"
     Private ReadOnly Pdf As String = PdfFixtures.MakePdf(W & "in.pdf", "Invoice R-1")
     Private ReadOnly Inv As String = W & "inv.xml"
@@ -27,28 +26,16 @@ Public Class XmlPdfJobsTests
             "</rsm:CrossIndustryInvoice>")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        PdfFixtures.SetLicensed(False)
-        Try
-            Directory.Delete(Work, True)
-        Catch
-        End Try
-    End Sub
-
-    Private Shared Function Licensed() As AlviNia.XML
-        PdfFixtures.SetLicensed(True)
-        Return PdfFixtures.Licensed(New AlviNia.XML())
-    End Function
 
     ''' <summary>in.pdf with inv.xml embedded (J19), as hybrid.pdf.</summary>
     Private Function Hybrid() As String
-        Assert.True(Licensed().MergeXMLIntoPDF(Inv, Pdf, W & "hybrid.pdf", True))
+        Assert.True(LicensedXml().MergeXMLIntoPDF(Inv, Pdf, W & "hybrid.pdf", True))
         Return W & "hybrid.pdf"
     End Function
 
     <Fact>
     Public Sub J19_MergeXMLIntoPDF_EmbedsTheInvoiceWithItsXmp()
-        Dim x As AlviNia.XML = Licensed()
+        Dim x As AlviNia.XML = LicensedXml()
         File.WriteAllText(W & "a.txt", "note")
         x.AddFile2Attach(W & "a.txt")
         Assert.True(x.MergeXMLIntoPDF(Inv, Pdf, W & "out.pdf", True), x.Last_Error)
@@ -67,7 +54,7 @@ Public Class XmlPdfJobsTests
     <Fact>
     Public Sub J20_TheEmbeddedInvoiceComesBackOut()
         Dim h As String = Hybrid()
-        Dim x As AlviNia.XML = Licensed()
+        Dim x As AlviNia.XML = LicensedXml()
         Dim length As Integer
         Assert.Equal(File.ReadAllBytes(Inv), x.GetZUGFeRD_XMLfromPDF(h, "", length))
         Assert.Equal(New FileInfo(Inv).Length, length)
@@ -85,7 +72,7 @@ Public Class XmlPdfJobsTests
     <Fact>
     Public Sub J21_MetadataNamesTheInvoiceFile()
         Dim h As String = Hybrid()
-        Dim x As AlviNia.XML = Licensed()
+        Dim x As AlviNia.XML = LicensedXml()
         Assert.Contains("<fx:DocumentType>INVOICE<", x.PDFMetaData_STR(h))
         Dim version As String = "", level As String = "", name As String = "", type As String = ""
         Assert.True(x.PDFAMetaProperties(h, version, level, name, "", type))
@@ -95,7 +82,7 @@ Public Class XmlPdfJobsTests
     <Fact>
     Public Sub J22_AttachmentsAreListedReadAndSaved()
         Dim h As String = Hybrid()
-        Dim x As AlviNia.XML = Licensed()
+        Dim x As AlviNia.XML = LicensedXml()
         Assert.Equal(1, x.AttachmentCount(h))
         Assert.Equal("zugferd-invoice.xml", x.AttachmentName(0))
         Assert.Equal(File.ReadAllBytes(Inv), x.AttachmentBytes(0))
@@ -113,7 +100,7 @@ Public Class XmlPdfJobsTests
     <Fact>
     Public Sub J23_AddAttachments2PDF_EmbedsTheFiles()
         File.WriteAllText(W & "a.txt", "note")
-        Dim x As AlviNia.XML = Licensed()
+        Dim x As AlviNia.XML = LicensedXml()
         Assert.True(x.AddAttachments2PDF(Pdf, {W & "a.txt"}, W & "o.pdf", True, ""), x.Last_Error)
         Assert.Equal("a.txt", x.PDFAttachments(W & "o.pdf")(0).FileName)
     End Sub
@@ -123,7 +110,7 @@ Public Class XmlPdfJobsTests
         Dim cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=XML Test Signer")
         PdfFixtures.AddToStore(cert)
         Try
-            Dim x As AlviNia.XML = Licensed()
+            Dim x As AlviNia.XML = LicensedXml()
             Assert.True(x.Sign_XML(Inv, W & "s.xml", cert.Thumbprint, True))
             Dim element As XmlElement = Nothing
             Assert.NotNull(x.SignXML(Inv, cert.Thumbprint, element))
@@ -144,8 +131,8 @@ Public Class XmlPdfJobsTests
         Dim err As String = ""
         PdfFixtures.AddToStore(cert)
         Try
-            Assert.True(Licensed().SignPDF(Pdf, "", cert.SerialNumber, OutputPDFPath:=W & "s.pdf", LastErrorSTR:=err), err)
-            Assert.False(Licensed().SignPDF(Pdf, "", "0BAD", OutputPDFPath:=W & "t.pdf", StopIfCertNotFound:=True, LastErrorSTR:=err))
+            Assert.True(LicensedXml().SignPDF(Pdf, "", cert.SerialNumber, OutputPDFPath:=W & "s.pdf", LastErrorSTR:=err), err)
+            Assert.False(LicensedXml().SignPDF(Pdf, "", "0BAD", OutputPDFPath:=W & "t.pdf", StopIfCertNotFound:=True, LastErrorSTR:=err))
             Assert.StartsWith("Could not find certificate: 0BAD", err)
         Finally
             PdfFixtures.RemoveFromStore(cert)

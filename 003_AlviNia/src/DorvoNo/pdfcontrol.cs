@@ -772,6 +772,7 @@ namespace DorvoNo
 			}
 			catch (Exception ex)
 			{
+				this.Vlock = "";
 				// Every exception is swallowed, and the Err state is cleared before returning.
 				ProjectData.SetProjectError(ex);
 				Exception exception = ex;

@@ -1,4 +1,4 @@
-' MD5 helper called by XML.EncodeLogin (XML.23.vb).
+' MD5 helper called by XML.EncodeLogin (XML.ImportItemsCSV.vb).
 Imports System.Security.Cryptography
 Imports System.Text
 

@@ -1,4 +1,4 @@
-' Certificate store lookup called by XML.SignPDF (XML.70.vb).
+' Certificate store lookup called by XML.SignPDF (XML.WordSellerAndPDF.vb).
 Imports System.Security.Cryptography.X509Certificates
 
 Namespace AlviNia

@@ -1,4 +1,4 @@
-' Base class of AlviNia.XML (XML.69.vb: "Inherits _XML"). It holds what the XML partial files call
+' Base class of AlviNia.XML (XML.WordMetaAndBuyer.vb: "Inherits _XML"). It holds what the XML partial files call
 ' by a name that no XML file declares: the trace writer, the party-type enum of the UBL reader and
 ' the accessor names under which two XML properties are called (get_DateFormat,
 ' set_TradeProductBuyerAssignedID). VB cannot declare those names in XML itself, because the
@@ -9,8 +9,8 @@ Namespace AlviNia
     Partial Public Class _XML
 
         ''' <summary>
-        ''' Role of a UBL party element. ParseUBLParty (XML.32.vb) gets 0 for the supplier, 1 for
-        ''' the customer (the buyer), 2 for the tax representative and 3 for the payee (XML.30.vb);
+        ''' Role of a UBL party element. ParseUBLParty (XML.ParseUBLParty.vb) gets 0 for the supplier, 1 for
+        ''' the customer (the buyer), 2 for the tax representative and 3 for the payee (XML.ParseUBL.vb);
         ''' it stores only Supplier and Buyer.
         ''' </summary>
         Public Enum ZUGFeRD_PartyType
@@ -38,14 +38,14 @@ Namespace AlviNia
         End Sub
 
         ''' <summary>
-        ''' The getter of XML.DateFormat (XML.63.vb), called by its accessor name.
+        ''' The getter of XML.DateFormat (XML.DatesAndCodes.vb), called by its accessor name.
         ''' </summary>
         Protected Function get_DateFormat(ByVal DateSTR As String, Optional ByVal DateFormatSTR As String = "102") As String
             Return DirectCast(Me, XML).DateFormat(DateSTR, DateFormatSTR)
         End Function
 
         ''' <summary>
-        ''' The setter of XML.TradeProductBuyerAssignedID (XML.7.vb), called by its accessor name.
+        ''' The setter of XML.TradeProductBuyerAssignedID (XML.AddProductComfort.vb), called by its accessor name.
         ''' </summary>
         Protected Sub set_TradeProductBuyerAssignedID(ByVal PositionID As Integer, ByVal value As String)
             DirectCast(Me, XML).TradeProductBuyerAssignedID(PositionID) = value

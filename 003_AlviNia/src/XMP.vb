@@ -1,4 +1,4 @@
-' Reads the invoice XML that a PDF carries as embedded bytes (XML.29.vb: LoadXMLAny).
+' Reads the invoice XML that a PDF carries as embedded bytes (XML.LoadXML.vb: LoadXMLAny).
 Imports System.Text
 Imports System.Xml
 

@@ -1,6 +1,6 @@
 ' STAND-IN: a small working replacement for the outside DOCX template library "LorbeLio.docx", which
 ' is not in the code and not served as a package. It holds only the members class XML calls
-' (XML.67-XML.70): fill a Word template's [placeholders] and table rows through DocumentFormat.OpenXml,
+' (XML.Word*.vb): fill a Word template's [placeholders] and table rows through DocumentFormat.OpenXml,
 ' save it as DOCX, and write a plain PDF of the document's text in reading order (iTextSharp) in place
 ' of a real DOCX renderer. It checks no licence key: the calling XML class gates every job.
 Imports DocumentFormat.OpenXml

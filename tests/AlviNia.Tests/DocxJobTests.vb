@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports AlviNia
 
-''' <summary>J27 CreateDocFromXML and J25 ConvertDOCX2PDF (XML.67-XML.70), begun behind the licence check.</summary>
+''' <summary>J27 CreateDocFromXML and J25 ConvertDOCX2PDF (XML.Word*.vb), begun behind the licence check.</summary>
 Public Class DocxJobTests
 
     Private Const Invoice As String =
@@ -82,7 +82,7 @@ Public Class DocxJobTests
         Assert.Equal("Input not specified", x.Last_Error)
     End Sub
 
-    ' Unlicensed, the fresh instance that loads the invoice refuses (XML.67), so CreateDocFromXML
+    ' Unlicensed, the fresh instance that loads the invoice refuses (XML.WordTemplate.vb), so CreateDocFromXML
     ' answers with its load error; ConvertDOCX2PDF answers "Not licensed". Neither writes a file.
     <Fact>
     Public Sub UnlicensedCallersAreRefused()

@@ -51,7 +51,7 @@ Public Class InvoiceXmlTests
             ns.AddNamespace("ram", doc.DocumentElement.GetNamespaceOfPrefix("ram"))
             Assert.Equal(If(c.Item1 = iXML.ZUGFeRDVersion.xInvoice, "rsm:CrossIndustryInvoice", "rsm:CrossIndustryDocument"), doc.DocumentElement.Name)
             Dim guideline As String = doc.SelectSingleNode("//ram:GuidelineSpecifiedDocumentContextParameter/ram:ID", ns).InnerText
-            ' 1.0 extended: the code writes the bare base string (XML.50.vb), checked as a prefix only
+            ' 1.0 extended: the code writes the bare base string (XML.BuildDocumentHeader.vb), checked as a prefix only
             Assert.Equal(c.Item4, If(c.Item1 = iXML.ZUGFeRDVersion.ZUGFeRD And c.Item2 = iXML.ZUGFeRDProfile.extended, Left(guideline, c.Item4.Length), guideline))
             Assert.Equal("R-1", doc.SelectSingleNode("/*/*[2]/ram:ID", ns).InnerText)
             Assert.Equal("Seller GmbH", doc.SelectSingleNode("//ram:SellerTradeParty/ram:Name", ns).InnerText)

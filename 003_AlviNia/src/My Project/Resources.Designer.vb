@@ -1,6 +1,6 @@
 '------------------------------------------------------------------------------
 ' The library's own resources (Resources.resx): "template" is the built-in DOCX invoice template
-' that CreateDocFromXML and DocXTemplate_Path (XML.67) fall back to; it is made by
+' that CreateDocFromXML and DocXTemplate_Path (XML.WordTemplate.vb) fall back to; it is made by
 ' Resources/make_template.py. The root namespace is empty, so the manifest name is "Resources".
 '------------------------------------------------------------------------------
 

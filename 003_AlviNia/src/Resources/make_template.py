@@ -1,7 +1,7 @@
 #!/usr/bin/env python3
 """Writes template.docx beside this script: the library's built-in invoice template
 (My.Resources.template), the plainest DOCX that carries every placeholder that class XML
-fills (XML.67-XML.70). Run once when the placeholders change; the .docx is shipped."""
+fills (XML.Word*.vb). Run once when the placeholders change; the .docx is shipped."""
 import os
 import zipfile
 from xml.sax.saxutils import escape

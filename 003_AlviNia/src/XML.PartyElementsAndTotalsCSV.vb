@@ -170,7 +170,7 @@ Partial Public Class XML
 
     ''' <summary>
     ''' Builds a party element named ElementName from Party, in the order of ShipToTradeParty
-    ''' (XML.58.vb): ID, GlobalID, Name, legal organisation, contact, postal address, electronic
+    ''' (XML.BuildShipTo.vb): ID, GlobalID, Name, legal organisation, contact, postal address, electronic
     ''' address (xInvoice only), tax registrations. Only non-blank, trimmed fields are written.
     ''' </summary>
     Private Function TradePartyElement(ByVal xmlDoc As XmlDocument, ByVal ElementName As String, ByVal Party As iXML.TradeParty) As XmlElement

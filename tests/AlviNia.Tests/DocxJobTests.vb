@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports AlviNia
 
-''' <summary>J27 CreateDocFromXML and J25 ConvertDOCX2PDF (XML.Word*.vb), begun behind the licence check.</summary>
+''' <summary>CreateDocFromXML and ConvertDOCX2PDF (XML.Word*.vb), begun behind the licence check.</summary>
 Public Class DocxJobTests
 
     Private Const Invoice As String =

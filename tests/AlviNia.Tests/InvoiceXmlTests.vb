@@ -13,7 +13,7 @@ Public Class InvoiceXmlTests
     End Function
 
 
-    ' The J12 model: header, seller, buyer, one item, tax and totals, in the version and profile given.
+    ' The invoice model: header, seller, buyer, one item, tax and totals, in the version and profile given.
     Private Shared Function Invoice(version As iXML.ZUGFeRDVersion, profile As iXML.ZUGFeRDProfile, Optional kosit As Boolean = False) As XML
         Dim x As XML = Licensed(If(version = iXML.ZUGFeRDVersion.xInvoice, New XML(), New XML(profile, False, "", version)))
         x.isKOSIT = kosit
@@ -31,7 +31,7 @@ Public Class InvoiceXmlTests
         Return x
     End Function
 
-    ' J12: each version and profile gives its root and guideline ID and carries parties, item and totals.
+    ' Each version and profile gives its root and guideline ID and carries parties, item and totals.
     <Fact>
     Public Sub SaveXmlWritesEachVersionAndProfile()
         Dim d As String = WinDir()
@@ -64,7 +64,7 @@ Public Class InvoiceXmlTests
         Next
     End Sub
 
-    ' J12: unlicensed, SaveXML refuses and writes nothing.
+    ' Unlicensed, SaveXML refuses and writes nothing.
     <Fact>
     Public Sub SaveXmlWithoutLicenceWritesNothing()
         Dim f As String = WinDir() & "inv.xml"
@@ -75,7 +75,7 @@ Public Class InvoiceXmlTests
         Assert.False(File.Exists(f))
     End Sub
 
-    ' J13: CII:100 and CII 1.0 files written by SaveXML, and a UBL file, read back into the model.
+    ' CII:100 and CII 1.0 files written by SaveXML, and a UBL file, read back into the model.
     <Fact>
     Public Sub FillZUGFeRDStructureReadsCiiAndUbl()
         Dim d As String = WinDir()
@@ -118,7 +118,7 @@ Public Class InvoiceXmlTests
         Assert.Equal("119.00", u.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
     End Sub
 
-    ' J13: the invoice XML embedded in a PDF (as factur-x.xml) is read through the PDF engine.
+    ' The invoice XML embedded in a PDF (as factur-x.xml) is read through the PDF engine.
     <Fact>
     Public Sub FillZUGFeRDStructureReadsTheXmlInAPdf()
         Dim d As String = WinDir()
@@ -139,7 +139,7 @@ Public Class InvoiceXmlTests
         Assert.Equal("119.00", y.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
     End Sub
 
-    ' J13: a file that is no invoice fills nothing; a missing file gives the code's own error.
+    ' A file that is no invoice fills nothing; a missing file gives the code's own error.
     <Fact>
     Public Sub FillZUGFeRDStructureRefusesOtherFiles()
         Dim f As String = WinDir() & "a.xml"
@@ -151,7 +151,7 @@ Public Class InvoiceXmlTests
         Assert.Equal("File does not exist: " & f & "x", x.LastError)
     End Sub
 
-    ' J14: a valid and an invalid document against the test's own schema; a missing schema.
+    ' A valid and an invalid document against the test's own schema; a missing schema.
     <Fact>
     Public Sub ValidateXmlAgainstXsdReportsErrors()
         Dim d As String = Path.Combine(Path.GetTempPath(), "xsd" & Guid.NewGuid().ToString("N"))
@@ -169,7 +169,7 @@ Public Class InvoiceXmlTests
         Assert.StartsWith("Exception: ", Assert.Single(x.GetXSDValidationErrors()))
     End Sub
 
-    ' Writes the J15 CSV files into a fresh folder and returns its path.
+    ' Writes the import's CSV files into a fresh folder and returns its path.
     Private Shared Function CsvFiles() As String
         Dim d As String = WinDir()
         Dim files As New Dictionary(Of String, String) From {
@@ -187,7 +187,7 @@ Public Class InvoiceXmlTests
         Return d
     End Function
 
-    ' J15: seller, buyer, items, totals, allowances and deliver-to/from come in from CSV and go out in the XML.
+    ' Seller, buyer, items, totals, allowances and deliver-to/from come in from CSV and go out in the XML.
     <Fact>
     Public Sub ImportCsvBuildsTheInvoice()
         Dim d As String = CsvFiles()
@@ -209,7 +209,7 @@ Public Class InvoiceXmlTests
         Assert.False(File.Exists(d & "no.xml"))
     End Sub
 
-    ' J16: CreateCSV writes files and hands back text; ImportCSV reads the files back into the same invoice.
+    ' CreateCSV writes files and hands back text; ImportCSV reads the files back into the same invoice.
     <Fact>
     Public Sub CreateCsvWritesWhatImportCsvReadsBack()
         Dim src As String = CsvFiles()
@@ -267,7 +267,7 @@ Public Class InvoiceXmlTests
         Assert.Contains("Rabatt", File.ReadAllText(d & "inv.xml"))
     End Sub
 
-    ' J17: the accounting-package CSV has the header and one row per item, with buyer and header fields repeated.
+    ' The accounting-package CSV has the header and one row per item, with buyer and header fields repeated.
     <Fact>
     Public Sub SaveAsXeroCsvWritesOneRowPerItem()
         Dim d As String = CsvFiles()

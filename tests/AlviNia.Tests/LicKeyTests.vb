@@ -1,4 +1,4 @@
-' J02: no key is known, so a made-up key and an empty one are refused by the key check and by
+' No key is known, so a made-up key and an empty one are refused by the key check and by
 ' each class that asks it.
 Public Class LicKeyTests
 

@@ -61,7 +61,7 @@ Public Class NamespacePatchTests
         Assert.False(ZugferdInPlacePatch.Normalize(again))
     End Sub
 
-    ' J41: one level of UTF-8 read as code page 1252 is undone per call; clean text stays as it is.
+    ' One level of UTF-8 read as code page 1252 is undone per call; clean text stays as it is.
     <Fact>
     Public Sub RepairMojibakeUndoesOneLevel()
         Assert.Equal("M" & ChrW(&HC3) & ChrW(&HBC) & "ller", ZugferdNamespaceNormalizer.RepairMojibake("M" & ChrW(&HC3) & ChrW(&H192) & ChrW(&HC2) & ChrW(&HBC) & "ller"))

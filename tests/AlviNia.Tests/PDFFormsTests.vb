@@ -13,7 +13,7 @@ Imports Org.BouncyCastle.Pkcs
 Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.X509
 
-' Jobs J36-J39: PDF forms through AlviNia.PDFForms, on a form each test makes (text fields
+' PDF forms through AlviNia.PDFForms, on a form each test makes (text fields
 ' "Name" and "City", radio group "Pay" with "Cash" and "Card", and an XMP packet holding one
 ' ftx:ControlData element).
 Public Class PDFFormsTests

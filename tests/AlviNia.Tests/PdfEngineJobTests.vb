@@ -2,8 +2,8 @@ Imports System.Reflection
 Imports AlviNia
 Imports iTextSharp.text.pdf
 
-' Jobs of class XML that hand their work to the PDF engine (J24 PDF to PDF/A, J28 text to PDF,
-' J29 print). Each begins behind the licence check: XML's private _licensed and the engine
+' Jobs of class XML that hand their work to the PDF engine (PDF to PDF/A, text to PDF,
+' print). Each begins behind the licence check: XML's private _licensed and the engine
 ' stand-in's flag are set by reflection (PdfFixtures.SetLicensed).
 <Collection("LicenceState")>
 Public Class PdfEngineJobTests

@@ -5,7 +5,7 @@ Imports System.Threading
 Imports AlviNia
 Imports iTextSharp.text.pdf
 
-' Jobs of class PDF (J22 attachments, J26 conversion, J31 signing, J32 folder signing, J34 re-hash).
+' Jobs of class PDF (attachments, conversion, signing, folder signing, re-hash).
 ' Each test begins behind the licence check: it sets the licensed state itself by reflection
 ' (PDF's private _Licensed, ZUGFeRDCache.SomethingIsLicensed, the engine stand-in's _licensed).
 ' The collection keeps these process-wide flags away from tests running in parallel.

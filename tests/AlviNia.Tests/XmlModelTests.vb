@@ -1,6 +1,6 @@
 Imports AlviNia
 
-' The in-memory jobs of class XML (J01, J03-J11, J42): build an invoice through its members and
+' The in-memory jobs of class XML: build an invoice through its members and
 ' read it back.
 Public Class XmlModelTests
 
@@ -11,7 +11,7 @@ Public Class XmlModelTests
     End Function
 
     <Fact>
-    Public Sub J01_ConstructorsChooseStandardAndProfile()
+    Public Sub ConstructorsChooseStandardAndProfile()
         Dim x As New XML()
         Assert.True(x.isKOSIT)
         Assert.Equal(iXML.ZUGFeRDVersion.xInvoice, x.ZUGfeRDStandard)
@@ -29,7 +29,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J03_HeaderNotesAndBillingPeriod()
+    Public Sub HeaderNotesAndBillingPeriod()
         Dim x = Invoice()
         x.AddDocumentNote("Second", "AAI")
         x.WriteBillingPeriod("20240101", "20240131")
@@ -49,7 +49,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J04_Parties()
+    Public Sub Parties()
         Dim x = Invoice()
         x.WriteSeller("S GmbH", "10115", "Berlin", "Hauptstr. 1", "", "DE", "DE123456789")
         x.WriteBuyer("B AG", "80331", "Muenchen", "Marienplatz 2", "", "DE", "K-7", "", "04011000-1234-56")
@@ -65,7 +65,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J05_LineItems()
+    Public Sub LineItems()
         Dim x = Invoice()
         Assert.Equal(0, x.AddProduct_Basic("2", "C62", "Widget", "", "10.00", "10.00", "1", "EUR"))
         Assert.Equal(1, x.AddProduct_Basic("1", "H87", "Gadget", "Blue", "4,00", "4,00", "1", "EUR"))
@@ -92,7 +92,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J06_TaxesAllowancesAndTotals()
+    Public Sub TaxesAllowancesAndTotals()
         Dim x = Invoice()
         x.AddTradeTax("19", "EUR", "100", "EUR", "VAT", "S", "19")
         x.AddTradeAllowanceCharge(False, "100", "EUR", "5", "EUR", "VAT", "S", "19", "Rabatt")
@@ -105,7 +105,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J07_PaymentMeansAndTerms()
+    Public Sub PaymentMeansAndTerms()
         Dim x = Invoice()
         x.AddPaymentMeans("58", "SEPA", "DE02120300000000202051")
         x.AddTradePaymentTerms("30 Tage netto", "20240301", "102")
@@ -116,7 +116,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J08_ReferencedDocumentsAndFiles()
+    Public Sub ReferencedDocumentsAndFiles()
         ' The library takes only paths that hold a backslash.
         Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(dir, "t"))
@@ -137,7 +137,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J09_DeliveryData()
+    Public Sub DeliveryData()
         Dim x = Invoice()
         x.ActualDeliveryDate_102 = "20240130"
         x.AddDeliveryNote("LS-1", "20240129", "")
@@ -150,7 +150,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J10_WholeStructureMovesBetweenInstances()
+    Public Sub WholeStructureMovesBetweenInstances()
         Dim x = Invoice()
         x.SellerName = "S GmbH"
         Dim y As New XML()
@@ -160,7 +160,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J11_BasicComplianceNamesTheMissingBuyer()
+    Public Sub BasicComplianceNamesTheMissingBuyer()
         Dim x = Invoice()
         x.SellerName = "S GmbH"
         x.AddMonetarySummation("100", iXML.SummationType.GrandTotalAmount)
@@ -172,7 +172,7 @@ Public Class XmlModelTests
     End Sub
 
     <Fact>
-    Public Sub J42_CodeListDateAndTextHelpers()
+    Public Sub CodeListDateAndTextHelpers()
         Dim x As New XML()
         Assert.Equal(iXML.GlobalIDSchemas.GLN, x.GlobalIDFromString("0088"))
         Assert.Equal("0088", x.GlobalID2String(iXML.GlobalIDSchemas.GLN))

@@ -5,8 +5,8 @@ Imports System.Text
 Imports System.Xml
 Imports iTextSharp.text.pdf
 
-' Invoice and PDF jobs through class XML (J19-J23, J30, J31, J33; J24/J28/J29 are in
-' PdfEngineJobTests, J34 in PdfTests), on a PDF and a CII invoice made here. Each test begins
+' Invoice and PDF jobs through class XML (the engine's own jobs are in PdfEngineJobTests, the
+' re-hash in PdfTests), on a PDF and a CII invoice made here. Each test begins
 ' behind the licence check: it sets the instance's private _licensed and, through
 ' PdfFixtures.SetLicensed, the engine stand-in's flag. Paths use backslashes as the code expects
 ' (tests run with MONO_IOMAP=all).
@@ -27,14 +27,14 @@ Public Class XmlPdfJobsTests
     End Sub
 
 
-    ''' <summary>in.pdf with inv.xml embedded (J19), as hybrid.pdf.</summary>
+    ''' <summary>in.pdf with inv.xml embedded, as hybrid.pdf.</summary>
     Private Function Hybrid() As String
         Assert.True(LicensedXml().MergeXMLIntoPDF(Inv, Pdf, W & "hybrid.pdf", True))
         Return W & "hybrid.pdf"
     End Function
 
     <Fact>
-    Public Sub J19_MergeXMLIntoPDF_EmbedsTheInvoiceWithItsXmp()
+    Public Sub MergeXMLIntoPDF_EmbedsTheInvoiceWithItsXmp()
         Dim x As AlviNia.XML = LicensedXml()
         File.WriteAllText(W & "a.txt", "note")
         x.AddFile2Attach(W & "a.txt")
@@ -52,7 +52,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J20_TheEmbeddedInvoiceComesBackOut()
+    Public Sub TheEmbeddedInvoiceComesBackOut()
         Dim h As String = Hybrid()
         Dim x As AlviNia.XML = LicensedXml()
         Dim length As Integer
@@ -70,7 +70,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J21_MetadataNamesTheInvoiceFile()
+    Public Sub MetadataNamesTheInvoiceFile()
         Dim h As String = Hybrid()
         Dim x As AlviNia.XML = LicensedXml()
         Assert.Contains("<fx:DocumentType>INVOICE<", x.PDFMetaData_STR(h))
@@ -80,7 +80,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J22_AttachmentsAreListedReadAndSaved()
+    Public Sub AttachmentsAreListedReadAndSaved()
         Dim h As String = Hybrid()
         Dim x As AlviNia.XML = LicensedXml()
         Assert.Equal(1, x.AttachmentCount(h))
@@ -98,7 +98,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J23_AddAttachments2PDF_EmbedsTheFiles()
+    Public Sub AddAttachments2PDF_EmbedsTheFiles()
         File.WriteAllText(W & "a.txt", "note")
         Dim x As AlviNia.XML = LicensedXml()
         Assert.True(x.AddAttachments2PDF(Pdf, {W & "a.txt"}, W & "o.pdf", True, ""), x.Last_Error)
@@ -106,7 +106,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J30_Sign_XML_SignsWithTheCertificateFoundByItsHash()
+    Public Sub Sign_XML_SignsWithTheCertificateFoundByItsHash()
         Dim cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=XML Test Signer")
         PdfFixtures.AddToStore(cert)
         Try
@@ -126,7 +126,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J31_SignPDF_SignsWithTheCertificateFoundBySerial()
+    Public Sub SignPDF_SignsWithTheCertificateFoundBySerial()
         Dim cert As X509Certificate2 = PdfFixtures.MakeCertificate("CN=XML PDF Signer")
         Dim err As String = ""
         PdfFixtures.AddToStore(cert)
@@ -141,7 +141,7 @@ Public Class XmlPdfJobsTests
     End Sub
 
     <Fact>
-    Public Sub J33_NoCardGivesNoCertificate()
+    Public Sub NoCardGivesNoCertificate()
         ' Mono keeps the key it makes for the card's provider in its key store: removed again here.
         Dim keys As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "keypairs")
         Dim before() As String = If(Directory.Exists(keys), Directory.GetFiles(keys), {})

@@ -34,7 +34,7 @@ namespace AlviNia
         // Prepend IV to encrypted data
         private static byte[] PrependIV(byte[] iv, byte[] data)
         {
-            byte[] output = new byte[checked(iv.Length + data.Length - 1 + 1)];
+            byte[] output = new byte[checked(iv.Length + data.Length)];
             Array.Copy(iv, 0, output, 0, iv.Length);
             Array.Copy(data, 0, output, iv.Length, data.Length);
             return output;
@@ -47,7 +47,7 @@ namespace AlviNia
                 throw new CryptographicException("Data too short to contain IV.");
 
             iv = new byte[16];
-            payload = new byte[checked(data.Length - 17 + 1)];
+            payload = new byte[data.Length - 16];
 
             Array.Copy(data, 0, iv, 0, 16);
             Array.Copy(data, 16, payload, 0, payload.Length);

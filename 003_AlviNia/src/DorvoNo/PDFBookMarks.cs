@@ -216,22 +216,19 @@ namespace DorvoNo
         {
             get
             {
-                myTreeNode Temp_Node = default(myTreeNode);
                 object ReturnValue = default(myTreeNode);
 
                 // An index out of range, or a root node that is not a myTreeNode, is caught here,
                 // so the getter returns null instead of throwing.
                 try
                 {
-                    Temp_Node = (myTreeNode)TreeView1.Nodes[Index];
-                    ReturnValue = Temp_Node;
+                    ReturnValue = (myTreeNode)TreeView1.Nodes[Index];
                 }
                 catch (Exception ex)
                 {
                     // This records and then clears the error for the Visual Basic Err object. It
                     // has no effect on the value returned.
                     ProjectData.SetProjectError(ex);
-                    Exception ex0 = ex;
                     ReturnValue = null;
                     ProjectData.ClearProjectError();
                 }

@@ -646,7 +646,7 @@ namespace DorvoNo
 			double LastYAsPerCent = 0;
 			int LastYReal = 0;
 			bool SomethingHappenedAlready = false;
-			int anticrash2 = -1;
+			int horizontalDrift = -1;
 
 			try
 			{
@@ -705,8 +705,8 @@ namespace DorvoNo
 				// Drag-scrolling and the delayed mouse-up run only when Vlock is not "true",
 				// nothing above handled the release, and the pointer is outside the box. Vlock is
 				// "true" for the duration of the block below.
-				bool vclock = !Operators.CompareString(this.Vlock, "true", false).Equals(0) & !SomethingHappenedAlready & !this.MouseInRect;
-				if (vclock)
+				bool dragScrollAllowed = !Operators.CompareString(this.Vlock, "true", false).Equals(0) & !SomethingHappenedAlready & !this.MouseInRect;
+				if (dragScrollAllowed)
 				{
 					this.Vlock = "true";
 
@@ -725,23 +725,23 @@ namespace DorvoNo
 
 					// Horizontal drift as an absolute value. A drag counts as a vertical scroll
 					// only while it stays under 30 px.
-					anticrash2 = checked(this.StartXMove - e.X);
-					if (anticrash2 < 0)
-					anticrash2 = checked(anticrash2 * -1);
+					horizontalDrift = checked(this.StartXMove - e.X);
+					if (horizontalDrift < 0)
+					horizontalDrift = checked(horizontalDrift * -1);
 				
-					if ((this.StartYMove > 0) && (this.StartXMove > 0) && (anticrash2 < 30))
+					if ((this.StartYMove > 0) && (this.StartXMove > 0) && (horizontalDrift < 30))
 					{
 						// Start minus release, so dragging upward is positive and raises the
 						// scroll value. StartYMove is reset so the same drag is not applied twice.
-						LastY = checked(long.Parse(this.StartYMove.ToString()) - e.Y);
+						LastY = checked((long)this.StartYMove - e.Y);
 						this.StartYMove = 0;
 						if (((LastY > 3) | (LastY < 3)))
 						{
 							// The drag distance as a fraction of the panel height, scaled to the
 							// scrollbar range. With a panel height of 1000, Maximum 2000 and a
 							// drag of 100 px upward, the value rises by 200.
-							LastYAsPerCent = (double)LastY / (double)long.Parse(Panel1.Height.ToString());
-							LastYReal = checked(this.VScrollBar1.Value + (int)Math.Round(System.Math.Round((double)this.VScrollBar1.Maximum * LastYAsPerCent)));
+							LastYAsPerCent = (double)LastY / (double)Panel1.Height;
+							LastYReal = checked(this.VScrollBar1.Value + (int)Math.Round((double)this.VScrollBar1.Maximum * LastYAsPerCent));
 							// Clamped to Minimum..Maximum because assigning an out-of-range Value
 							// throws ArgumentOutOfRangeException.
 							if (LastYReal > this.VScrollBar1.Maximum)
@@ -775,7 +775,6 @@ namespace DorvoNo
 				this.Vlock = "";
 				// Every exception is swallowed, and the Err state is cleared before returning.
 				ProjectData.SetProjectError(ex);
-				Exception exception = ex;
 				ProjectData.ClearProjectError();
 			}
 			Information.Err().Clear();
@@ -790,11 +789,10 @@ namespace DorvoNo
 			// 3-unit gaps, where GDI+ counts units in multiples of the pen width.
 			this.LinePen[0] = new Pen(this.ForeColor);
 			this.LinePen[1] = new Pen(this.ForeColor);
-			Pen objectValue = this.LinePen[1];
 			float[] dashPattern = new float[2];
 			dashPattern[0] = 5f;
 			dashPattern[1] = 3f;
-			objectValue.DashPattern = dashPattern;
+			this.LinePen[1].DashPattern = dashPattern;
 			// Adornment rectangles are computed before custom painting is switched on.
 			this.CalcAdornments();
 			// UserPaint, AllPaintingInWmPaint and DoubleBuffer together paint off-screen to avoid
@@ -821,7 +819,6 @@ namespace DorvoNo
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception exception = ex;
 				ProjectData.ClearProjectError();
 			}
 		}
@@ -846,7 +843,6 @@ namespace DorvoNo
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception exception = ex;
 				ProjectData.ClearProjectError();
 			}
 		}
@@ -870,8 +866,7 @@ namespace DorvoNo
 			{
 				// Requires a background image on Panel1. Without one, this throws
 				// NullReferenceException.
-				double PanelWidth = (double)this.Panel1.BackgroundImage.Width;
-				return PanelWidth;
+				return (double)this.Panel1.BackgroundImage.Width;
 			}
 		}
 
@@ -880,8 +875,7 @@ namespace DorvoNo
 			get
 			{
 				// Same precondition as PanelWidth: a background image must be set.
-				double PanelHeight = (double)this.Panel1.BackgroundImage.Height;
-				return PanelHeight;
+				return (double)this.Panel1.BackgroundImage.Height;
 			}
 		}
 

@@ -31,7 +31,7 @@ namespace DrareVia
         // Prepend IV to ciphertext
         private static byte[] PrependIV(byte[] iv, byte[] data)
         {
-            byte[] result = new byte[iv.Length + data.Length - 1 + 1];
+            byte[] result = new byte[iv.Length + data.Length];
             Array.Copy(iv, 0, result, 0, iv.Length);
             Array.Copy(data, 0, result, iv.Length, data.Length);
             return result;
@@ -42,7 +42,7 @@ namespace DrareVia
         {
             if (data.Length < 17) throw new CryptographicException("Data too short to contain IV.");
             iv = new byte[16];
-            payload = new byte[data.Length - 17 + 1];
+            payload = new byte[data.Length - 16];
             Array.Copy(data, 0, iv, 0, 16);
             Array.Copy(data, 16, payload, 0, payload.Length);
         }
@@ -238,12 +238,12 @@ namespace DrareVia
         {
             string retval = "";
             Encoding encoding = !DoUnicode ? Encoding.ASCII : Encoding.Unicode;
-            byte[] inputBytes2 = Convert.FromBase64String(input);
+            byte[] fullCipher = Convert.FromBase64String(input);
             byte[] key = GetFIPSKey(encoding.GetBytes(pass));
 
             byte[] iv = new byte[0];
             byte[] payload = new byte[0];
-            ExtractIV(inputBytes2, ref iv, ref payload);
+            ExtractIV(fullCipher, ref iv, ref payload);
 
             using (var aes = new AesCryptoServiceProvider())
             {
@@ -269,12 +269,12 @@ namespace DrareVia
 
         public static byte[] AES_DecryptBA(string input, string pass)
         {
-            byte[] inputBytes2 = Convert.FromBase64String(input);
+            byte[] fullCipher = Convert.FromBase64String(input);
             byte[] key = GetFIPSKey(Encoding.ASCII.GetBytes(pass));
 
             byte[] iv = new byte[0];
             byte[] payload = new byte[0];
-            ExtractIV(inputBytes2, ref iv, ref payload);
+            ExtractIV(fullCipher, ref iv, ref payload);
 
             using (var aes = new AesCryptoServiceProvider())
             {

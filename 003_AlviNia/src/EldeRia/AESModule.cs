@@ -35,7 +35,7 @@ namespace EldeRia
 
         private static byte[] PrependIV(byte[] iv, byte[] data)
         {
-            byte[] result = new byte[iv.Length + data.Length - 1 + 1];
+            byte[] result = new byte[iv.Length + data.Length];
             Array.Copy(iv, 0, result, 0, iv.Length);
             Array.Copy(data, 0, result, iv.Length, data.Length);
             return result;
@@ -48,7 +48,7 @@ namespace EldeRia
                 throw new CryptographicException("Data too short to contain IV.");
             }
             iv = new byte[16];
-            payload = new byte[data.Length - 16 - 1 + 1];
+            payload = new byte[data.Length - 16];
             Array.Copy(data, 0, iv, 0, 16);
             Array.Copy(data, 16, payload, 0, payload.Length);
         }

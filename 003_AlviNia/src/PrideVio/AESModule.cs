@@ -23,7 +23,7 @@ namespace PrideVio
         }
         private static byte[] PrependIV(byte[] iv, byte[] data)
         {
-            byte[] full = new byte[iv.Length + data.Length - 1 + 1];
+            byte[] full = new byte[iv.Length + data.Length];
             Array.Copy(iv, 0, full, 0, iv.Length);
             Array.Copy(data, 0, full, iv.Length, data.Length);
             return full;
@@ -34,7 +34,7 @@ namespace PrideVio
                 throw new CryptographicException("Data too short to contain IV.");
 
             iv = new byte[16];
-            payload = new byte[data.Length - 17 + 1];
+            payload = new byte[data.Length - 16];
             Array.Copy(data, 0, iv, 0, 16);
             Array.Copy(data, 16, payload, 0, payload.Length);
         }
@@ -81,7 +81,7 @@ namespace PrideVio
         }
         public static string AES_Encrypt(string input, string pass, bool DoUnicode = false)
         {
-            string AES_Encrypt = "";
+            string result = "";
             byte[] _AES_FIPS_Key = GetFIPSKey(DoUnicode ? System.Text.Encoding.Unicode.GetBytes(pass) : System.Text.Encoding.ASCII.GetBytes(pass));
 
             using (AesCryptoServiceProvider myAes = new AesCryptoServiceProvider())
@@ -99,12 +99,12 @@ namespace PrideVio
                 using (ICryptoTransform encryptor = myAes.CreateEncryptor())
                 {
                     byte[] encrypted = encryptor.TransformFinalBlock(bytesOfTheString, 0, bytesOfTheString.Length);
-                    AES_Encrypt = System.Convert.ToBase64String(PrependIV(myAes.IV, encrypted));
+                    result = System.Convert.ToBase64String(PrependIV(myAes.IV, encrypted));
                     DebugLog("Encrypted", encrypted);
                 }
             }
 
-            return AES_Encrypt;
+            return result;
         }
         public static byte[] AES_Encrypt_byteoutput(string input, string pass, bool DoUnicode = false)
         {
@@ -216,7 +216,7 @@ namespace PrideVio
         }
         public static string AES_Decrypt(string input, string pass, bool DoUnicode = false)
         {
-            string AES_Decrypt = "";
+            string decrypted = "";
             byte[] fullCipher = System.Convert.FromBase64String(input);
             byte[] _AES_FIPS_Key = GetFIPSKey(DoUnicode ? System.Text.Encoding.Unicode.GetBytes(pass) : System.Text.Encoding.ASCII.GetBytes(pass));
             byte[] iv = Array.Empty<byte>();
@@ -237,12 +237,12 @@ namespace PrideVio
                 using (ICryptoTransform decryptor = myAes.CreateDecryptor())
                 {
                     byte[] restoredText = decryptor.TransformFinalBlock(encrypted, 0, encrypted.Length);
-                    AES_Decrypt = (DoUnicode ? System.Text.Encoding.Unicode : System.Text.Encoding.UTF8).GetString(restoredText);
+                    decrypted = (DoUnicode ? System.Text.Encoding.Unicode : System.Text.Encoding.UTF8).GetString(restoredText);
                     DebugLog("decrypted", restoredText);
                 }
             }
 
-            return AES_Decrypt;
+            return decrypted;
         }
         public static byte[] AES_DecryptBA(string input, string pass)
         {

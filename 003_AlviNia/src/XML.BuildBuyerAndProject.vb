@@ -16,7 +16,7 @@ Partial Public Class XML
             Dim SubNode1 As XmlElement = Nothing
             Dim BuyerTradePartyNode As XmlElement = Nothing
             Dim SpecifiedLegalOrganizationNode As XmlElement = Nothing
-            Dim IDNode As XmlElement = Nothing
+            Dim NameNode As XmlElement = Nothing
             Dim SpecifiedLegalOrganizationIDNode As XmlElement = Nothing
             Dim DefinedTradeContactNode As XmlElement = Nothing
             Dim PersonNameNode As XmlElement = Nothing
@@ -64,9 +64,9 @@ Partial Public Class XML
             'Name (mandatory)
             If ZUGFeRDData.Buyer.Name Is Nothing Then ZUGFeRDData.Buyer.Name = ""
             If Trim(ZUGFeRDData.Buyer.Name) <> "" Then
-                IDNode = xmlDoc.CreateElement(PrefixRAM, "Name", PrefixRAMURI)
-                IDNode.InnerText = Trim(ZUGFeRDData.Buyer.Name)
-                BuyerTradePartyNode.AppendChild(IDNode)
+                NameNode = xmlDoc.CreateElement(PrefixRAM, "Name", PrefixRAMURI)
+                NameNode.InnerText = Trim(ZUGFeRDData.Buyer.Name)
+                BuyerTradePartyNode.AppendChild(NameNode)
             End If
 
 

@@ -88,14 +88,14 @@ Partial Public Class XML
             Dim ShipToTradePartyFaxUniversalCommunication As XmlElement = Nothing
             Dim ShipToTradePartyFaxCompleteNumber As XmlElement = Nothing
             Dim ShipToTradePartyEmailURIUniversalCommunication As XmlElement = Nothing
-            Dim ShipToTradePartyEmailCompleteNumber As XmlElement = Nothing
+            Dim ShipToTradePartyEmailURIID As XmlElement = Nothing
             Dim ShipToTradePartyPostalTradeAddress As XmlElement = Nothing
             Dim ShipToTradePartyPostcodeCode As XmlElement = Nothing
             Dim ShipToTradePartyLineOne As XmlElement = Nothing
             Dim ShipToTradePartyLineTwo As XmlElement = Nothing
             Dim ShipToTradePartyLineThree As XmlElement = Nothing
             Dim ShipToTradePartyCityName As XmlElement = Nothing
-            Dim ShipToTradePartyCountryName As XmlElement = Nothing
+            Dim ShipToTradePartyCountryID As XmlElement = Nothing
             Dim tmpHave As Boolean = False
             ' Nothing fields are replaced with "" in the caller's data object itself, not in a
             ' copy. After this property runs, those fields read as empty strings.
@@ -196,11 +196,10 @@ Partial Public Class XML
                 End If
                 If Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.email) <> "" Then
                     ShipToTradePartyEmailURIUniversalCommunication = xmlDoc.CreateElement(PrefixRAM, "EmailURIUniversalCommunication", PrefixRAMURI)
-                    ' The e-mail address goes into a URIID child, not CompleteNumber, despite the
-                    ' variable name.
-                    ShipToTradePartyEmailCompleteNumber = xmlDoc.CreateElement(PrefixRAM, "URIID", PrefixRAMURI)
-                    ShipToTradePartyEmailCompleteNumber.InnerText = Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.email)
-                    ShipToTradePartyEmailURIUniversalCommunication.AppendChild(ShipToTradePartyEmailCompleteNumber)
+                    ' The e-mail address goes into a URIID child, not CompleteNumber.
+                    ShipToTradePartyEmailURIID = xmlDoc.CreateElement(PrefixRAM, "URIID", PrefixRAMURI)
+                    ShipToTradePartyEmailURIID.InnerText = Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.email)
+                    ShipToTradePartyEmailURIUniversalCommunication.AppendChild(ShipToTradePartyEmailURIID)
                     ShipToTradePartyDefinedTradeContact.AppendChild(ShipToTradePartyEmailURIUniversalCommunication)
                     tmpHave = True
                 End If
@@ -259,9 +258,9 @@ Partial Public Class XML
                 If Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.Country) <> "" Then
                     ' The element name is CountryID, so the Country field is written as an
                     ' identifier, not as a display name.
-                    ShipToTradePartyCountryName = xmlDoc.CreateElement(PrefixRAM, "CountryID", PrefixRAMURI)
-                    ShipToTradePartyCountryName.InnerText = Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.Country)
-                    ShipToTradePartyPostalTradeAddress.AppendChild(ShipToTradePartyCountryName)
+                    ShipToTradePartyCountryID = xmlDoc.CreateElement(PrefixRAM, "CountryID", PrefixRAMURI)
+                    ShipToTradePartyCountryID.InnerText = Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.Country)
+                    ShipToTradePartyPostalTradeAddress.AppendChild(ShipToTradePartyCountryID)
                 End If
                 ShipToTradeParty.AppendChild(ShipToTradePartyPostalTradeAddress)
             End If

@@ -22,7 +22,7 @@ Partial Public Class XML
         Dim SupplyChainTradeDeliveryNode As System.Xml.XmlElement = Nothing
         Dim SupplyChainTradeDeliveryrahmen As System.Xml.XmlElement = Nothing
         Dim SupplyChainEventNode As System.Xml.XmlElement = Nothing
-        Dim SupplyChainEventAbstractNode As System.Xml.XmlElement = Nothing
+        Dim DeliveryNoteChildNode As System.Xml.XmlElement = Nothing
         Dim xtmpcubeID As String = ""
         Dim DeliveryNoteReferencedDocumentNode As System.Xml.XmlElement = Nothing
         Dim FormattedIssueDateTimeNode As System.Xml.XmlElement = Nothing
@@ -227,18 +227,18 @@ Partial Public Class XML
                 If Err.Number = 0 Then
 
                     DeliveryNoteReferencedDocumentNode = xmlDoc.CreateElement(PrefixRAM, "DeliveryNoteReferencedDocument", PrefixRAMURI)
-                    SupplyChainEventAbstractNode = xmlDoc.CreateElement(PrefixRAM, "IssuerAssignedID", PrefixRAMURI)
-                    SupplyChainEventAbstractNode.InnerText = Trim(ZUGFeRDData.SupplyChain.DeliveryNote.ID)
+                    DeliveryNoteChildNode = xmlDoc.CreateElement(PrefixRAM, "IssuerAssignedID", PrefixRAMURI)
+                    DeliveryNoteChildNode.InnerText = Trim(ZUGFeRDData.SupplyChain.DeliveryNote.ID)
                     ' The same variable is reused for LineID below. The earlier node is already
                     ' appended, so reassigning it does not remove that node.
-                    DeliveryNoteReferencedDocumentNode.AppendChild(SupplyChainEventAbstractNode)
+                    DeliveryNoteReferencedDocumentNode.AppendChild(DeliveryNoteChildNode)
 
                     ' LineID is written between IssuerAssignedID and FormattedIssueDateTime, and
                     ' only when it is non-blank after trimming.
                     If Trim(ZUGFeRDData.SupplyChain.DeliveryNote.LineID) <> "" Then
-                        SupplyChainEventAbstractNode = xmlDoc.CreateElement(PrefixRAM, "LineID", PrefixRAMURI)
-                        SupplyChainEventAbstractNode.InnerText = Trim(ZUGFeRDData.SupplyChain.DeliveryNote.LineID)
-                        DeliveryNoteReferencedDocumentNode.AppendChild(SupplyChainEventAbstractNode)
+                        DeliveryNoteChildNode = xmlDoc.CreateElement(PrefixRAM, "LineID", PrefixRAMURI)
+                        DeliveryNoteChildNode.InnerText = Trim(ZUGFeRDData.SupplyChain.DeliveryNote.LineID)
+                        DeliveryNoteReferencedDocumentNode.AppendChild(DeliveryNoteChildNode)
                     End If
 
 

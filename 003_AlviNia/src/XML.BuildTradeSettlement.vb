@@ -25,14 +25,14 @@ Partial Public Class XML
         Dim xmlInvoice_X_PaymentReference As System.Xml.XmlElement = Nothing
         Dim xmlInvoice_X_InvoiceCurrencyCode As System.Xml.XmlElement = Nothing
         Dim intPaymentMeans As Integer
-        Dim ispartOfRTGS As Boolean
+        Dim UseDebtorAccount As Boolean
         Dim strNote As String
         Dim xmlNotes As System.Xml.XmlElement
         Dim intPaymentMeansCount As Integer
 
         xmlInvoice_X_CreditorReferenceID = Nothing
         intPaymentMeans = 0
-        ispartOfRTGS = False
+        UseDebtorAccount = False
         strNote = ""
 
         ' Element variables are declared once and reused on every loop pass. Each loop resets to
@@ -80,7 +80,7 @@ Partial Public Class XML
 
         Dim xmlPayment_TypeCode As System.Xml.XmlElement
         Dim xmlPayment As System.Xml.XmlElement
-        Dim xmlPayment_NotesID As System.Xml.XmlElement
+        Dim xmlPayment_DirectDebitID As System.Xml.XmlElement
         Dim xmlPayment_HouseBank As System.Xml.XmlElement
         Dim xmlPayment_HouseBank_Bank As System.Xml.XmlElement
         Dim xmlPayment_IBANID As System.Xml.XmlElement
@@ -107,7 +107,7 @@ Partial Public Class XML
         Dim xmlAllowanceChargeTradeTax As System.Xml.XmlElement
         Dim xmlAllowanceChargeTradeTax_CategoryCode As System.Xml.XmlElement
         Dim xmlAllowanceChargeTradeTax_TypeCode As System.Xml.XmlElement
-        Dim xmlAllowanceChargeTradeTax_CalculatedAmount As System.Xml.XmlElement
+        Dim xmlAllowanceChargeTradeTax_ApplicablePercent As System.Xml.XmlElement
         Dim xmlAllowanceChargeTradeTax_RateApplicablePercent As System.Xml.XmlElement
 
         Dim xmlLogisticsServiceCharge As System.Xml.XmlElement
@@ -117,7 +117,7 @@ Partial Public Class XML
         Dim xmlAppliedTradeTax As System.Xml.XmlElement
         Dim xmlAppliedTradeTax_CategoryCode As System.Xml.XmlElement
         Dim xmlAppliedTradeTax_TypeCode As System.Xml.XmlElement
-        Dim xmlAppliedTradeTax_CalculatedAmount As System.Xml.XmlElement
+        Dim xmlAppliedTradeTax_ApplicablePercent As System.Xml.XmlElement
         Dim xmlAppliedTradeTax_RateApplicablePercent As System.Xml.XmlElement
 
         Dim xmlTradePaymentTerms As System.Xml.XmlElement
@@ -253,17 +253,17 @@ Partial Public Class XML
                         ' as empty here before the guards further down set them to "".
                         If (Trim(xx_Payment_means0.DebtorFinancialAccount.IBANID) <> "" Or Trim(xx_Payment_means0.DebtorFinancialAccount.ProprietaryID) <> "") _
                             And (Trim(xx_Payment_means0.CreditorFinancialAccount.IBANID) = "" And Trim(xx_Payment_means0.CreditorFinancialAccount.ProprietaryID) = "") Then
-                            ispartOfRTGS = True
+                            UseDebtorAccount = True
 
                         ElseIf Trim(xx_Payment_means0.DebtorFinancialAccount.IBANID) = "" And Trim(xx_Payment_means0.DebtorFinancialAccount.ProprietaryID) = "" Then
-                            ispartOfRTGS = False
+                            UseDebtorAccount = False
 
                         ElseIf (Trim(xx_Payment_means0.DebtorFinancialAccount.IBANID) <> "" Or Trim(xx_Payment_means0.DebtorFinancialAccount.ProprietaryID) <> "") _
                             And xx_Payment_means0.TypeCode = iXML.Payment_Means.DirectDebit Then
-                            ispartOfRTGS = True
+                            UseDebtorAccount = True
 
                         Else
-                            ispartOfRTGS = False
+                            UseDebtorAccount = False
 
                         End If
 
@@ -278,7 +278,7 @@ Partial Public Class XML
                         ' All child elements are created fresh for each entry, so no node is ever
                         ' appended to two parents. Each element is attached below only if it
                         ' receives non-blank text.
-                        xmlPayment_NotesID = xmlDoc.CreateElement(PrefixRAM, "ID", PrefixRAMURI)
+                        xmlPayment_DirectDebitID = xmlDoc.CreateElement(PrefixRAM, "ID", PrefixRAMURI)
                         xmlPayment = xmlDoc.CreateElement(PrefixRAM, "SpecifiedTradeSettlementPaymentMeans", PrefixRAMURI)
                         xmlPayment_TypeCode = xmlDoc.CreateElement(PrefixRAM, "TypeCode", PrefixRAMURI)
                         xmlPayment_IBANID = xmlDoc.CreateElement(PrefixRAM, "IBANID", PrefixRAMURI)
@@ -355,11 +355,11 @@ ErgPayment_Free_Text:
                             ' The direct-debit ID is written only when both DirectDebitID and
                             ' DirectDebitAgencyID are non-blank. The agency goes into the
                             ' schemeAgencyID attribute. The ID text itself is not trimmed.
-                            xmlPayment_NotesID.InnerText = xx_Payment_means0.DirectDebitID
+                            xmlPayment_DirectDebitID.InnerText = xx_Payment_means0.DirectDebitID
                             If xx_Payment_means0.DirectDebitAgencyID.Trim <> "" Then
-                                xmlPayment_NotesID.SetAttribute("schemeAgencyID", Trim(xx_Payment_means0.DirectDebitAgencyID))
+                                xmlPayment_DirectDebitID.SetAttribute("schemeAgencyID", Trim(xx_Payment_means0.DirectDebitAgencyID))
                             End If
-                            xmlPayment.AppendChild(xmlPayment_NotesID)
+                            xmlPayment.AppendChild(xmlPayment_DirectDebitID)
                         End If
                         '/Lastschrift
 
@@ -376,7 +376,7 @@ ErgPayment_Free_Text:
                             ' creditor data under PayeePartyCreditorFinancialAccount and
                             ' PayeeSpecifiedCreditorFinancialInstitution. Each payment means entry
                             ' gets at most one of the two sides, never both.
-                            If ispartOfRTGS = True Then
+                            If UseDebtorAccount = True Then
 
                                 xmlPayment_HouseBank = xmlDoc.CreateElement(PrefixRAM, "PayerPartyDebtorFinancialAccount", PrefixRAMURI)
                                 xmlPayment_HouseBank_Bank = xmlDoc.CreateElement(PrefixRAM, "PayerSpecifiedDebtorFinancialInstitution", PrefixRAMURI)
@@ -872,9 +872,9 @@ ErgPayment_Free_Text:
                                         If tmpCategoryTradeTax0.CategoryCode.ToLower <> "o" Then
                                             If Trim(tmpCategoryTradeTax0.ApplicablePercent) <> "" AndAlso ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                                                 NormalizeAmount(tmpCategoryTradeTax0.ApplicablePercent, 2, False)
-                                                xmlAllowanceChargeTradeTax_CalculatedAmount = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
-                                                xmlAllowanceChargeTradeTax_CalculatedAmount.InnerText = Trim(tmpCategoryTradeTax0.ApplicablePercent.Replace(",", "."))
-                                                xmlAllowanceChargeTradeTax.AppendChild(xmlAllowanceChargeTradeTax_CalculatedAmount)
+                                                xmlAllowanceChargeTradeTax_ApplicablePercent = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
+                                                xmlAllowanceChargeTradeTax_ApplicablePercent.InnerText = Trim(tmpCategoryTradeTax0.ApplicablePercent.Replace(",", "."))
+                                                xmlAllowanceChargeTradeTax.AppendChild(xmlAllowanceChargeTradeTax_ApplicablePercent)
                                             End If
 
                                             If Trim(tmpCategoryTradeTax0.RateApplicablePercent) <> "" AndAlso ZUGfeRDStandard <> iXML.ZUGFeRDVersion.ZUGFeRD Then
@@ -970,7 +970,7 @@ ErgPayment_Free_Text:
                 If (Trim(tmpAppliedTradeTax0.ApplicablePercent) <> "" And Trim(tmpAppliedTradeTax0.ApplicablePercent) <> "0" And Trim(tmpAppliedTradeTax0.ApplicablePercent) <> "0.00") Or (Trim(tmpAppliedTradeTax0.RateApplicablePercent) <> "" And Trim(tmpAppliedTradeTax0.RateApplicablePercent) <> "0" And Trim(tmpAppliedTradeTax0.RateApplicablePercent) <> "0.00") Then
                     xmlAppliedTradeTax_TypeCode = Nothing
                     xmlAppliedTradeTax_CategoryCode = Nothing
-                    xmlAppliedTradeTax_CalculatedAmount = Nothing
+                    xmlAppliedTradeTax_ApplicablePercent = Nothing
                     xmlAppliedTradeTax_RateApplicablePercent = Nothing
                     xmlAppliedTradeTax = Nothing
                     xmlAppliedTradeTax = xmlDoc.CreateElement(PrefixRAM, "AppliedTradeTax", PrefixRAMURI)
@@ -996,9 +996,9 @@ ErgPayment_Free_Text:
                         ' CategoryCode, ApplicablePercent, RateApplicablePercent.
                         If Trim(tmpAppliedTradeTax0.ApplicablePercent) <> "" AndAlso ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                             NormalizeAmount(tmpAppliedTradeTax0.ApplicablePercent, 2, False)
-                            xmlAppliedTradeTax_CalculatedAmount = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
-                            xmlAppliedTradeTax_CalculatedAmount.InnerText = Trim(tmpAppliedTradeTax0.ApplicablePercent.Replace(",", "."))
-                            xmlAppliedTradeTax.AppendChild(xmlAppliedTradeTax_CalculatedAmount)
+                            xmlAppliedTradeTax_ApplicablePercent = xmlDoc.CreateElement(PrefixRAM, "ApplicablePercent", PrefixRAMURI)
+                            xmlAppliedTradeTax_ApplicablePercent.InnerText = Trim(tmpAppliedTradeTax0.ApplicablePercent.Replace(",", "."))
+                            xmlAppliedTradeTax.AppendChild(xmlAppliedTradeTax_ApplicablePercent)
                         End If
 
                         If Trim(tmpAppliedTradeTax0.RateApplicablePercent) <> "" AndAlso ZUGfeRDStandard <> iXML.ZUGFeRDVersion.ZUGFeRD Then

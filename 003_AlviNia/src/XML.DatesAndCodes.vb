@@ -23,9 +23,9 @@ Partial Public Class XML
             Dim LineIDElement As XmlElement = Nothing
             Dim NoteElement As XmlElement = Nothing
             Dim ItemNote As iXML.TradeItemNote = Nothing
-            Dim sub1_result As XmlElement = Nothing
-            Dim sub2_result As XmlElement = Nothing
-            Dim sub3_result As XmlElement = Nothing
+            Dim ContentElement As XmlElement = Nothing
+            Dim ContentCodeElement As XmlElement = Nothing
+            Dim SubjectCodeElement As XmlElement = Nothing
             Dim sub4_result As XmlElement = Nothing
 
             ' The element exists only if there is a line ID or the first note's first content line
@@ -91,21 +91,21 @@ nextstep:
                                             If ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.extended Then
                                                 'content code
                                                 If Trim(ItemNote.ContentCode) <> "" Then
-                                                    sub2_result = xmlDoc.CreateElement(PrefixRAM, "ContentCode", PrefixRAMURI)
-                                                    sub2_result.InnerText = Trim(ItemNote.ContentCode)
-                                                    NoteElement.AppendChild(sub2_result)
+                                                    ContentCodeElement = xmlDoc.CreateElement(PrefixRAM, "ContentCode", PrefixRAMURI)
+                                                    ContentCodeElement.InnerText = Trim(ItemNote.ContentCode)
+                                                    NoteElement.AppendChild(ContentCodeElement)
                                                 End If
                                             End If
 
                                             If Trim(ItemNote.Content(0)) <> "" Then
-                                                Dim dummy As String
+                                                Dim ContentLine As String
 
                                                 'die Note kann aus mehreren Zeilen bestehen
-                                                For Each dummy In ItemNote.Content
-                                                    If Trim(dummy) <> "" Then
-                                                        sub1_result = xmlDoc.CreateElement(PrefixRAM, "Content", PrefixRAMURI)
-                                                        sub1_result.InnerText = Trim(dummy)
-                                                        NoteElement.AppendChild(sub1_result)
+                                                For Each ContentLine In ItemNote.Content
+                                                    If Trim(ContentLine) <> "" Then
+                                                        ContentElement = xmlDoc.CreateElement(PrefixRAM, "Content", PrefixRAMURI)
+                                                        ContentElement.InnerText = Trim(ContentLine)
+                                                        NoteElement.AppendChild(ContentElement)
                                                     End If
                                                 Next
                                             End If
@@ -113,9 +113,9 @@ nextstep:
                                             If Not ZUGFeRDData.SpecifiedExchangedDocumentContext.GuidelineSpecifiedDocumentContextParameter = iXML.ZUGFeRDProfile.basic Then
                                                 'subject code
                                                 If Trim(ItemNote.SubjectCode) <> "" Then
-                                                    sub3_result = xmlDoc.CreateElement(PrefixRAM, "SubjectCode", PrefixRAMURI)
-                                                    sub3_result.InnerText = Trim(ItemNote.SubjectCode)
-                                                    NoteElement.AppendChild(sub3_result)
+                                                    SubjectCodeElement = xmlDoc.CreateElement(PrefixRAM, "SubjectCode", PrefixRAMURI)
+                                                    SubjectCodeElement.InnerText = Trim(ItemNote.SubjectCode)
+                                                    NoteElement.AppendChild(SubjectCodeElement)
                                                 End If
                                             End If
                                             xmlElement.AppendChild(NoteElement)

@@ -74,14 +74,14 @@ Partial Public Class XML
     Private Sub Parse_OneSpecifiedAdvancePayment(ByVal Node As XmlNode, Optional ByVal ID As Integer = 0, Optional ByVal Count As Integer = 0)
         On Error Resume Next
 
-        Dim Value As String
+        Dim InvoiceCurrency As String
         Dim Amount As String
         Dim xTmp As XmlDocument = New XmlDocument()
         Dim nl As XmlNodeList = Nothing
 
         ' Advance payment amounts take no currencyID attribute and always use the invoice
         ' currency. If that is not set yet, the currency ends up empty.
-        Value = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+        InvoiceCurrency = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
 
         ' A standalone copy of the payment lets GetElementsByTagName search only inside this
         ' payment, not the whole invoice.
@@ -93,22 +93,22 @@ Partial Public Class XML
 
         If Amount <> "" Then
             ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).PaidAmount.f = Amount
-            If Value Is Nothing Then Value = ""
-            ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).PaidAmount.CurrencyID = Value
+            If InvoiceCurrency Is Nothing Then InvoiceCurrency = ""
+            ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).PaidAmount.CurrencyID = InvoiceCurrency
         End If
 
         Dim sDateTimeFormat As String = "format"
         Dim sDocDateFormat As String = ""
-        Dim sDueDate As String = GetXMLValue("ram:DateTimeString", Node, "ram:FormattedReceivedDateTime", sDateTimeFormat, sDocDateFormat)
-        If sDueDate Is Nothing Then sDueDate = ""
-        If Trim(sDueDate) = "" Then sDueDate = GetXMLValue("DateTimeString", Node, "FormattedReceivedDateTime", sDateTimeFormat, sDocDateFormat)
-        If sDueDate Is Nothing Then sDueDate = ""
-        If sDueDate <> "" Then
+        Dim sReceivedDate As String = GetXMLValue("ram:DateTimeString", Node, "ram:FormattedReceivedDateTime", sDateTimeFormat, sDocDateFormat)
+        If sReceivedDate Is Nothing Then sReceivedDate = ""
+        If Trim(sReceivedDate) = "" Then sReceivedDate = GetXMLValue("DateTimeString", Node, "FormattedReceivedDateTime", sDateTimeFormat, sDocDateFormat)
+        If sReceivedDate Is Nothing Then sReceivedDate = ""
+        If sReceivedDate <> "" Then
             ' The date format defaults to 102 when none came back. Both lines are needed because
             ' .Trim fails on Nothing.
             If sDocDateFormat Is Nothing Then sDocDateFormat = "102"
             If sDocDateFormat.Trim = "" Then sDocDateFormat = "102"
-            ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).ReceivedDateTime = sDueDate
+            ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).ReceivedDateTime = sReceivedDate
             ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).ReceivedDateTimeFormat = sDocDateFormat
         End If
 
@@ -146,8 +146,8 @@ Partial Public Class XML
                     If Trim(Amount) = "" Then Amount = GetXMLValue("CalculatedAmount", CType(n, XmlNode), "CalculatedAmount", "", "")
                     If Amount Is Nothing Then Amount = ""
                     ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).IncludedTradeTax(p).CalculatedAmount.f = Amount
-                    ' Tax amounts of an advance payment share the invoice currency held in Value.
-                    ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).IncludedTradeTax(p).CalculatedAmount.CurrencyID = Value
+                    ' Tax amounts of an advance payment share the invoice currency held in InvoiceCurrency.
+                    ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).IncludedTradeTax(p).CalculatedAmount.CurrencyID = InvoiceCurrency
 
                     ' Mehrwertsteuerkennung von Deutschland ("VAT")
                     Dim Type As String = GetXMLValue("ram:TypeCode", CType(n, XmlNode), "ram:TypeCode", "", "")
@@ -257,10 +257,10 @@ Partial Public Class XML
         On Error Resume Next
 
         ' This is the attribute name asked for on each amount. The value that comes back in
-        ' CalculatedAmount is used as the currency.
-        Dim currencyID As String = "currencyID"
-        Dim L_Value As String = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
-        Dim CalculatedAmount As String = ""
+        ' AmountCurrency is used as the currency.
+        Dim CurrencyAttributeName As String = "currencyID"
+        Dim InvoiceCurrency As String = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+        Dim AmountCurrency As String = ""
         Dim Amount As String
 
         Dim Percent As String
@@ -322,19 +322,19 @@ Partial Public Class XML
         End If
 
         ' Steuerbetrag
-        CalculatedAmount = ""
-        Amount = GetXMLValue("ram:CalculatedAmount", Node, "ram:CalculatedAmount", currencyID, CalculatedAmount)
+        AmountCurrency = ""
+        Amount = GetXMLValue("ram:CalculatedAmount", Node, "ram:CalculatedAmount", CurrencyAttributeName, AmountCurrency)
         If Amount Is Nothing Then Amount = ""
-        If Trim(Amount) = "" Then Amount = GetXMLValue("CalculatedAmount", Node, "CalculatedAmount", currencyID, CalculatedAmount)
+        If Trim(Amount) = "" Then Amount = GetXMLValue("CalculatedAmount", Node, "CalculatedAmount", CurrencyAttributeName, AmountCurrency)
         If Amount <> "" Then
             NormalizeAmount(Amount, 2, False)
             ZUGFeRDData.TradeSettlement.TradeTAX(ID).CalculatedAmount.f = Amount
             ' Without a currencyID attribute the amount takes the invoice currency. Example: an
             ' attribute value of USD is kept, and no attribute with invoice currency EUR gives
             ' EUR.
-            If CalculatedAmount = "" Then CalculatedAmount = L_Value
-            If CalculatedAmount <> "" Then
-                ZUGFeRDData.TradeSettlement.TradeTAX(ID).CalculatedAmount.CurrencyID = CalculatedAmount
+            If AmountCurrency = "" Then AmountCurrency = InvoiceCurrency
+            If AmountCurrency <> "" Then
+                ZUGFeRDData.TradeSettlement.TradeTAX(ID).CalculatedAmount.CurrencyID = AmountCurrency
             Else
                 ZUGFeRDData.TradeSettlement.TradeTAX(ID).CalculatedAmount.CurrencyID = ""
             End If
@@ -342,48 +342,48 @@ Partial Public Class XML
 
 
         ' Basisbetrag
-        CalculatedAmount = ""
-        Amount = GetXMLValue("ram:BasisAmount", Node, "ram:BasisAmount", currencyID, CalculatedAmount)
+        AmountCurrency = ""
+        Amount = GetXMLValue("ram:BasisAmount", Node, "ram:BasisAmount", CurrencyAttributeName, AmountCurrency)
         If Amount Is Nothing Then Amount = ""
-        If Trim(Amount) = "" Then Amount = GetXMLValue("BasisAmount", Node, "BasisAmount", currencyID, CalculatedAmount)
+        If Trim(Amount) = "" Then Amount = GetXMLValue("BasisAmount", Node, "BasisAmount", CurrencyAttributeName, AmountCurrency)
         If Amount <> "" Then
             NormalizeAmount(Amount, 2, False)
             ZUGFeRDData.TradeSettlement.TradeTAX(ID).BasisAmount.f = Amount
-            If CalculatedAmount = "" Then CalculatedAmount = L_Value
-            If CalculatedAmount <> "" Then
-                ZUGFeRDData.TradeSettlement.TradeTAX(ID).BasisAmount.CurrencyID = CalculatedAmount
+            If AmountCurrency = "" Then AmountCurrency = InvoiceCurrency
+            If AmountCurrency <> "" Then
+                ZUGFeRDData.TradeSettlement.TradeTAX(ID).BasisAmount.CurrencyID = AmountCurrency
             Else
                 ZUGFeRDData.TradeSettlement.TradeTAX(ID).BasisAmount.CurrencyID = ""
             End If
         End If
 
         ' Summe der Positionsbeträge
-        CalculatedAmount = ""
-        Amount = GetXMLValue("ram:LineTotalBasisAmount", Node, "ram:LineTotalBasisAmount", currencyID, CalculatedAmount)
+        AmountCurrency = ""
+        Amount = GetXMLValue("ram:LineTotalBasisAmount", Node, "ram:LineTotalBasisAmount", CurrencyAttributeName, AmountCurrency)
         If Amount Is Nothing Then Amount = ""
-        If Trim(Amount) = "" Then Amount = GetXMLValue("LineTotalBasisAmount", Node, "LineTotalBasisAmount", currencyID, CalculatedAmount)
+        If Trim(Amount) = "" Then Amount = GetXMLValue("LineTotalBasisAmount", Node, "LineTotalBasisAmount", CurrencyAttributeName, AmountCurrency)
         If Amount <> "" Then
             NormalizeAmount(Amount, 2, False)
             ZUGFeRDData.TradeSettlement.TradeTAX(ID).LineTotalBasisAmount.f = Amount
-            If CalculatedAmount = "" Then CalculatedAmount = L_Value
-            If CalculatedAmount <> "" Then
-                ZUGFeRDData.TradeSettlement.TradeTAX(ID).LineTotalBasisAmount.CurrencyID = CalculatedAmount
+            If AmountCurrency = "" Then AmountCurrency = InvoiceCurrency
+            If AmountCurrency <> "" Then
+                ZUGFeRDData.TradeSettlement.TradeTAX(ID).LineTotalBasisAmount.CurrencyID = AmountCurrency
             Else
                 ZUGFeRDData.TradeSettlement.TradeTAX(ID).LineTotalBasisAmount.CurrencyID = ""
             End If
         End If
 
         ' Basisbetrag für Zu- und Abschläge
-        CalculatedAmount = ""
-        Amount = GetXMLValue("ram:AllowanceChargeBasisAmount", Node, "ram:AllowanceChargeBasisAmount", currencyID, CalculatedAmount)
+        AmountCurrency = ""
+        Amount = GetXMLValue("ram:AllowanceChargeBasisAmount", Node, "ram:AllowanceChargeBasisAmount", CurrencyAttributeName, AmountCurrency)
         If Amount Is Nothing Then Amount = ""
-        If Trim(Amount) = "" Then Amount = GetXMLValue("AllowanceChargeBasisAmount", Node, "AllowanceChargeBasisAmount", currencyID, CalculatedAmount)
+        If Trim(Amount) = "" Then Amount = GetXMLValue("AllowanceChargeBasisAmount", Node, "AllowanceChargeBasisAmount", CurrencyAttributeName, AmountCurrency)
         If Amount <> "" Then
             NormalizeAmount(Amount, 2, False)
             ZUGFeRDData.TradeSettlement.TradeTAX(ID).AllowanceChargeBasisAmount.f = Amount
-            If CalculatedAmount = "" Then CalculatedAmount = L_Value
-            If CalculatedAmount <> "" Then
-                ZUGFeRDData.TradeSettlement.TradeTAX(ID).AllowanceChargeBasisAmount.CurrencyID = CalculatedAmount
+            If AmountCurrency = "" Then AmountCurrency = InvoiceCurrency
+            If AmountCurrency <> "" Then
+                ZUGFeRDData.TradeSettlement.TradeTAX(ID).AllowanceChargeBasisAmount.CurrencyID = AmountCurrency
             Else
                 ZUGFeRDData.TradeSettlement.TradeTAX(ID).AllowanceChargeBasisAmount.CurrencyID = ""
             End If

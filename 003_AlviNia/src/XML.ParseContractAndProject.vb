@@ -10,14 +10,14 @@ Partial Public Class XML
         On Error Resume Next
         Dim xmlDOM As New XmlDocument
         Dim format As String
-        Dim RootName As String
+        Dim DateFormatCode As String
         Dim RefNode As XmlNode
         Dim SubNode As XmlNode
         Dim Document_Date As String
         Dim IssuerAssignedID As String
 
         format = "format"
-        RootName = ""
+        DateFormatCode = ""
         RefNode = Nothing
         SubNode = Nothing
 
@@ -25,18 +25,18 @@ Partial Public Class XML
         ' Date lookups go from the "ram:" prefixed name to the unprefixed one, and each runs only
         ' while nothing has been found yet.
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("ram:DateTimeString", Node, "ram:FormattedIssueDateTime", format, RootName)
+            Document_Date = GetXMLValue("ram:DateTimeString", Node, "ram:FormattedIssueDateTime", format, DateFormatCode)
         End If
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("DateTimeString", Node, "FormattedIssueDateTime", format, RootName)
+            Document_Date = GetXMLValue("DateTimeString", Node, "FormattedIssueDateTime", format, DateFormatCode)
         End If
         If Document_Date.Trim = "" Then
-            Call GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", format, RootName)
+            Call GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", format, DateFormatCode)
         End If
         IssuerAssignedID = Me.GetXMLValue("ram:IssueDateTime", Node, "ram:IssuerAssignedID", "", "")
 
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("FormattedIssueDateTime", Node, "FormattedIssueDateTime", format, RootName)
+            Document_Date = GetXMLValue("FormattedIssueDateTime", Node, "FormattedIssueDateTime", format, DateFormatCode)
         End If
         If Trim(IssuerAssignedID) = "" Then
             IssuerAssignedID = Me.GetXMLValue("IssuerAssignedID", Node, "IssuerAssignedID", "", "")
@@ -48,13 +48,13 @@ Partial Public Class XML
             Me.ZUGFeRDData.TradeSettlement.ContractReferencedDocument.IssuerAssignedID = IssuerAssignedID
         End If
 
-        ' RootName comes back from the lookups through ByRef and is stored as the date format only
+        ' DateFormatCode comes back from the lookups through ByRef and is stored as the date format only
         ' together with a found date.
         If Document_Date <> "" Then
             Me.ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_Date = Document_Date
-            If RootName Is Nothing Then RootName = ""
-            If RootName <> "" Then
-                Me.ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat = RootName
+            If DateFormatCode Is Nothing Then DateFormatCode = ""
+            If DateFormatCode <> "" Then
+                Me.ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat = DateFormatCode
             End If
         End If
         ' Clears any error left by statements skipped under On Error Resume Next.
@@ -245,14 +245,14 @@ Partial Public Class XML
         On Error Resume Next
         Dim xmlDOM As New XmlDocument
         Dim formatIN As String
-        Dim RootNameIN As String
+        Dim AttributeValue As String
 
         formatIN = "format"
-        RootNameIN = ""
+        AttributeValue = ""
 
         Dim ID As String
         Dim FileName As String
-        Dim MimeType As String
+        Dim AttachmentText As String
         Dim DateString As String
         Dim RootNameFormat As String
         Dim BuyerAssignedID As String
@@ -265,7 +265,7 @@ Partial Public Class XML
         Dim Name As String
         ID = ""
         DateString = ""
-        MimeType = ""
+        AttachmentText = ""
         Dim SizeOfBuyerAdditionalReferencedDocument As Integer = 0
         RefNode = Nothing
         LineID = ""
@@ -292,23 +292,23 @@ Partial Public Class XML
         ' Lookups go from the prefixed qdt and ram names to the unprefixed ones. Each runs only
         ' while the date is still blank, so the first non-blank hit wins.
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("qdt:DateTimeString", Node, "ram:FormattedIssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("qdt:DateTimeString", Node, "ram:FormattedIssueDateTime", formatIN, AttributeValue)
         End If
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("qdt:DateTimeString", Node, "ram:FormattedIssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("qdt:DateTimeString", Node, "ram:FormattedIssueDateTime", formatIN, AttributeValue)
         End If
 
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("ram:DateTimeString", Node, "ram:FormattedIssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("ram:DateTimeString", Node, "ram:FormattedIssueDateTime", formatIN, AttributeValue)
         End If
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("DateTimeString", Node, "FormattedIssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("DateTimeString", Node, "FormattedIssueDateTime", formatIN, AttributeValue)
         End If
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", formatIN, AttributeValue)
         End If
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("IssueDateTime", Node, "IssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("IssueDateTime", Node, "IssueDateTime", formatIN, AttributeValue)
         End If
 
         If Trim(LineID) = "" Then
@@ -343,38 +343,38 @@ Partial Public Class XML
         End If
 
         If Trim(Document_Date) = "" Then
-            Document_Date = GetXMLValue("IssueDateTime", Node, "IssueDateTime", formatIN, RootNameIN)
+            Document_Date = GetXMLValue("IssueDateTime", Node, "IssueDateTime", formatIN, AttributeValue)
         End If
 
         ' URIID is preferred, and ram:ID is read only when URIID comes back blank. Either one
         ' overwrites an ID stored earlier.
-        ID = GetXMLValue("ram:URIID", Node, "ram:URIID", formatIN, RootNameIN)
+        ID = GetXMLValue("ram:URIID", Node, "ram:URIID", formatIN, AttributeValue)
         If ID <> "" Then
             Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).ID = ID
         End If
 
         If ID Is Nothing Then ID = ""
         If ID.Trim = "" Then
-            ID = GetXMLValue("ram:ID", Node, "ram:ID", formatIN, RootNameIN)
+            ID = GetXMLValue("ram:ID", Node, "ram:ID", formatIN, AttributeValue)
             If ID <> "" Then
                 Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).ID = ID
             End If
         End If
 
-        Name = GetXMLValue("ram:Name", Node, "ram:Name", formatIN, RootNameIN)
+        Name = GetXMLValue("ram:Name", Node, "ram:Name", formatIN, AttributeValue)
         If Name <> "" Then
             Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Name = Name
         End If
 
         RootNameFormat = "filename"
         FileName = ""
-        MimeType = GetXMLValue("ram:AttachmentBinaryObject", Node, "ram:AttachmentBinaryObject", RootNameFormat, FileName)
-        If MimeType <> "" Then
+        AttachmentText = GetXMLValue("ram:AttachmentBinaryObject", Node, "ram:AttachmentBinaryObject", RootNameFormat, FileName)
+        If AttachmentText <> "" Then
             ' The element text returned here is kept in the mimeCode field, and
             ' GetAdditionalReferencedFile decodes that field as Base64. The FileName variable is
             ' filled through the ByRef argument and is stored as the file name only when the text
             ' is non-empty.
-            Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).AttachmentBinaryObject.mimeCode = MimeType
+            Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).AttachmentBinaryObject.mimeCode = AttachmentText
             If FileName <> "" Then
                 Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).AttachmentBinaryObject.FileName = FileName
             End If
@@ -385,15 +385,15 @@ Partial Public Class XML
         ' field, not into FileName.
         RootNameFormat = "mimeCode"
         FileName = ""
-        MimeType = GetXMLValue("ram:AttachmentBinaryObject", Node, "ram:AttachmentBinaryObject", RootNameFormat, FileName)
-        If MimeType <> "" Then
-            Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).AttachmentBinaryObject.mimeCode = MimeType
+        AttachmentText = GetXMLValue("ram:AttachmentBinaryObject", Node, "ram:AttachmentBinaryObject", RootNameFormat, FileName)
+        If AttachmentText <> "" Then
+            Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).AttachmentBinaryObject.mimeCode = AttachmentText
             If FileName <> "" Then
                 Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).AttachmentBinaryObject.MimeType = FileName
             End If
         End If
 
-        IssuerAssignedID = GetXMLValue("ram:IssuerAssignedID", Node, "ram:IssuerAssignedID", formatIN, RootNameIN)
+        IssuerAssignedID = GetXMLValue("ram:IssuerAssignedID", Node, "ram:IssuerAssignedID", formatIN, AttributeValue)
         If IssuerAssignedID <> "" Then
             Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).IssuerAssignedID = IssuerAssignedID
         End If
@@ -402,15 +402,15 @@ Partial Public Class XML
         ' Without one, Document_Date and Document_DateFormat keep their earlier values.
         If Document_Date <> "" Then
             If TypeCode.Trim = "" Then
-                TypeCode = GetXMLValue("ram:TypeCode", Node, "ram:TypeCode", formatIN, RootNameIN)
+                TypeCode = GetXMLValue("ram:TypeCode", Node, "ram:TypeCode", formatIN, AttributeValue)
                 If TypeCode <> "" Then
                     Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).TypeCode = TypeCode
                 End If
             End If
             Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_Date = Document_Date
-            If RootNameIN Is Nothing Then RootNameIN = ""
-            If RootNameIN <> "" Then
-                Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat = RootNameIN
+            If AttributeValue Is Nothing Then AttributeValue = ""
+            If AttributeValue <> "" Then
+                Me.ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat = AttributeValue
             End If
         End If
         Err.Clear()

@@ -25,8 +25,8 @@ Partial Public Class XML
         ' own field unset.
         On Error Resume Next
 
-        Dim Currency As String = ""
-        Dim Currency_Attribute As String = ""
+        Dim AttributeValue As String = ""
+        Dim AttributeName As String = ""
 
         Dim Value As String
 
@@ -79,14 +79,14 @@ Partial Public Class XML
                     End If
                 End If
 
-                ' Currency is reset before each lookup so an attribute value read for an earlier
+                ' AttributeValue is reset before each lookup so an attribute value read for an earlier
                 ' field is not carried over.
-                Currency = ""
-                Currency_Attribute = "currencyID"
-                Value = GetXMLValue("ram:ChargeAmount", Node, "ram:GrossPriceProductTradePrice", Currency_Attribute, Currency)
+                AttributeValue = ""
+                AttributeName = "currencyID"
+                Value = GetXMLValue("ram:ChargeAmount", Node, "ram:GrossPriceProductTradePrice", AttributeName, AttributeValue)
 
                 If Trim(Value) = "" Then
-                    Value = GetXMLValue("ChargeAmount", Node, "GrossPriceProductTradePrice", Currency_Attribute, Currency)
+                    Value = GetXMLValue("ChargeAmount", Node, "GrossPriceProductTradePrice", AttributeName, AttributeValue)
                 End If
                 If Value Is Nothing Then Value = ""
                 If Not Value = "" Then
@@ -95,39 +95,39 @@ Partial Public Class XML
                     ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.Amount = Value.Trim.Replace(",", ".")
                     ' When the amount has no currencyID attribute, the invoice currency is used
                     ' instead.
-                    If Currency = "" Then Currency = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
-                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.CurrencyID = Currency
+                    If AttributeValue = "" Then AttributeValue = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.CurrencyID = AttributeValue
                 End If
 
-                Currency = ""
-                Currency_Attribute = "currencyID"
+                AttributeValue = ""
+                AttributeName = "currencyID"
                 Value = ""
-                Value = GetXMLValue("ram:ChargeAmount", Node, "ram:NetPriceProductTradePrice", Currency_Attribute, Currency)
+                Value = GetXMLValue("ram:ChargeAmount", Node, "ram:NetPriceProductTradePrice", AttributeName, AttributeValue)
                 If Value Is Nothing Then Value = ""
                 If Trim(Value) = "" Then
-                    Value = GetXMLValue("ChargeAmount", Node, "NetPriceProductTradePrice", Currency_Attribute, Currency)
+                    Value = GetXMLValue("ChargeAmount", Node, "NetPriceProductTradePrice", AttributeName, AttributeValue)
                 End If
                 If Not Value = "" Then
                     NormalizeAmount(Value, 4, False)
                     ZUGFeRDData.TradeItems(ID).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.Amount = Value.Trim.Replace(",", ".")
-                    If Currency = "" Then Currency = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
-                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.CurrencyID = Currency
+                    If AttributeValue = "" Then AttributeValue = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.CurrencyID = AttributeValue
                 End If
-                Currency = ""
+                AttributeValue = ""
                 ' The same variable receives the unitCode attribute here. The quantity itself is
                 ' stored as text without normalising.
-                Currency_Attribute = "unitCode"
+                AttributeName = "unitCode"
                 Dim BasisQuantity As String = ""
-                BasisQuantity = GetXMLValue("ram:BasisQuantity", Node, "ram:NetPriceProductTradePrice", Currency_Attribute, Currency)
+                BasisQuantity = GetXMLValue("ram:BasisQuantity", Node, "ram:NetPriceProductTradePrice", AttributeName, AttributeValue)
 
                 If Trim(BasisQuantity) = "" Then
-                    BasisQuantity = GetXMLValue("BasisQuantity", Node, "NetPriceProductTradePrice", Currency_Attribute, Currency)
+                    BasisQuantity = GetXMLValue("BasisQuantity", Node, "NetPriceProductTradePrice", AttributeName, AttributeValue)
                 End If
                 If BasisQuantity Is Nothing Then BasisQuantity = ""
                 If Not BasisQuantity = "" Then
 
                     ZUGFeRDData.TradeItems(ID).TradeAgreement.NetPriceProductTradePrice.BasisQuantity.BasisQuantity = BasisQuantity
-                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.NetPriceProductTradePrice.BasisQuantity.UnitCode = Currency
+                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.NetPriceProductTradePrice.BasisQuantity.UnitCode = AttributeValue
 
                 End If
 
@@ -144,8 +144,8 @@ Partial Public Class XML
 
                         If Not BuyerOrderReferencedDocument Is Nothing Then
 
-                            Currency = ""
-                            Currency_Attribute = "format"
+                            AttributeValue = ""
+                            AttributeName = "format"
 
                             ' An empty attribute name means no attribute is read for this field.
                             tmp = GetXMLValue("ram:IssuerAssignedID", BuyerOrderReferencedDocument, "ram:BuyerOrderReferencedDocument", "", "")
@@ -174,17 +174,17 @@ Partial Public Class XML
                             ' The date is looked up under FormattedIssueDateTime, and its format
                             ' attribute goes to Document_DateFormat only when that attribute is
                             ' present.
-                            tmp = GetXMLValue("qdt:DateTimeString", BuyerOrderReferencedDocument, "ram:FormattedIssueDateTime", Currency_Attribute, Currency)
+                            tmp = GetXMLValue("qdt:DateTimeString", BuyerOrderReferencedDocument, "ram:FormattedIssueDateTime", AttributeName, AttributeValue)
                             If tmp Is Nothing Then tmp = ""
                             If tmp = "" Then
-                                tmp = GetXMLValue("DateTimeString", BuyerOrderReferencedDocument, "FormattedIssueDateTime", Currency_Attribute, Currency)
+                                tmp = GetXMLValue("DateTimeString", BuyerOrderReferencedDocument, "FormattedIssueDateTime", AttributeName, AttributeValue)
                             End If
                             If tmp Is Nothing Then tmp = ""
                             If Not tmp = "" Then
 
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.BuyerOrderReferencedDocument.Document_Date = tmp
-                                If Not Currency Is Nothing Then
-                                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.BuyerOrderReferencedDocument.Document_DateFormat = Currency
+                                If Not AttributeValue Is Nothing Then
+                                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.BuyerOrderReferencedDocument.Document_DateFormat = AttributeValue
                                 End If
 
                             End If
@@ -202,8 +202,8 @@ Partial Public Class XML
                         Dim tmp As String
 
                         If Not QuotationReferencedDocument Is Nothing Then
-                            Currency = ""
-                            Currency_Attribute = "format"
+                            AttributeValue = ""
+                            AttributeName = "format"
 
                             tmp = GetXMLValue("ram:IssuerAssignedID", QuotationReferencedDocument, "ram:QuotationReferencedDocument", "", "")
 
@@ -227,16 +227,16 @@ Partial Public Class XML
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.QuotationReferencedDocument.LineID = tmp
                             End If
 
-                            tmp = GetXMLValue("qdt:DateTimeString", QuotationReferencedDocument, "ram:FormattedIssueDateTime", Currency_Attribute, Currency)
+                            tmp = GetXMLValue("qdt:DateTimeString", QuotationReferencedDocument, "ram:FormattedIssueDateTime", AttributeName, AttributeValue)
                             If tmp Is Nothing Then tmp = ""
                             If tmp = "" Then
-                                tmp = GetXMLValue("DateTimeString", QuotationReferencedDocument, "FormattedIssueDateTime", Currency_Attribute, Currency)
+                                tmp = GetXMLValue("DateTimeString", QuotationReferencedDocument, "FormattedIssueDateTime", AttributeName, AttributeValue)
                             End If
                             If tmp Is Nothing Then tmp = ""
                             If Not tmp = "" Then
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.QuotationReferencedDocument.Document_Date = tmp
-                                If Not Currency Is Nothing Then
-                                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.QuotationReferencedDocument.Document_DateFormat = Currency
+                                If Not AttributeValue Is Nothing Then
+                                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.QuotationReferencedDocument.Document_DateFormat = AttributeValue
                                 End If
                             End If
                         End If
@@ -251,8 +251,8 @@ Partial Public Class XML
                         Dim tmp As String
 
                         If Not ContractReferencedDocument Is Nothing Then
-                            Currency = ""
-                            Currency_Attribute = "format"
+                            AttributeValue = ""
+                            AttributeName = "format"
 
                             tmp = GetXMLValue("ram:IssuerAssignedID", ContractReferencedDocument, "ram:ContractReferencedDocument", "", "")
                             If tmp Is Nothing Then tmp = ""
@@ -274,16 +274,16 @@ Partial Public Class XML
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.ContractReferencedDocument.LineID = tmp
                             End If
 
-                            tmp = GetXMLValue("qdt:DateTimeString", ContractReferencedDocument, "ram:FormattedIssueDateTime", Currency_Attribute, Currency)
+                            tmp = GetXMLValue("qdt:DateTimeString", ContractReferencedDocument, "ram:FormattedIssueDateTime", AttributeName, AttributeValue)
                             If tmp Is Nothing Then tmp = ""
                             If tmp = "" Then
-                                tmp = GetXMLValue("DateTimeString", ContractReferencedDocument, "FormattedIssueDateTime", Currency_Attribute, Currency)
+                                tmp = GetXMLValue("DateTimeString", ContractReferencedDocument, "FormattedIssueDateTime", AttributeName, AttributeValue)
                             End If
                             If tmp Is Nothing Then tmp = ""
                             If Not tmp = "" Then
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.ContractReferencedDocument.Document_Date = tmp
-                                If Not Currency Is Nothing Then
-                                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.ContractReferencedDocument.Document_DateFormat = Currency
+                                If Not AttributeValue Is Nothing Then
+                                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.ContractReferencedDocument.Document_DateFormat = AttributeValue
                                 End If
                             End If
                         End If
@@ -304,8 +304,8 @@ Partial Public Class XML
                         Dim doc_name As String
 
                         If Not AdditionalReferencedDocument Is Nothing Then
-                            Currency = ""
-                            Currency_Attribute = "format"
+                            AttributeValue = ""
+                            AttributeName = "format"
 
                             doc_id = GetXMLValue("ram:IssuerAssignedID", AdditionalReferencedDocument, "ram:AdditionalReferencedDocument", "", "")
 
@@ -369,54 +369,54 @@ Partial Public Class XML
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.Names(0) = doc_name
                             End If
 
-                            Currency = ""
-                            Currency_Attribute = "filename"
+                            AttributeValue = ""
+                            AttributeName = "filename"
                             ' The filename attribute and the mime type are read only when the
                             ' attachment element has content.
-                            doc_namebase64 = GetXMLValue("ram:AttachmentBinaryObject", AdditionalReferencedDocument, "ram:AdditionalReferencedDocument", Currency_Attribute, Currency)
+                            doc_namebase64 = GetXMLValue("ram:AttachmentBinaryObject", AdditionalReferencedDocument, "ram:AdditionalReferencedDocument", AttributeName, AttributeValue)
                             If doc_namebase64 Is Nothing Then doc_namebase64 = ""
                             If doc_namebase64 = "" Then
-                                doc_namebase64 = GetXMLValue("AttachmentBinaryObject", AdditionalReferencedDocument, "AdditionalReferencedDocument", Currency_Attribute, Currency)
+                                doc_namebase64 = GetXMLValue("AttachmentBinaryObject", AdditionalReferencedDocument, "AdditionalReferencedDocument", AttributeName, AttributeValue)
                             End If
                             If doc_namebase64 Is Nothing Then doc_namebase64 = ""
                             If Not doc_namebase64 = "" Then
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.AttachmentBinaryObject.mimeCode = doc_namebase64
-                                If Not Currency Is Nothing Then
-                                    If Not Currency = "" Then
-                                        ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.AttachmentBinaryObject.FileName = Currency
+                                If Not AttributeValue Is Nothing Then
+                                    If Not AttributeValue = "" Then
+                                        ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.AttachmentBinaryObject.FileName = AttributeValue
                                     End If
                                 End If
 
-                                Currency = ""
-                                Currency_Attribute = "mimeCode"
+                                AttributeValue = ""
+                                AttributeName = "mimeCode"
                                 ' A second lookup of the same element is needed to read its
                                 ' mimeCode attribute. The element text it returns is not used.
                                 doc_namebase64 = ""
 
-                                doc_namebase64 = GetXMLValue("ram:AttachmentBinaryObject", AdditionalReferencedDocument, "ram:AdditionalReferencedDocument", Currency_Attribute, Currency)
+                                doc_namebase64 = GetXMLValue("ram:AttachmentBinaryObject", AdditionalReferencedDocument, "ram:AdditionalReferencedDocument", AttributeName, AttributeValue)
                                 If doc_namebase64 Is Nothing Then doc_namebase64 = ""
                                 If doc_namebase64 = "" Then
-                                    doc_namebase64 = GetXMLValue("AttachmentBinaryObject", AdditionalReferencedDocument, "AdditionalReferencedDocument", Currency_Attribute, Currency)
+                                    doc_namebase64 = GetXMLValue("AttachmentBinaryObject", AdditionalReferencedDocument, "AdditionalReferencedDocument", AttributeName, AttributeValue)
                                 End If
-                                If Not Currency Is Nothing Then
-                                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.AttachmentBinaryObject.MimeType = Currency
+                                If Not AttributeValue Is Nothing Then
+                                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.AttachmentBinaryObject.MimeType = AttributeValue
                                 End If
                             End If
 
-                            Currency = ""
-                            Currency_Attribute = "format"
+                            AttributeValue = ""
+                            AttributeName = "format"
 
 
-                            tmp = GetXMLValue("qdt:DateTimeString", AdditionalReferencedDocument, "ram:FormattedIssueDateTime", Currency_Attribute, Currency)
+                            tmp = GetXMLValue("qdt:DateTimeString", AdditionalReferencedDocument, "ram:FormattedIssueDateTime", AttributeName, AttributeValue)
                             If tmp Is Nothing Then tmp = ""
                             If tmp = "" Then
-                                tmp = GetXMLValue("DateTimeString", AdditionalReferencedDocument, "FormattedIssueDateTime", Currency_Attribute, Currency)
+                                tmp = GetXMLValue("DateTimeString", AdditionalReferencedDocument, "FormattedIssueDateTime", AttributeName, AttributeValue)
                             End If
                             If tmp Is Nothing Then tmp = ""
                             If Not tmp = "" Then
                                 ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.FormattedIssueDateTime.Document_Date = tmp
-                                If Not Currency Is Nothing Then
-                                    If Not Currency = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.FormattedIssueDateTime.Document_DateFormat = Currency
+                                If Not AttributeValue Is Nothing Then
+                                    If Not AttributeValue = "" Then ZUGFeRDData.TradeItems(ID).TradeAgreement.AdditionalReferencedDocument.FormattedIssueDateTime.Document_DateFormat = AttributeValue
                                 End If
                             End If
                         End If

@@ -12,44 +12,44 @@ Partial Public Class XML
         On Error Resume Next
 
         Dim xmlUnitCode As String = "unitCode"
-        Dim xmlUnitCodeValue As String = ""
+        Dim BilledUnitCode As String = ""
 
-        Dim tmp As String
-        Dim tmp2 As String
+        Dim BilledQuantityText As String
+        Dim PackageQuantityText As String
 
-        Dim InnerText As String = ""
+        Dim PackageUnitCode As String = ""
         ' Prefixed tags are tried first. The unprefixed name is read only when the prefixed result
         ' is blank.
-        tmp = GetXMLValue("ram:BilledQuantity", Node, "ram:BilledQuantity", xmlUnitCode, xmlUnitCodeValue)
-        tmp2 = GetXMLValue("ram:PackageQuantity", Node, "ram:PackageQuantity", xmlUnitCode, InnerText)
-        If Trim(tmp) = "" Then
-            tmp = GetXMLValue("BilledQuantity", Node, "BilledQuantity", xmlUnitCode, xmlUnitCodeValue)
+        BilledQuantityText = GetXMLValue("ram:BilledQuantity", Node, "ram:BilledQuantity", xmlUnitCode, BilledUnitCode)
+        PackageQuantityText = GetXMLValue("ram:PackageQuantity", Node, "ram:PackageQuantity", xmlUnitCode, PackageUnitCode)
+        If Trim(BilledQuantityText) = "" Then
+            BilledQuantityText = GetXMLValue("BilledQuantity", Node, "BilledQuantity", xmlUnitCode, BilledUnitCode)
         End If
-        If Trim(tmp2) = "" Then
-            tmp2 = GetXMLValue("PackageQuantity", Node, "PackageQuantity", xmlUnitCode, InnerText)
+        If Trim(PackageQuantityText) = "" Then
+            PackageQuantityText = GetXMLValue("PackageQuantity", Node, "PackageQuantity", xmlUnitCode, PackageUnitCode)
         End If
 
-        If tmp <> "" Then
+        If BilledQuantityText <> "" Then
             ' Only the billed quantity gets a decimal comma turned into a point, e.g. "1,5"
             ' becomes "1.5". The package quantity is stored as read.
-            tmp = tmp.Replace(",", ".")
-            ZUGFeRDData.TradeItems(ID).TradeDelivery.BilledQuantity.BasisQuantity = tmp
-            If xmlUnitCodeValue Is Nothing Then
-                xmlUnitCodeValue = ""
+            BilledQuantityText = BilledQuantityText.Replace(",", ".")
+            ZUGFeRDData.TradeItems(ID).TradeDelivery.BilledQuantity.BasisQuantity = BilledQuantityText
+            If BilledUnitCode Is Nothing Then
+                BilledUnitCode = ""
             End If
             ' An empty unit code never overwrites a unit code that is already stored.
-            If Not xmlUnitCodeValue = "" Then
-                ZUGFeRDData.TradeItems(ID).TradeDelivery.BilledQuantity.UnitCode = xmlUnitCodeValue
+            If Not BilledUnitCode = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeDelivery.BilledQuantity.UnitCode = BilledUnitCode
             End If
         End If
 
-        If tmp2 <> "" Then
-            ZUGFeRDData.TradeItems(ID).TradeDelivery.PackageQuantity.BasisQuantity = tmp2
-            If InnerText Is Nothing Then
-                InnerText = ""
+        If PackageQuantityText <> "" Then
+            ZUGFeRDData.TradeItems(ID).TradeDelivery.PackageQuantity.BasisQuantity = PackageQuantityText
+            If PackageUnitCode Is Nothing Then
+                PackageUnitCode = ""
             End If
-            If Not InnerText = "" Then
-                ZUGFeRDData.TradeItems(ID).TradeDelivery.PackageQuantity.UnitCode = InnerText
+            If Not PackageUnitCode = "" Then
+                ZUGFeRDData.TradeItems(ID).TradeDelivery.PackageQuantity.UnitCode = PackageUnitCode
             End If
         End If
 
@@ -69,7 +69,7 @@ Partial Public Class XML
         Dim xmlCurrencyID As String = ""
 
         Dim Amount As String = ""
-        Dim Quantity As String = ""
+        Dim ActualAmountText As String = ""
         Dim tmp As String = ""
 
         ' These three fields are reset first, so a missing tag yields "" and not a value left from
@@ -136,21 +136,21 @@ Partial Public Class XML
         '###########################################################################################################################################
         xmlCurrencyID = ""
         xmlAttrName = "currencyID"
-        Quantity = GetXMLValue("ram:ActualAmount", Node, "ram:AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
+        ActualAmountText = GetXMLValue("ram:ActualAmount", Node, "ram:AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
 
-        If Quantity Is Nothing Then
-            Quantity = ""
+        If ActualAmountText Is Nothing Then
+            ActualAmountText = ""
         End If
-        If Trim(Quantity) = "" Then
-            Quantity = GetXMLValue("ActualAmount", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
+        If Trim(ActualAmountText) = "" Then
+            ActualAmountText = GetXMLValue("ActualAmount", Node, "AppliedTradeAllowanceCharge", xmlAttrName, xmlCurrencyID)
         End If
-        If Quantity Is Nothing Then
-            Quantity = ""
+        If ActualAmountText Is Nothing Then
+            ActualAmountText = ""
         End If
-        If Not Quantity = "" Then
+        If Not ActualAmountText = "" Then
 
-            NormalizeAmount(Quantity, 4, False)
-            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ActualAmount.f = Quantity
+            NormalizeAmount(ActualAmountText, 4, False)
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ActualAmount.f = ActualAmountText
             ' Without a currencyID attribute, the invoice currency is used. If that is also empty,
             ' the stored currency is not changed.
             If xmlCurrencyID = "" Then

@@ -29,8 +29,8 @@ Partial Public Class XML
         ' while every later step still runs.
         On Error Resume Next
 
-        Dim CurrencyId As String = "currencyID"
-        Dim CurrencyAttribute As String = ""
+        Dim CurrencyAttributeName As String = "currencyID"
+        Dim LineTotalCurrency As String = ""
 
         Dim TypeCode As String = GetXMLValue("ram:TypeCode", Node, "ram:ApplicableTradeTax")
         Dim CategoryCode As String = GetXMLValue("ram:CategoryCode", Node, "ram:ApplicableTradeTax")
@@ -39,9 +39,9 @@ Partial Public Class XML
         Dim ExemptionReason As String = GetXMLValue("ram:ExemptionReason", Node, "ram:ApplicableTradeTax")
         Dim ExemptionReasonCode As String = GetXMLValue("ram:ExemptionReasonCode", Node, "ram:ApplicableTradeTax")
 
-        ' CurrencyId names the attribute to read. CurrencyAttribute is read back after the lookups
+        ' CurrencyAttributeName names the attribute to read. LineTotalCurrency is read back after the lookups
         ' as that attribute's value on the amount element found.
-        Dim LineTotalAmount As String = GetXMLValue("ram:LineTotalAmount", Node, "ram:SpecifiedTradeSettlementMonetarySummation", CurrencyId, CurrencyAttribute)
+        Dim LineTotalAmount As String = GetXMLValue("ram:LineTotalAmount", Node, "ram:SpecifiedTradeSettlementMonetarySummation", CurrencyAttributeName, LineTotalCurrency)
 
         ' Nothing is turned into an empty string so that Trim and the comparisons below never see
         ' Nothing.
@@ -91,7 +91,7 @@ Partial Public Class XML
 
         If LineTotalAmount Is Nothing Then LineTotalAmount = ""
         If Trim(LineTotalAmount) = "" Then
-            LineTotalAmount = GetXMLValue("LineTotalAmount", Node, "SpecifiedTradeSettlementMonetarySummation", CurrencyId, CurrencyAttribute)
+            LineTotalAmount = GetXMLValue("LineTotalAmount", Node, "SpecifiedTradeSettlementMonetarySummation", CurrencyAttributeName, LineTotalCurrency)
         End If
         If LineTotalAmount Is Nothing Then LineTotalAmount = ""
 
@@ -99,13 +99,13 @@ Partial Public Class XML
         ' from a header summation. The first non-empty result wins.
         If LineTotalAmount Is Nothing Then LineTotalAmount = ""
         If Trim(LineTotalAmount) = "" Then
-            LineTotalAmount = GetXMLValue("LineTotalAmount", Node, "SpecifiedTradeSettlementLineMonetarySummation", CurrencyId, CurrencyAttribute)
+            LineTotalAmount = GetXMLValue("LineTotalAmount", Node, "SpecifiedTradeSettlementLineMonetarySummation", CurrencyAttributeName, LineTotalCurrency)
         End If
         If LineTotalAmount Is Nothing Then LineTotalAmount = ""
 
         If LineTotalAmount Is Nothing Then LineTotalAmount = ""
         If Trim(LineTotalAmount) = "" Then
-            LineTotalAmount = GetXMLValue("LineTotalAmount", Node, "SpecifiedTradeSettlementHeaderMonetarySummation", CurrencyId, CurrencyAttribute)
+            LineTotalAmount = GetXMLValue("LineTotalAmount", Node, "SpecifiedTradeSettlementHeaderMonetarySummation", CurrencyAttributeName, LineTotalCurrency)
         End If
         If LineTotalAmount Is Nothing Then LineTotalAmount = ""
 
@@ -146,10 +146,10 @@ Partial Public Class XML
             ZUGFeRDData.TradeItems(ID).TradeSettlement.Monetary_Summation.LineTotalAmount.Amount = LineTotalAmount
             ' Without a currencyID attribute, the invoice currency is used. If that is empty too,
             ' CurrencyID is left as it was.
-            If CurrencyAttribute = "" Then
-                CurrencyAttribute = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+            If LineTotalCurrency = "" Then
+                LineTotalCurrency = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
             End If
-            If CurrencyAttribute <> "" Then ZUGFeRDData.TradeItems(ID).TradeSettlement.Monetary_Summation.LineTotalAmount.CurrencyID = CurrencyAttribute
+            If LineTotalCurrency <> "" Then ZUGFeRDData.TradeItems(ID).TradeSettlement.Monetary_Summation.LineTotalAmount.CurrencyID = LineTotalCurrency
         End If
 
         Dim xmlDoc As New XmlDocument()

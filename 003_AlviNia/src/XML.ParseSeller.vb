@@ -26,10 +26,10 @@ Partial Public Class XML
 
         Dim Cities As String
         Dim Countries As String
-        Dim Line1 As String
-        Dim Line2 As String
-        Dim Line3 As String
-        Dim Line4 As String
+        Dim LineOne As String
+        Dim PostcodeCode As String
+        Dim LineTwo As String
+        Dim LineThree As String
         Dim Names As String
         Dim Descriptions As String
         Dim Departments As String
@@ -60,10 +60,10 @@ Partial Public Class XML
 
         TradingBusinessName = GetXMLValue("ram:TradingBusinessName", Node, "ram:SpecifiedLegalOrganization", "", "")
 
-        Line2 = GetXMLValue("ram:PostcodeCode", Node, "ram:PostalTradeAddress", "", "")
-        Line1 = GetXMLValue("ram:LineOne", Node, "ram:PostalTradeAddress", "", "")
-        Line3 = GetXMLValue("ram:LineTwo", Node, "ram:PostalTradeAddress", "", "")
-        Line4 = GetXMLValue("ram:LineThree", Node, "ram:PostalTradeAddress", "", "")
+        PostcodeCode = GetXMLValue("ram:PostcodeCode", Node, "ram:PostalTradeAddress", "", "")
+        LineOne = GetXMLValue("ram:LineOne", Node, "ram:PostalTradeAddress", "", "")
+        LineTwo = GetXMLValue("ram:LineTwo", Node, "ram:PostalTradeAddress", "", "")
+        LineThree = GetXMLValue("ram:LineThree", Node, "ram:PostalTradeAddress", "", "")
         Cities = GetXMLValue("ram:CityName", Node, "ram:PostalTradeAddress", "", "")
         Countries = GetXMLValue("ram:CountryID", Node, "ram:PostalTradeAddress", "", "")
         Names = GetXMLValue("ram:Name", Node, "ram:SellerTradeParty", "", "")
@@ -97,10 +97,10 @@ Partial Public Class XML
 
         ' Unprefixed names are tried only when the prefixed lookup gave a blank. Trim turns
         ' Nothing into "", so a missing value also triggers the fallback.
-        If Trim(Line2) = "" Then Line2 = GetXMLValue("PostcodeCode", Node, "PostalTradeAddress", "", "")
-        If Trim(Line1) = "" Then Line1 = GetXMLValue("LineOne", Node, "PostalTradeAddress", "", "")
-        If Trim(Line3) = "" Then Line3 = GetXMLValue("LineTwo", Node, "PostalTradeAddress", "", "")
-        If Trim(Line4) = "" Then Line4 = GetXMLValue("LineThree", Node, "PostalTradeAddress", "", "")
+        If Trim(PostcodeCode) = "" Then PostcodeCode = GetXMLValue("PostcodeCode", Node, "PostalTradeAddress", "", "")
+        If Trim(LineOne) = "" Then LineOne = GetXMLValue("LineOne", Node, "PostalTradeAddress", "", "")
+        If Trim(LineTwo) = "" Then LineTwo = GetXMLValue("LineTwo", Node, "PostalTradeAddress", "", "")
+        If Trim(LineThree) = "" Then LineThree = GetXMLValue("LineThree", Node, "PostalTradeAddress", "", "")
         If Trim(Cities) = "" Then Cities = GetXMLValue("CityName", Node, "PostalTradeAddress", "", "")
         If Trim(Countries) = "" Then Countries = GetXMLValue("CountryID", Node, "PostalTradeAddress", "", "")
 
@@ -139,10 +139,10 @@ Partial Public Class XML
         If Not Names = "" Then Me.ZUGFeRDData.Seller.Name = Names
         If Not Descriptions = "" Then Me.ZUGFeRDData.Seller.Description = Descriptions
 
-        If Not Line2 = "" Then Me.ZUGFeRDData.Seller.PostCode = Trim(Line2)
-        If Not Line1 = "" Then Me.ZUGFeRDData.Seller.AddressLine1 = Trim(Line1)
-        If Not Line3 = "" Then Me.ZUGFeRDData.Seller.AddressLine2 = Trim(Line3)
-        If Not Line4 = "" Then Me.ZUGFeRDData.Seller.AddressLine3 = Trim(Line4)
+        If Not PostcodeCode = "" Then Me.ZUGFeRDData.Seller.PostCode = Trim(PostcodeCode)
+        If Not LineOne = "" Then Me.ZUGFeRDData.Seller.AddressLine1 = Trim(LineOne)
+        If Not LineTwo = "" Then Me.ZUGFeRDData.Seller.AddressLine2 = Trim(LineTwo)
+        If Not LineThree = "" Then Me.ZUGFeRDData.Seller.AddressLine3 = Trim(LineThree)
         If Not Cities = "" Then Me.ZUGFeRDData.Seller.City = Trim(Cities)
         If Not Countries = "" Then Me.ZUGFeRDData.Seller.Country = Trim(Countries)
         If Not StateCountry = "" Then Me.ZUGFeRDData.Seller.CountrySubDivisionName = Trim(StateCountry)

@@ -40,7 +40,7 @@ Namespace AlviNia
             Dim Document_DateFormat As String
             Dim Index As Integer
             Dim InnerNode As XmlNode
-            Dim BuyerOrderReferencedDocument_ID As String
+            Dim InvoiceReferencedDocument_ID As String
             Dim Index2 As Integer
             Dim Account_ID As String
             Dim Account_Type As String
@@ -205,9 +205,9 @@ Namespace AlviNia
                 ' list.
                 For Index = 0 To XMLNodeList.Count - 1
                     InnerNode = XMLNodeList(Index)
-                    BuyerOrderReferencedDocument_ID = GetXMLValue("ram:IssuerAssignedID", InnerNode, "ram:InvoiceReferencedDocument", "", "")
-                    If BuyerOrderReferencedDocument_ID Is Nothing Then BuyerOrderReferencedDocument_ID = ""
-                    If BuyerOrderReferencedDocument_ID.Trim = "" Then BuyerOrderReferencedDocument_ID = GetXMLValue("IssuerAssignedID", InnerNode, "InvoiceReferencedDocument", "", "")
+                    InvoiceReferencedDocument_ID = GetXMLValue("ram:IssuerAssignedID", InnerNode, "ram:InvoiceReferencedDocument", "", "")
+                    If InvoiceReferencedDocument_ID Is Nothing Then InvoiceReferencedDocument_ID = ""
+                    If InvoiceReferencedDocument_ID.Trim = "" Then InvoiceReferencedDocument_ID = GetXMLValue("IssuerAssignedID", InnerNode, "InvoiceReferencedDocument", "", "")
 
                     Document_Type = GetXMLValue("ram:TypeCode", InnerNode, "ram:InvoiceReferencedDocument", "", "")
                     If Document_Type Is Nothing Then Document_Type = ""
@@ -223,12 +223,12 @@ Namespace AlviNia
 
                     ' An entry is kept if it has an ID or a date. The ID is trimmed for this test,
                     ' but the date is not.
-                    If BuyerOrderReferencedDocument_ID.Trim <> "" Or Document_Date <> "" Then
+                    If InvoiceReferencedDocument_ID.Trim <> "" Or Document_Date <> "" Then
                         ' The array is resized to Index + 1, so it grows to the position of the
                         ' last kept entry. For example, with three nodes where only the middle one
                         ' is empty, the length is 3 and slot 1 holds default values.
                         Array.Resize(ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument, Index + 1)
-                        ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).ID = BuyerOrderReferencedDocument_ID
+                        ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).ID = InvoiceReferencedDocument_ID
                         ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).IssueDateTime = Document_Date
                         ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).IssueDateTimeFormat = Document_DateFormat
                         ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).TypeCode = Document_Type
@@ -331,13 +331,13 @@ Namespace AlviNia
             Dim CalculationPercent As String
             Dim BasisPeriod_UnitCode As String
             Dim dom As New XmlDocument
-            Dim Document_Type As String
-            Dim Document_Date As String
+            Dim AttributeName As String
+            Dim DateFormatCode As String
 
-            Document_Date = ""
-            ' Document_Type holds the attribute name passed to GetXMLValue. It is "format" for the
+            DateFormatCode = ""
+            ' AttributeName holds the attribute name passed to GetXMLValue. It is "format" for the
             ' dates here and is changed to "unitCode" before the basis period.
-            Document_Type = "format"
+            AttributeName = "format"
             DirectDeptMandate = GetXMLValue("ram:DirectDebitMandateID", Node, "ram:DirectDebitMandateID", "", "")
             Description = GetXMLValue("ram:Description", Node, "ram:Description", "", "")
             CalculationPercent = GetXMLValue("ram:CalculationPercent", Node, "ram:CalculationPercent", "", "")
@@ -349,8 +349,8 @@ Namespace AlviNia
             BasisAmount = GetXMLValue("ram:BasisAmount", Node, "ram:BasisAmount", "", "")
 
             ' Dates are read under the "udt:" prefix first, then by bare name further down.
-            DueDate = GetXMLValue("udt:DateTimeString", Node, "ram:DueDateDateTime", Document_Type, Document_Date)
-            BasisDateTime = GetXMLValue("udt:DateTimeString", Node, "ram:BasisDateTime", Document_Type, Document_Date)
+            DueDate = GetXMLValue("udt:DateTimeString", Node, "ram:DueDateDateTime", AttributeName, DateFormatCode)
+            BasisDateTime = GetXMLValue("udt:DateTimeString", Node, "ram:BasisDateTime", AttributeName, DateFormatCode)
 
             If Discount Is Nothing Then Discount = ""
             If Trim(Discount) = "" Then Discount = GetXMLValue("ActualDiscountAmount", Node, "ActualDiscountAmount", "", "")
@@ -377,23 +377,23 @@ Namespace AlviNia
 
 
             If DueDate Is Nothing Then DueDate = ""
-            If Trim(DueDate) = "" Then DueDate = GetXMLValue("DateTimeString", Node, "DueDateDateTime", Document_Type, Document_Date)
+            If Trim(DueDate) = "" Then DueDate = GetXMLValue("DateTimeString", Node, "DueDateDateTime", AttributeName, DateFormatCode)
             If DueDate <> "" Then
                 ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).DueDate.Document_Date = DueDate
                 ' An empty format is stored as "" rather than left unchanged.
-                If Document_Date <> "" Then
-                    ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).DueDate.Document_DateFormat = Document_Date
+                If DateFormatCode <> "" Then
+                    ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).DueDate.Document_DateFormat = DateFormatCode
                 Else
                     ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).DueDate.Document_DateFormat = ""
                 End If
             End If
 
             If BasisDateTime Is Nothing Then BasisDateTime = ""
-            If Trim(BasisDateTime) = "" Then BasisDateTime = GetXMLValue("DateTimeString", Node, "BasisDateTime", Document_Type, Document_Date)
+            If Trim(BasisDateTime) = "" Then BasisDateTime = GetXMLValue("DateTimeString", Node, "BasisDateTime", AttributeName, DateFormatCode)
             If BasisDateTime <> "" Then
                 ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).ApplicableTradePaymentDiscountTerms.BasisDateTime.Document_Date = BasisDateTime
-                If Document_Date <> "" Then
-                    ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).ApplicableTradePaymentDiscountTerms.BasisDateTime.Document_DateFormat = Document_Date
+                If DateFormatCode <> "" Then
+                    ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).ApplicableTradePaymentDiscountTerms.BasisDateTime.Document_DateFormat = DateFormatCode
                 Else
                     ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).ApplicableTradePaymentDiscountTerms.BasisDateTime.Document_DateFormat = ""
                 End If
@@ -401,8 +401,8 @@ Namespace AlviNia
 
 
             ' Switches the attribute read alongside BasisPeriodMeasure to its unit code.
-            Document_Type = "unitCode"
-            If Trim(BasisPeriod) = "" Then BasisPeriod = GetXMLValue("BasisPeriodMeasure", Node, "BasisPeriodMeasure", Document_Type, BasisPeriod_UnitCode)
+            AttributeName = "unitCode"
+            If Trim(BasisPeriod) = "" Then BasisPeriod = GetXMLValue("BasisPeriodMeasure", Node, "BasisPeriodMeasure", AttributeName, BasisPeriod_UnitCode)
             If BasisPeriod <> "" Then
                 ZUGFeRDData.TradeSettlement.TradePaymentTerms(ID).ApplicableTradePaymentDiscountTerms.BasisPeriod = BasisPeriod
                 If BasisPeriod_UnitCode <> "" Then
@@ -421,14 +421,14 @@ Namespace AlviNia
         ''' </summary>
         Private Sub Parse_BillingSpecifiedPeriod(ByVal Node As XmlNodeList)
             On Error Resume Next
-            Dim Document_Type As String
+            Dim DateFormatCode As String
             Dim Attribute_Name As String
             Dim f As Integer
             Dim InnerNode As XmlNode
             Dim Document As System.Xml.XmlDocument
 
             Document = New System.Xml.XmlDocument()
-            Document_Type = ""
+            DateFormatCode = ""
             Attribute_Name = "format"
             f = 0
             Dim StartDT As String = ""
@@ -439,25 +439,25 @@ Namespace AlviNia
                 ' Across several period nodes, the first non-empty start and the first non-empty
                 ' end win. Later nodes do not override them.
                 For Each InnerNode In Node
-                    If StartDT.Trim = "" Then StartDT = GetXMLValue("udt:StartDateTime", InnerNode, "udt:StartDateTime", Attribute_Name, Document_Type)
-                    If StartDT.Trim = "" Then StartDT = GetXMLValue("ram:StartDateTime", InnerNode, "ram:StartDateTime", Attribute_Name, Document_Type)
-                    If StartDT.Trim = "" Then StartDT = GetXMLValue("StartDateTime", InnerNode, "StartDateTime", Attribute_Name, Document_Type)
+                    If StartDT.Trim = "" Then StartDT = GetXMLValue("udt:StartDateTime", InnerNode, "udt:StartDateTime", Attribute_Name, DateFormatCode)
+                    If StartDT.Trim = "" Then StartDT = GetXMLValue("ram:StartDateTime", InnerNode, "ram:StartDateTime", Attribute_Name, DateFormatCode)
+                    If StartDT.Trim = "" Then StartDT = GetXMLValue("StartDateTime", InnerNode, "StartDateTime", Attribute_Name, DateFormatCode)
                     If StartDT.Trim <> "" Then
                         ZUGFeRDData.TradeSettlement.BillingSpecifiedPeriod.StartDateTime.Document_Date = StartDT.Trim
                         ' "102" is stored as the format code when the element carries none.
-                        If Document_Type.Trim = "" Then Document_Type = "102"
-                        ZUGFeRDData.TradeSettlement.BillingSpecifiedPeriod.StartDateTime.Document_DateFormat = Document_Type
+                        If DateFormatCode.Trim = "" Then DateFormatCode = "102"
+                        ZUGFeRDData.TradeSettlement.BillingSpecifiedPeriod.StartDateTime.Document_DateFormat = DateFormatCode
                     End If
 
                     ' Cleared so the end date's format is not taken from the start date's lookup.
-                    Document_Type = ""
-                    If EndDT.Trim = "" Then EndDT = GetXMLValue("udt:EndDateTime", InnerNode, "udt:EndDateTime", Attribute_Name, Document_Type)
-                    If EndDT.Trim = "" Then EndDT = GetXMLValue("ram:EndDateTime", InnerNode, "ram:EndDateTime", Attribute_Name, Document_Type)
-                    If EndDT.Trim = "" Then EndDT = GetXMLValue("EndDateTime", InnerNode, "EndDateTime", Attribute_Name, Document_Type)
+                    DateFormatCode = ""
+                    If EndDT.Trim = "" Then EndDT = GetXMLValue("udt:EndDateTime", InnerNode, "udt:EndDateTime", Attribute_Name, DateFormatCode)
+                    If EndDT.Trim = "" Then EndDT = GetXMLValue("ram:EndDateTime", InnerNode, "ram:EndDateTime", Attribute_Name, DateFormatCode)
+                    If EndDT.Trim = "" Then EndDT = GetXMLValue("EndDateTime", InnerNode, "EndDateTime", Attribute_Name, DateFormatCode)
                     If EndDT.Trim <> "" Then
                         ZUGFeRDData.TradeSettlement.BillingSpecifiedPeriod.EndDateTime.Document_Date = EndDT.Trim
-                        If Document_Type.Trim = "" Then Document_Type = "102"
-                        ZUGFeRDData.TradeSettlement.BillingSpecifiedPeriod.EndDateTime.Document_DateFormat = Document_Type
+                        If DateFormatCode.Trim = "" Then DateFormatCode = "102"
+                        ZUGFeRDData.TradeSettlement.BillingSpecifiedPeriod.EndDateTime.Document_DateFormat = DateFormatCode
 
                     End If
 

@@ -33,13 +33,13 @@ Partial Public Class XML
 
         TradePartySchemeID = "schemeID"
         'Hole TradeParty GlobalID-Type
-        Dim TradePartyGlobalIDType As String = GetXMLValue("ram:GlobalID", Node, "ram:GlobalID", TradePartySchemeID, TradePartySchemeNAME)
-        If Trim(TradePartyGlobalIDType) = "" Then TradePartyGlobalIDType = GetXMLValue("GlobalID", Node, "GlobalID", TradePartySchemeID, TradePartySchemeNAME)
+        Dim TradePartyGlobalIDValue As String = GetXMLValue("ram:GlobalID", Node, "ram:GlobalID", TradePartySchemeID, TradePartySchemeNAME)
+        If Trim(TradePartyGlobalIDValue) = "" Then TradePartyGlobalIDValue = GetXMLValue("GlobalID", Node, "GlobalID", TradePartySchemeID, TradePartySchemeNAME)
         ' The GlobalID is stored only when both its value and the schemeID read into
         ' TradePartySchemeNAME are non-blank. An ID without a scheme is dropped.
-        If Not Trim(TradePartySchemeNAME) = "" And Not TradePartyGlobalIDType = "" Then
+        If Not Trim(TradePartySchemeNAME) = "" And Not TradePartyGlobalIDValue = "" Then
             ZUGFeRDData.SupplyChain.ShipFromTradeParty.GlobalID.Type = TradePartySchemeNAME
-            ZUGFeRDData.SupplyChain.ShipFromTradeParty.GlobalID.Value = TradePartyGlobalIDType
+            ZUGFeRDData.SupplyChain.ShipFromTradeParty.GlobalID.Value = TradePartyGlobalIDValue
         End If
 
         'Hole TradeParty Name
@@ -62,7 +62,7 @@ Partial Public Class XML
         'Hole LineTwo
         Dim TradePartyLineTwo As String = GetXMLValue("ram:LineTwo", Node, "ram:PostalTradeAddress", "", "")
         'Hole LineThree
-        Dim TradePartyLineTree As String = GetXMLValue("ram:LineThree", Node, "ram:PostalTradeAddress", "", "")
+        Dim TradePartyLineThree As String = GetXMLValue("ram:LineThree", Node, "ram:PostalTradeAddress", "", "")
         'Hole CityName
         Dim TradePartyCityName As String = GetXMLValue("ram:CityName", Node, "ram:PostalTradeAddress", "", "")
         'Hole CountryID
@@ -79,7 +79,7 @@ Partial Public Class XML
         ' value always wins.
         If Trim(TradePartyLineOne) = "" Then TradePartyLineOne = GetXMLValue("LineOne", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyLineTwo) = "" Then TradePartyLineTwo = GetXMLValue("LineTwo", Node, "PostalTradeAddress", "", "")
-        If Trim(TradePartyLineTree) = "" Then TradePartyLineTree = GetXMLValue("LineThree", Node, "PostalTradeAddress", "", "")
+        If Trim(TradePartyLineThree) = "" Then TradePartyLineThree = GetXMLValue("LineThree", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyCityName) = "" Then TradePartyCityName = GetXMLValue("CityName", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyCountryID) = "" Then TradePartyCountryID = GetXMLValue("CountryID", Node, "PostalTradeAddress", "", "")
 
@@ -93,8 +93,8 @@ Partial Public Class XML
         If Not Trim(TradePartyLineOne) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.AddressLine1 = TradePartyLineOne
         If TradePartyLineTwo Is Nothing Then TradePartyLineTwo = ""
         If Not Trim(TradePartyLineTwo) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.AddressLine2 = TradePartyLineTwo
-        If TradePartyLineTree Is Nothing Then TradePartyLineTree = ""
-        If Not Trim(TradePartyLineTree) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.AddressLine3 = TradePartyLineTree
+        If TradePartyLineThree Is Nothing Then TradePartyLineThree = ""
+        If Not Trim(TradePartyLineThree) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.AddressLine3 = TradePartyLineThree
         If Not Trim(TradePartyCityName) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.City = TradePartyCityName
         If Not Trim(TradePartyCountryID) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.Country = TradePartyCountryID
         If Not Trim(TradePartyDepartmentName) = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.Department = TradePartyDepartmentName
@@ -136,7 +136,7 @@ Partial Public Class XML
         Dim TradePartySchemeNAME As String = ""
         Dim TradePartyTAXNode As XmlNode
         Dim i As Integer
-        Dim TradePartyTAXCH As String = ""
+        Dim TradePartyTAXNumber As String = ""
 
         i = 0
         Err.Clear()
@@ -154,15 +154,15 @@ Partial Public Class XML
                         ' The scheme is reset for each node so that a schemeID from the previous
                         ' registration is not stored with one that has none.
                         TradePartySchemeNAME = ""
-                        TradePartyTAXCH = GetXMLValue("ram:ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
-                        If Trim(TradePartyTAXCH) = "" Then TradePartyTAXCH = GetXMLValue("ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
+                        TradePartyTAXNumber = GetXMLValue("ram:ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
+                        If Trim(TradePartyTAXNumber) = "" Then TradePartyTAXNumber = GetXMLValue("ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
                         ' Registrations with an empty ID are skipped without advancing i. This is
                         ' why filled slots stay contiguous from index 0.
-                        If Not TradePartyTAXCH = "" Then
+                        If Not TradePartyTAXNumber = "" Then
                             ' Without a schemeID, TAXType keeps the default value it got from the
                             ' ReDim.
                             If Not TradePartySchemeNAME = "" Then ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(i).TAXType = TradePartySchemeNAME
-                            ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(i).TAXNumber = TradePartyTAXCH
+                            ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(i).TAXNumber = TradePartyTAXNumber
                             i = i + 1
                         End If
                     Next
@@ -188,11 +188,11 @@ Partial Public Class XML
 
         TradePartySchemeID = "schemeID"
         'Hole TradeParty GlobalID-Type
-        Dim TradePartyGlobalIDType As String = GetXMLValue("ram:GlobalID", Node, "ram:GlobalID", TradePartySchemeID, TradePartySchemeNAME)
-        If Trim(TradePartyGlobalIDType) = "" Then TradePartyGlobalIDType = GetXMLValue("GlobalID", Node, "GlobalID", TradePartySchemeID, TradePartySchemeNAME)
-        If Not Trim(TradePartySchemeNAME) = "" And Not TradePartyGlobalIDType = "" Then
+        Dim TradePartyGlobalIDValue As String = GetXMLValue("ram:GlobalID", Node, "ram:GlobalID", TradePartySchemeID, TradePartySchemeNAME)
+        If Trim(TradePartyGlobalIDValue) = "" Then TradePartyGlobalIDValue = GetXMLValue("GlobalID", Node, "GlobalID", TradePartySchemeID, TradePartySchemeNAME)
+        If Not Trim(TradePartySchemeNAME) = "" And Not TradePartyGlobalIDValue = "" Then
             ZUGFeRDData.SupplyChain.ShipToTradeParty.GlobalID.Type = TradePartySchemeNAME
-            ZUGFeRDData.SupplyChain.ShipToTradeParty.GlobalID.Value = TradePartyGlobalIDType
+            ZUGFeRDData.SupplyChain.ShipToTradeParty.GlobalID.Value = TradePartyGlobalIDValue
         End If
 
         'Hole TradeParty Name
@@ -214,7 +214,7 @@ Partial Public Class XML
         'Hole LineTwo
         Dim TradePartyLineTwo As String = GetXMLValue("ram:LineTwo", Node, "ram:PostalTradeAddress", "", "")
         'Hole LineThree
-        Dim TradePartyLineTree As String = GetXMLValue("ram:LineThree", Node, "ram:PostalTradeAddress", "", "")
+        Dim TradePartyLineThree As String = GetXMLValue("ram:LineThree", Node, "ram:PostalTradeAddress", "", "")
         'Hole CityName
         Dim TradePartyCityName As String = GetXMLValue("ram:CityName", Node, "ram:PostalTradeAddress", "", "")
         'Hole CountryID
@@ -227,7 +227,7 @@ Partial Public Class XML
         If Trim(TradePartyPostCodeCode) = "" Then TradePartyPostCodeCode = GetXMLValue("PostcodeCode", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyLineOne) = "" Then TradePartyLineOne = GetXMLValue("LineOne", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyLineTwo) = "" Then TradePartyLineTwo = GetXMLValue("LineTwo", Node, "PostalTradeAddress", "", "")
-        If Trim(TradePartyLineTree) = "" Then TradePartyLineTree = GetXMLValue("LineThree", Node, "PostalTradeAddress", "", "")
+        If Trim(TradePartyLineThree) = "" Then TradePartyLineThree = GetXMLValue("LineThree", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyCityName) = "" Then TradePartyCityName = GetXMLValue("CityName", Node, "PostalTradeAddress", "", "")
         If Trim(TradePartyCountryID) = "" Then TradePartyCountryID = GetXMLValue("CountryID", Node, "PostalTradeAddress", "", "")
 
@@ -241,8 +241,8 @@ Partial Public Class XML
         If Not Trim(TradePartyLineOne) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine1 = TradePartyLineOne
         If TradePartyLineTwo Is Nothing Then TradePartyLineTwo = ""
         If Not Trim(TradePartyLineTwo) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine2 = TradePartyLineTwo
-        If TradePartyLineTree Is Nothing Then TradePartyLineTree = ""
-        If Not Trim(TradePartyLineTree) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine3 = TradePartyLineTree
+        If TradePartyLineThree Is Nothing Then TradePartyLineThree = ""
+        If Not Trim(TradePartyLineThree) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine3 = TradePartyLineThree
         If Not Trim(TradePartyCityName) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.City = TradePartyCityName
         If Not Trim(TradePartyCountryID) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.Country = TradePartyCountryID
         If Not Trim(TradePartyDepartmentName) = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.Department = TradePartyDepartmentName
@@ -278,7 +278,7 @@ Partial Public Class XML
         Dim TradePartySchemeNAME As String = ""
         Dim TradePartyTAXNode As XmlNode
         Dim i As Integer
-        Dim TradePartyTAXCH As String = ""
+        Dim TradePartyTAXNumber As String = ""
 
         i = 0
         Err.Clear()
@@ -293,11 +293,11 @@ Partial Public Class XML
                     For Each TradePartyTAXNode In Nodes
                         ' Reset so one registration's scheme cannot carry over to the next.
                         TradePartySchemeNAME = ""
-                        TradePartyTAXCH = GetXMLValue("ram:ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
-                        If Trim(TradePartyTAXCH) = "" Then TradePartyTAXCH = GetXMLValue("ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
-                        If Not TradePartyTAXCH = "" Then
+                        TradePartyTAXNumber = GetXMLValue("ram:ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
+                        If Trim(TradePartyTAXNumber) = "" Then TradePartyTAXNumber = GetXMLValue("ID", TradePartyTAXNode, "", "schemeID", TradePartySchemeNAME)
+                        If Not TradePartyTAXNumber = "" Then
                             If Not TradePartySchemeNAME = "" Then ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(i).TAXType = TradePartySchemeNAME
-                            ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(i).TAXNumber = TradePartyTAXCH
+                            ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(i).TAXNumber = TradePartyTAXNumber
                             i = i + 1
                         End If
                     Next

@@ -25,7 +25,7 @@ Namespace AlviNia
             Dim ProductAllowanceAmount() As String = {}
             Dim ProductAllowanceBasis() As String = {}
             Dim VertragsBestandteilKommentar As String = ""
-            Dim HasBlino As Boolean = False
+            Dim AddRows As Boolean = False
             Dim u As Integer = 0
             Dim kk As Integer = 0
             Dim s As String = ""
@@ -84,7 +84,7 @@ Namespace AlviNia
             ' Replaced even when empty, so the placeholder never stays in the output. Trim drops
             ' leading and trailing whitespace.
             doc.ReplaceText("[Comment]", Trim(VertragsBestandteilKommentar))
-            HasBlino = True
+            AddRows = True
 
             ' Every array passed to ReplaceInTable below has one slot per row, indexed like the
             ' filtered items. Index iii in each pass therefore refers to the same row.
@@ -112,7 +112,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[NetPriceProductTradePrice]", NormalizePrice(Temp, ConverDecimalDot2Comma), HasBlino)
+                    doc.ReplaceInTable("[NetPriceProductTradePrice]", NormalizePrice(Temp, ConverDecimalDot2Comma), AddRows)
                 End If
                 If u = 2 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -124,7 +124,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[GrossPriceProductTradePrice]", NormalizePrice(Temp, ConverDecimalDot2Comma), HasBlino)
+                    doc.ReplaceInTable("[GrossPriceProductTradePrice]", NormalizePrice(Temp, ConverDecimalDot2Comma), AddRows)
                 End If
                 If u = 3 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -140,7 +140,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[BasisQuantity]", NormalizePrice(Temp, ConverDecimalDot2Comma), HasBlino)
+                    doc.ReplaceInTable("[BasisQuantity]", NormalizePrice(Temp, ConverDecimalDot2Comma), AddRows)
                 End If
                 If u = 4 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -149,9 +149,9 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    ' Quantities go through NormalizeQant instead of NormalizePrice, and
+                    ' Quantities go through NormalizeQuantity instead of NormalizePrice, and
                     ' ConvertDot2Comma is not applied to them beforehand.
-                    doc.ReplaceInTable("[BilledQuantity]", NormalizeQant(Temp, ConverDecimalDot2Comma), HasBlino)
+                    doc.ReplaceInTable("[BilledQuantity]", NormalizeQuantity(Temp, ConverDecimalDot2Comma), AddRows)
                 End If
                 If u = 5 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -168,7 +168,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[UnitCode]", Temp, HasBlino)
+                    doc.ReplaceInTable("[UnitCode]", Temp, AddRows)
                 End If
                 If u = 6 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -177,7 +177,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[Product.Description]", Temp, HasBlino)
+                    doc.ReplaceInTable("[Product.Description]", Temp, AddRows)
                 End If
                 If u = 7 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -186,7 +186,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[Product.Name]", Temp, HasBlino)
+                    doc.ReplaceInTable("[Product.Name]", Temp, AddRows)
                 End If
                 If u = 8 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -195,7 +195,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[BuyerAssignedID]", Temp, HasBlino)
+                    doc.ReplaceInTable("[BuyerAssignedID]", Temp, AddRows)
                 End If
                 If u = 9 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -204,7 +204,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[SellerAssignedID]", Temp, HasBlino)
+                    doc.ReplaceInTable("[SellerAssignedID]", Temp, AddRows)
                 End If
                 If u = 10 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -214,7 +214,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[Product.TotalAmount]", NormalizePrice(Temp, ConverDecimalDot2Comma), HasBlino)
+                    doc.ReplaceInTable("[Product.TotalAmount]", NormalizePrice(Temp, ConverDecimalDot2Comma), AddRows)
                 End If
                 If u = 11 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -227,7 +227,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[Product.Currency]", Temp, HasBlino)
+                    doc.ReplaceInTable("[Product.Currency]", Temp, AddRows)
                     ' Any [Product.Currency] left outside the tables gets the invoice-level
                     ' currency, not a per-row value.
                     doc.ReplaceText("[Product.Currency]", ZUGFeRDImportData.TradeSettlement.InvoiceCurrencyCode)
@@ -256,7 +256,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[Product.Tax]", NormalizePrice(Temp, ConverDecimalDot2Comma), HasBlino)
+                    doc.ReplaceInTable("[Product.Tax]", NormalizePrice(Temp, ConverDecimalDot2Comma), AddRows)
                 End If
                 If u = 13 Then
                     For iii = 0 To InputZUGFeRDTradeItemsx.Length - 1
@@ -268,7 +268,7 @@ Namespace AlviNia
                         End If
                     Next
 
-                    doc.ReplaceInTable("[Product.LineID]", Temp, HasBlino)
+                    doc.ReplaceInTable("[Product.LineID]", Temp, AddRows)
                 End If
                 If u = 14 Then
 
@@ -300,7 +300,7 @@ Namespace AlviNia
                             Temp(iii) = ""
                         End If
                     Next
-                    doc.ReplaceInTable("[Product.Note]", Temp, HasBlino)
+                    doc.ReplaceInTable("[Product.Note]", Temp, AddRows)
                 End If
                 If u = 15 Then
                     EnthaeltRabatte = True
@@ -373,12 +373,12 @@ Namespace AlviNia
 
                     Next
                     If EnthaeltRabatte Then
-                        doc.ReplaceInTable("[ProductAllowancePercent]", NormalizePrice(ProductAllowancePercent, ConverDecimalDot2Comma), HasBlino)
-                        doc.ReplaceInTable("[ProductAllowanceAmount]", NormalizePrice(ProductAllowanceAmount, ConverDecimalDot2Comma), HasBlino)
-                        doc.ReplaceInTable("[ProductAllowanceBasis]", NormalizePrice(ProductAllowanceBasis, ConverDecimalDot2Comma), HasBlino)
-                        doc.ReplaceInTable("[ProductAllowanceReason]", NormalizePrice(Reason, ConverDecimalDot2Comma), HasBlino)
+                        doc.ReplaceInTable("[ProductAllowancePercent]", NormalizePrice(ProductAllowancePercent, ConverDecimalDot2Comma), AddRows)
+                        doc.ReplaceInTable("[ProductAllowanceAmount]", NormalizePrice(ProductAllowanceAmount, ConverDecimalDot2Comma), AddRows)
+                        doc.ReplaceInTable("[ProductAllowanceBasis]", NormalizePrice(ProductAllowanceBasis, ConverDecimalDot2Comma), AddRows)
+                        doc.ReplaceInTable("[ProductAllowanceReason]", NormalizePrice(Reason, ConverDecimalDot2Comma), AddRows)
                     Else
-                        doc.ReplaceInTable("[GrossPriceProductTradePrice]", NormalizePrice(Temp, ConverDecimalDot2Comma), HasBlino)
+                        doc.ReplaceInTable("[GrossPriceProductTradePrice]", NormalizePrice(Temp, ConverDecimalDot2Comma), AddRows)
                     End If
                 End If
                 ' Arrays are emptied again after each pass, so the next pass resizes them from

@@ -26,11 +26,11 @@ Namespace AlviNia
             ' on this.
             On Error Resume Next
 
-            Dim FormatErrNum As Integer = 0
+            Dim PlaceholderGroup As Integer = 0
             Dim ReplacementString As String = ""
             ' Taken once before the loop, so the three system-date placeholders of case 5 all show
             ' the same moment. This is the current time, not a date from the invoice.
-            Dim XDueDateTime As Date = Now
+            Dim SystemNow As Date = Now
             Dim Tmp As String
 
 
@@ -41,7 +41,7 @@ Namespace AlviNia
 
             ' Each case number handles one group of placeholders. The number only fixes the order
             ' in which they are replaced.
-            For FormatErrNum = 1 To 27
+            For PlaceholderGroup = 1 To 27
 
 
                 ' A failed read falls back to this reset. When the source property throws, the
@@ -50,7 +50,7 @@ Namespace AlviNia
                 ReplacementString = ""
 
 
-                Select Case FormatErrNum
+                Select Case PlaceholderGroup
 
                     Case 1
                         'Dokumentdatum
@@ -113,15 +113,15 @@ Namespace AlviNia
 
                     Case 5
                         '[LongDateString(), Actual system date in long-date format, ShortDateString(), Actual system date in short-date format, FormattedDateString(), Actual system date in format like 01.02.2010, Weekday
-                        ReplacementString = XDueDateTime.ToLongDateString
+                        ReplacementString = SystemNow.ToLongDateString
                         If ReplacementString Is Nothing Then ReplacementString = ""
                         doc.ReplaceText("[LongDateString]", ReplacementString)
 
-                        ReplacementString = XDueDateTime.ToShortDateString
+                        ReplacementString = SystemNow.ToShortDateString
                         If ReplacementString Is Nothing Then ReplacementString = ""
                         doc.ReplaceText("[ShortDateString]", ReplacementString)
 
-                        ReplacementString = XDueDateTime.ToString("dd.MM.yyyy")
+                        ReplacementString = SystemNow.ToString("dd.MM.yyyy")
                         If ReplacementString Is Nothing Then ReplacementString = ""
                         doc.ReplaceText("[FormattedDateString]", ReplacementString)
 
@@ -456,7 +456,7 @@ Namespace AlviNia
 
                 ReplacementString = ""
 
-            Next FormatErrNum
+            Next PlaceholderGroup
 
             ' Leaves Err cleared for the caller after the errors that were resumed past in the
             ' loop.
@@ -474,17 +474,17 @@ Namespace AlviNia
             ' URIUniversalCommunication of Nothing all resume here without stopping the remaining
             ' cases.
             On Error Resume Next
-            Dim FormatErrNum As Integer = 0
+            Dim PlaceholderGroup As Integer = 0
             Dim ReplacementString As String
 
             If doc Is Nothing Then Exit Sub
 
-            For FormatErrNum = 1 To 23
+            For PlaceholderGroup = 1 To 23
 
                 ' This reset is the value written when the read in the case below throws.
                 ReplacementString = ""
 
-                Select Case FormatErrNum
+                Select Case PlaceholderGroup
 
                     Case 1
                         'Buyer-Name
@@ -622,7 +622,7 @@ Namespace AlviNia
 
                 ReplacementString = ""
 
-            Next FormatErrNum
+            Next PlaceholderGroup
 
             ' Leaves Err cleared for the caller after errors resumed past in the loop.
             Err.Clear()

@@ -553,7 +553,7 @@ Partial Public Class XML
     ''' Rewrites the array elements in place and returns that same array. Spaces are removed, a
     ''' comma becomes a dot, and a dot becomes a comma again only when convertdottocomma is set.
     ''' </summary>
-    Private Function NormalizeQant(ByRef Quantity() As String, Optional ByRef convertdottocomma As Boolean = False) As String()
+    Private Function NormalizeQuantity(ByRef Quantity() As String, Optional ByRef convertdottocomma As Boolean = False) As String()
 
         Dim i As Integer
 
@@ -564,7 +564,7 @@ Partial Public Class XML
 
         ' On Error Resume Next
 
-        NormalizeQant = Quantity
+        NormalizeQuantity = Quantity
 
         For i = 0 To Quantity.Length - 1
 

@@ -148,7 +148,6 @@ nextstep:
     Public ReadOnly Property DateFormat(ByVal DateSTR As String, Optional ByVal DateFormatSTR As String = "102") As String
         Get
             On Error Resume Next
-            Dim Result As String
             Dim systemDate As DateTime = Now
             Dim AktuelleDatum As String = systemDate.ToString("yyyyMMdd")
             Dim AktuelleDatum_Format As String = DateFormatSTR
@@ -178,8 +177,7 @@ nextstep:
             End If
 
 
-            Result = AktuelleDatum_Format
-            Return Result
+            Return AktuelleDatum_Format
         End Get
     End Property
 
@@ -187,14 +185,10 @@ nextstep:
         Get
             ' This uses local time. The date is always eight digits and the format code is always
             ' "102".
-            Dim Returnstring As String
-
             Dim systemDate As DateTime = Now
             Dim AktuelleDatum As String = systemDate.ToString("yyyyMMdd")
 
-            Returnstring = AktuelleDatum
-
-            TodayDate.Document_Date = Returnstring
+            TodayDate.Document_Date = AktuelleDatum
             TodayDate.Document_DateFormat = "102"
 
             Return TodayDate
@@ -203,12 +197,8 @@ nextstep:
     End Property
     Public ReadOnly Property TodayDateSTR() As String
         Get
-            Dim Returnstring As String
-
             Dim systemDate As DateTime = Now
             Dim AktuelleDatum As String = systemDate.ToString("yyyyMMdd")
-
-            Returnstring = AktuelleDatum
 
             TodayDateSTR = AktuelleDatum
 

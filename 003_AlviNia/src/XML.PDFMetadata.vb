@@ -459,21 +459,18 @@ Partial Public Class XML
                     DataLenght = retArray.Length
                     Me.LastGetZUGFeRD_XMLfromPDFLength = DataLenght
                 Else
-                    Dim retArray2() As Byte = New Byte() {}
                     DataLenght = 0
-                    retArray = retArray2
+                    retArray = New Byte() {}
                 End If
 
             Else
-                Dim retArray2() As Byte = New Byte() {}
                 DataLenght = 0
-                retArray = retArray2
+                retArray = New Byte() {}
             End If
 
         Catch ex As Exception
-            Dim retarray2() As Byte = New Byte() {}
             DataLenght = 0
-            retArray = retarray2
+            retArray = New Byte() {}
         End Try
         Return retArray
     End Function

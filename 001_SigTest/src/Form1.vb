@@ -40,69 +40,67 @@ Public Class Form1
         ' "C:\a.pdf.1.pdf" and "C:\a.pdf.2.pdf".
         Dim OutputPath As String = InputPath + ".1.pdf"
         Dim OutputPath2 As String = InputPath + ".2.pdf"
-        Dim Password As String = ""
+        Dim CertificateSerialNumber As String = ""
         Dim RequiredLicenseKey As String = "YOUR-LICENSE-KEY"
-        Dim Page As Long = 0
+        Dim SignatureHashtype As Long = 0
 
         Dim ObjZUGFeRD As AlviNia.XML
-        Dim PDFAFile As String
+        Dim PIN As String
         Dim result As Boolean
         Dim result2 As Boolean
 
-        Dim InsertString As String = ""
-        Dim ImageTempFileName As String = ""
-        Dim Reason As String = ""
+        Dim SignReason As String = ""
+        Dim SignLocation As String = ""
         Dim ImageFile As String = ""
 
         Dim Xpos As Double = 0
         Dim Ypos As Double = 0
         Dim Width As Double = 0
         Dim Height As Double = 0
-        Dim FontSize As Long = 0
+        Dim SignPage As Long = 0
 
-        Dim Certificate As String = ""
-        Dim DisplaySign As Boolean = False
-        Dim ErrString As String = ""
+        Dim InputPDFPassword As String = ""
+        Dim DoOverWrite As Boolean = False
+        Dim TSAURL As String = ""
         Dim ErrDescription As String = ""
-        Dim DisplaySignTime As Boolean = False
-        Dim CheckSignature As Boolean = False
-        Dim PDFAConformity As String = ""
-        Dim FormFieldsText As String = ""
-        Dim FormFields(-1) As String
-        Dim InsertPDFAxmp As Boolean = False
+        Dim DoCAdES As Boolean = False
+        Dim IncludeCRL As Boolean = False
+        Dim CertificateEmailAddress As String = ""
+        Dim RenderText As String = ""
+        Dim StichOnTopOfEachOther As Boolean = False
 
         Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
 
-        Dim CheckSignatureIsValid As Boolean = False
+        Dim RenderOnImage As Boolean = False
 
         ' Each line ends with vbNewLine; this text goes only to the first call, as the second
-        ' takes no form-field argument.
-        FormFieldsText += "Hello World" + vbNewLine
-        FormFieldsText += "Hallo Welt" + vbNewLine
-        FormFieldsText += "Wie geht es?" + vbNewLine
+        ' takes no RenderText argument.
+        RenderText += "Hello World" + vbNewLine
+        RenderText += "Hallo Welt" + vbNewLine
+        RenderText += "Wie geht es?" + vbNewLine
 
         ObjZUGFeRD = New AlviNia.XML
 
         ImageFile = "c:\image.jpg"
         RequiredLicenseKey = "YOUR-LICENSE-KEY"
-        InsertString = "I have seen this document"
-        Reason = ""
-        DisplaySign = True
-        CheckSignature = True
-        DisplaySignTime = True
-        FontSize = 1
+        SignReason = "I have seen this document"
+        SignLocation = ""
+        DoOverWrite = True
+        IncludeCRL = True
+        DoCAdES = True
+        SignPage = 1
         Width = 100
         Height = 50
         Xpos = 50
         Ypos = 400
-        Password = ""
-        Password = ""
-        PDFAFile = ""
-        Page = 2
+        CertificateSerialNumber = ""
+        CertificateSerialNumber = ""
+        PIN = ""
+        SignatureHashtype = 2
         result = False
         result2 = False
 
-        result = ObjZUGFeRD.SignPDF(InputFile, RequiredLicenseKey, Password, Page, InsertString, "", Reason, OutputPath, ImageFile, Xpos, Ypos, Width, Height, FontSize, Certificate, DisplaySign, ErrString, 30000, False, True, True, ErrDescription, DisplaySignTime, CheckSignature, PDFAFile, PDFAConformity, FormFieldsText, CheckSignatureIsValid, InsertPDFAxmp, cert)
+        result = ObjZUGFeRD.SignPDF(InputFile, RequiredLicenseKey, CertificateSerialNumber, SignatureHashtype, SignReason, "", SignLocation, OutputPath, ImageFile, Xpos, Ypos, Width, Height, SignPage, InputPDFPassword, DoOverWrite, TSAURL, 30000, False, True, True, ErrDescription, DoCAdES, IncludeCRL, PIN, CertificateEmailAddress, RenderText, RenderOnImage, StichOnTopOfEachOther, cert)
 
         If result = True Then
             MsgBox("Signed pdf is: " + OutputPath, MsgBoxStyle.OkOnly)
@@ -117,7 +115,7 @@ Public Class Form1
 
         ' Reads InputFile, not the first output, so the second copy carries a single signature of
         ' its own and does not use ObjZUGFeRD.
-        result2 = AlviNia.PDF.Sign_PDF(InputFile, RequiredLicenseKey, Password, Page, InsertString, "", Reason, OutputPath2, ImageFile, Xpos, Ypos, Width, Height, FontSize, Certificate, DisplaySign, ErrString, 30000, False, True, True, ErrDescription, DisplaySignTime, CheckSignature, PDFAFile, PDFAConformity, cert)
+        result2 = AlviNia.PDF.Sign_PDF(InputFile, RequiredLicenseKey, CertificateSerialNumber, SignatureHashtype, SignReason, "", SignLocation, OutputPath2, ImageFile, Xpos, Ypos, Width, Height, SignPage, InputPDFPassword, DoOverWrite, TSAURL, 30000, False, True, True, ErrDescription, DoCAdES, IncludeCRL, PIN, CertificateEmailAddress, cert)
 
         If result2 = True Then
             MsgBox("Signed pdf is: " + OutputPath2, MsgBoxStyle.OkOnly)

@@ -1,11 +1,11 @@
 Imports System.Text
 
 ''' <summary>
-''' Job 5 (-a): reads a text file of records and builds the invoice through the library's CSV
+''' The -a mode: reads a text file of records and builds the invoice through the library's CSV
 ''' route. The file has no header line: its first record holds the master data in the columns
 ''' that StammdatenHeader names, every further record one line item in the columns that
 ''' PostenHeader names. Blank lines are skipped. The column names are those of the CSV files of
-''' job 3 (Totals.csv names as they are, Seller.csv, Buyer.csv, deliverto.csv and deliverfrom.csv
+''' the CSV import (Totals.csv names as they are, Seller.csv, Buyer.csv, deliverto.csv and deliverfrom.csv
 ''' names after "seller.", "buyer.", "deliverto." or "deliverfrom."), and the records use the
 ''' separator of the headers (";" if StammdatenHeader holds one, else ","). The records are
 ''' written into temporary CSV files that XML.ImportCSV reads, and SaveXML writes the invoice

@@ -144,17 +144,17 @@ Module converter
                     Console.WriteLine(vbCrLf + "Do Work")
                 End If
                 Err.Clear()
-                Dim mainret As Integer = DoWork()
+                DoWork()
                 If Err.Number <> 0 Then
                     ErrorCode = 105
                     If Not WorkSilent Then
-                        Console.WriteLine(vbCrLf + "Error: " + Err.Description.ToString + vbCrLf)
+                        Console.WriteLine(vbCrLf + "Error: " + Err.Description + vbCrLf)
                     End If
                 End If
             Else
                 ErrorCode = 100
                 If Not WorkSilent Then
-                    Console.WriteLine(vbCrLf + "No Arguments: " + Err.Description.ToString + vbCrLf)
+                    Console.WriteLine(vbCrLf + "No Arguments: " + Err.Description + vbCrLf)
                 End If
             End If
         Else
@@ -265,9 +265,9 @@ Module converter
 
         Dim basepath As String = ""
         Dim outputpdf As String = ""
-        Dim stammdata As String = ""
+        Dim buyercsv As String = ""
         Dim deliveto As String = ""
-        Dim posten As String = ""
+        Dim sellercsv As String = ""
         Dim totals As String = ""
         Dim allowances As String = ""
         Dim deliverfrom As String = ""
@@ -285,8 +285,8 @@ Module converter
         Dim location As String = ""
         Dim cert As String = ""
         Dim pin As String = ""
-        Dim inputins As String = ""
-        Dim ZugFeRDInd As String = ""
+        Dim itemscsv As String = ""
+        Dim csvseparator As String = ""
         Dim CreatePDF As Boolean = False
         Dim isXMLfile As Boolean = False
         Dim DestDir As String = ""
@@ -317,7 +317,7 @@ Module converter
             If Not Err.Number = 0 Then
                 ErrorCode = 103
                 If Not WorkSilent Then
-                    Console.WriteLine(vbCrLf + "Error: " + Err.Description.ToString + vbCrLf)
+                    Console.WriteLine(vbCrLf + "Error: " + Err.Description + vbCrLf)
                 End If
             Else
 
@@ -418,28 +418,28 @@ Module converter
                     End If
                 End If
 
-                Dim AttPDF As String = para.Item("a")
+                Dim orderfile As String = para.Item("a")
 
-                If AttPDF = "" Then
-                    AttPDF = para.Item("-a")
+                If orderfile = "" Then
+                    orderfile = para.Item("-a")
                 End If
 
-                If AttPDF Is Nothing Then
-                    AttPDF = ""
+                If orderfile Is Nothing Then
+                    orderfile = ""
                 End If
 
-                If Not AttPDF.Trim() = "" Then
-                    normalizePath(AttPDF, DestDir)
+                If Not orderfile.Trim() = "" Then
+                    normalizePath(orderfile, DestDir)
                 End If
 
-                ZugFeRDInd = para.Item("y")
+                csvseparator = para.Item("y")
 
-                If ZugFeRDInd = "" Then
-                    ZugFeRDInd = para.Item("-y")
+                If csvseparator = "" Then
+                    csvseparator = para.Item("-y")
                 End If
 
-                If ZugFeRDInd Is Nothing Then
-                    ZugFeRDInd = ""
+                If csvseparator Is Nothing Then
+                    csvseparator = ""
                 End If
 
                 'c = Charset
@@ -463,38 +463,38 @@ Module converter
                     tsa = ""
                 End If
 
-                stammdata = para.Item("b")
+                buyercsv = para.Item("b")
 
-                If stammdata Is Nothing Then
-                    stammdata = ""
+                If buyercsv Is Nothing Then
+                    buyercsv = ""
                 End If
 
-                If stammdata = "" Then
-                    stammdata = para.Item("-b")
-                    If stammdata Is Nothing Then
-                        stammdata = ""
+                If buyercsv = "" Then
+                    buyercsv = para.Item("-b")
+                    If buyercsv Is Nothing Then
+                        buyercsv = ""
                     End If
                 End If
 
                 ' Default file names are used only when a data folder is known. Without -d, or a
                 ' folder taken from -v, -r or -a, each CSV switch must be given.
-                If stammdata.Trim = "" Then
+                If buyercsv.Trim = "" Then
                     If Not DestDir.Trim() = "" Then
                         If DestDir.Contains("\") Then
-                            stammdata = "Buyer.csv"
+                            buyercsv = "Buyer.csv"
                         End If
                     End If
                 End If
 
-                If Not stammdata.Trim = "" Then
-                    normalizePath(stammdata, DestDir)
+                If Not buyercsv.Trim = "" Then
+                    normalizePath(buyercsv, DestDir)
                 End If
 
-                If stammdata.Contains("\") Then
+                If buyercsv.Contains("\") Then
                     ' With a valid -r file the CSV paths are targets for CreateCSV. They are
                     ' therefore kept even though they do not exist yet.
-                    If Not IO.File.Exists(stammdata) And Not IsValidSingleFile Then
-                        stammdata = ""
+                    If Not IO.File.Exists(buyercsv) And Not IsValidSingleFile Then
+                        buyercsv = ""
                     Else
                         ' isXMLfile turns True as soon as any CSV path survives, and it selects
                         ' the CSV import mode below. Several CSV checks can set it; none resets
@@ -503,34 +503,34 @@ Module converter
                     End If
                 End If
 
-                posten = para.Item("s")
+                sellercsv = para.Item("s")
 
-                If posten Is Nothing Then
-                    posten = ""
+                If sellercsv Is Nothing Then
+                    sellercsv = ""
                 End If
 
-                If posten = "" Then
-                    posten = para.Item("-s")
-                    If posten Is Nothing Then
-                        posten = ""
+                If sellercsv = "" Then
+                    sellercsv = para.Item("-s")
+                    If sellercsv Is Nothing Then
+                        sellercsv = ""
                     End If
                 End If
 
-                If posten.Trim = "" Then
+                If sellercsv.Trim = "" Then
                     If Not DestDir.Trim() = "" Then
                         If DestDir.Contains("\") Then
-                            posten = "Seller.csv"
+                            sellercsv = "Seller.csv"
                         End If
                     End If
                 End If
 
-                If Not posten.Trim = "" Then
-                    normalizePath(posten, DestDir)
+                If Not sellercsv.Trim = "" Then
+                    normalizePath(sellercsv, DestDir)
                 End If
 
-                If posten.Contains("\") Then
-                    If Not IO.File.Exists(posten) And Not IsValidSingleFile Then
-                        posten = ""
+                If sellercsv.Contains("\") Then
+                    If Not IO.File.Exists(sellercsv) And Not IsValidSingleFile Then
+                        sellercsv = ""
                     Else
                         isXMLfile = True
                     End If
@@ -602,34 +602,34 @@ Module converter
                     End If
                 End If
 
-                inputins = para.Item("p")
+                itemscsv = para.Item("p")
 
-                If inputins Is Nothing Then
-                    inputins = ""
+                If itemscsv Is Nothing Then
+                    itemscsv = ""
                 End If
 
-                If inputins = "" Then
-                    inputins = para.Item("-p")
-                    If inputins Is Nothing Then
-                        inputins = ""
+                If itemscsv = "" Then
+                    itemscsv = para.Item("-p")
+                    If itemscsv Is Nothing Then
+                        itemscsv = ""
                     End If
                 End If
 
-                If inputins.Trim = "" Then
+                If itemscsv.Trim = "" Then
                     If Not DestDir.Trim() = "" Then
                         If DestDir.Contains("\") Then
-                            inputins = "Items.csv"
+                            itemscsv = "Items.csv"
                         End If
                     End If
                 End If
 
-                If Not inputins.Trim = "" Then
-                    normalizePath(inputins, DestDir)
+                If Not itemscsv.Trim = "" Then
+                    normalizePath(itemscsv, DestDir)
                 End If
 
-                If inputins.Contains("\") Then
-                    If Not IO.File.Exists(inputins) And Not IsValidSingleFile Then
-                        inputins = ""
+                If itemscsv.Contains("\") Then
+                    If Not IO.File.Exists(itemscsv) And Not IsValidSingleFile Then
+                        itemscsv = ""
                     Else
                         isXMLfile = True
                     End If
@@ -843,8 +843,8 @@ Module converter
                 If inputpdf Is Nothing Then
                     inputpdf = ""
                 End If
-                If AttPDF Is Nothing Then
-                    AttPDF = ""
+                If orderfile Is Nothing Then
+                    orderfile = ""
                 End If
                 If cert Is Nothing Then
                     cert = ""
@@ -886,7 +886,7 @@ Module converter
                     If Err.Number <> 0 Then
                         ErrorCode = 101
                         If Not WorkSilent Then
-                            Console.WriteLine(vbCrLf + "Error: " + Err.Description.ToString + vbCrLf)
+                            Console.WriteLine(vbCrLf + "Error: " + Err.Description + vbCrLf)
                         End If
                     ElseIf Aloaha Is Nothing Then
                         ErrorCode = 102
@@ -927,7 +927,7 @@ Module converter
                                 If Err.Number <> 0 Then
                                     ErrorCode = 101
                                     If Not WorkSilent Then
-                                        Console.WriteLine(vbCrLf + "Error: " + Err.Description.ToString + vbCrLf)
+                                        Console.WriteLine(vbCrLf + "Error: " + Err.Description + vbCrLf)
                                     End If
                                 ElseIf Aloaha Is Nothing Then
                                     ErrorCode = 102
@@ -949,7 +949,7 @@ Module converter
                                         If Not WorkSilent Then
                                             Console.WriteLine(vbCrLf + "Could not load structur from: " + CheckXML + vbCrLf)
                                         End If
-                                    ElseIf Aloaha.CreateCSV(posten, stammdata, inputins, totals, allowances, True, ZugFeRDInd) Then
+                                    ElseIf Aloaha.CreateCSV(sellercsv, buyercsv, itemscsv, totals, allowances, True, csvseparator) Then
                                         ErrorCode = 0
                                         LastError = ""
                                     End If
@@ -984,7 +984,7 @@ Module converter
                                     If Err.Number <> 0 Then
                                         ErrorCode = 101
                                         If Not WorkSilent Then
-                                            Console.WriteLine(vbCrLf + "Error: " + Err.Description.ToString + vbCrLf)
+                                            Console.WriteLine(vbCrLf + "Error: " + Err.Description + vbCrLf)
                                         End If
                                     ElseIf Aloaha Is Nothing Then
                                         ErrorCode = 102
@@ -1005,7 +1005,7 @@ Module converter
                                             ImportCharacterSet = "utf8"
                                         End If
 
-                                        Aloaha.ImportCSV(posten, stammdata, inputins, totals, allowances, ZugFeRDInd, ImportCharacterSet, deliveto, deliverfrom)
+                                        Aloaha.ImportCSV(sellercsv, buyercsv, itemscsv, totals, allowances, csvseparator, ImportCharacterSet, deliveto, deliverfrom)
                                         Aloaha.UseASIIOnSave = False
                                         Aloaha.SaveWithoutUTF8Header = True
 
@@ -1117,9 +1117,9 @@ Module converter
 
                     End If
 
-                ElseIf Not Trim(AttPDF) = "" Or Not cert = "" Then
+                ElseIf Not Trim(orderfile) = "" Or Not cert = "" Then
 
-                    If IO.File.Exists(AttPDF) Or Not cert = "" Then
+                    If IO.File.Exists(orderfile) Or Not cert = "" Then
 
                         If outputxml Is Nothing Then
                             outputxml = ""
@@ -1129,7 +1129,7 @@ Module converter
                         ' It takes its name from the -a file up to the first dot. For example,
                         ' "C:\data\order.v2.csv" becomes tempdir + "order.xml".
                         If outputxml = "" Then
-                            outputxml = Microsoft.VisualBasic.Split(AttPDF, "\")(UBound(Microsoft.VisualBasic.Split(AttPDF, "\")))
+                            outputxml = Microsoft.VisualBasic.Split(orderfile, "\")(UBound(Microsoft.VisualBasic.Split(orderfile, "\")))
                             If Not IO.Directory.Exists(tempdir) Then
                                 IO.Directory.CreateDirectory(tempdir)
                             End If
@@ -1188,7 +1188,7 @@ Module converter
                         End If
 
                         If Trim(inputpdf) = "" And Trim(outputxml) = "" Then
-                            fileextention = Microsoft.VisualBasic.Split(AttPDF, ".")(UBound(Microsoft.VisualBasic.Split(AttPDF, ".")))
+                            fileextention = Microsoft.VisualBasic.Split(orderfile, ".")(UBound(Microsoft.VisualBasic.Split(orderfile, ".")))
                             outputxml = Microsoft.VisualBasic.Left(inputpdf, Len(inputpdf) - Len(fileextention)) + "xml"
                         End If
 
@@ -1218,9 +1218,9 @@ Module converter
                             Dim CSVModul As New SAP(sversion)
 
                             If Not CSVModul Is Nothing Then
-                                ' The column headers come from the embedded stammdaten and posten
+                                ' The column headers come from the embedded stammdaten and sellercsv
                                 ' resources, read once in Main.
-                                Dim CSVExt As Boolean = CSVModul.ImportASCII(AttPDF, StammdatenHeader, PostenHeader)
+                                Dim CSVExt As Boolean = CSVModul.ImportASCII(orderfile, StammdatenHeader, PostenHeader)
 
                                 If CSVExt Then
                                     ' XML is written and merged only when both PDF paths survived.
@@ -1318,10 +1318,8 @@ Module converter
                     If IO.File.Exists(outputpdf) = False And (IO.File.Exists(inputxml) = True Or IO.File.Exists(inputpdf) = True) And IO.File.Exists(outputxml) = True Then
 
                         Dim Aloaha As New AlviNia.XML(sversion)
-                        Dim CrossData As New AlviNia.iXML.ZUGFeRD
                         Aloaha.ZUGFeRD_TestIndikator = False
                         Call Aloaha.FillZUGFeRD_Structure(outputxml, "")
-                        CrossData = Aloaha.ZUGFeRD_Structure
 
                         ' When both are given, -w takes precedence over -i.
                         If Not inputxml = "" Then

@@ -117,7 +117,7 @@ Public Class ZugcmdTests
         Assert.Equal(0, Run(True, args))
         Assert.True(HasAttachment(R("out.pdf")))
 
-        ' With the invoice XML missing, job 1 is not chosen and the render/merge job refuses it.
+        ' With the invoice XML missing, the merge mode is not chosen and the render/merge step refuses it.
         Assert.Equal(4, Run(True, "-x", W("missing.xml"), "-i", W("in.pdf"), "-o", W("out2.pdf")))
         Assert.Contains("Filename wrong", Output)
         Assert.False(File.Exists(R("out2.pdf")))

@@ -1083,12 +1083,12 @@ ErrorHandler:
                             ' A new subfolder copies the parent folder's settings.ini when one
                             ' exists, so a folder tree can share one configuration.
                             If Not IO.File.Exists(workfile) Then
-                                Dim myTargetPath As String = (New System.IO.FileInfo(workfile)).Directory.Parent.FullName
+                                Dim myParentFolder As String = (New System.IO.FileInfo(workfile)).Directory.Parent.FullName
 
-                                If Not Right(myTargetPath, 1) = "\" Then myTargetPath = myTargetPath & "\"
+                                If Not Right(myParentFolder, 1) = "\" Then myParentFolder = myParentFolder & "\"
 
-                                If IO.File.Exists(myTargetPath & "settings.ini") Then
-                                    IO.File.Copy(myTargetPath & "settings.ini", workfile)
+                                If IO.File.Exists(myParentFolder & "settings.ini") Then
+                                    IO.File.Copy(myParentFolder & "settings.ini", workfile)
                                 End If
                             End If
 
@@ -1459,7 +1459,7 @@ ErrorHandler:
 
             Dim myIncludeCRL As Boolean = False
             Dim myTempPW As String = ""
-            Dim myPrivateKeyFile As String = ""
+            Dim myCertificateEmail As String = ""
 
             Dim IniDOC As INIDatei = Nothing
             Dim ErrorIniDOC As INIDatei = Nothing
@@ -1757,10 +1757,10 @@ ErrorHandler:
                                                             End If
 
 
-                                                            myPrivateKeyFile = ""
+                                                            myCertificateEmail = ""
                                                             Dim SignOK As Boolean = Sign_PDF(SigningFile, Licensekey, CertificateSerialNumber, _
                                                             mySignatureHashType, myReason, myContact, myLocation, Signed, mySignatureImagePath, mySignatureLeft, mySignatureTop, mySignatureWidth, mySignatureHeight, mySignPage, "", _
-                                                            True, myTSAURL, 30000, DoSizeIsPercent, False, True, LastErrorSTR, myDoCAdES, myIncludeCRL, myTempPW, myPrivateKeyFile, TempDoCert)
+                                                            True, myTSAURL, 30000, DoSizeIsPercent, False, True, LastErrorSTR, myDoCAdES, myIncludeCRL, myTempPW, myCertificateEmail, TempDoCert)
 
                                                             ' On success the original moves into org, replacing
                                                             ' any file of the same name there.

@@ -843,7 +843,6 @@ Namespace AlviNia
             On Error Resume Next
 
             Dim Result As Boolean = False
-            Dim StepNum As String = "0"
             Dim ht As EldeRia.EldeRia.JalroMexNewLib.HashTypes = JalroMexNewLib.HashTypes.SHA256
 
             Dim tempx509 As X509Certificate2 = Nothing
@@ -856,7 +855,6 @@ Namespace AlviNia
             End If
             If Not Sign_x509 Is Nothing Then tempx509 = CType(Sign_x509, System.Security.Cryptography.X509Certificates.X509Certificate2)
 
-            StepNum &= ",1"
 
             If pdf Is Nothing Then
                 If Not _InputPDF = "" Then
@@ -880,7 +878,6 @@ Namespace AlviNia
             If Not Trim(LibraryLicense) = "" And _LicenseKey = "" Then _LicenseKey = LibraryLicense
             If Trim(LibraryLicense) = "" And Not _LicenseKey = "" Then LibraryLicense = _LicenseKey
 
-            StepNum &= ",2"
 
             ' Integer codes map to hash types: 1 SHA-1, 2 SHA-256, 3 SHA-384, 5 SHA-512. Any other
             ' value, 4 included, falls back to SHA-256.
@@ -898,7 +895,6 @@ Namespace AlviNia
             End Select
             Err.Clear()
 
-            StepNum &= ",3"
 
             ' Unless the settings GUI is forced, the last signing certificate is reused. This
             ' happens when no serial and no certificate were given, or when the given serial
@@ -921,7 +917,6 @@ Namespace AlviNia
                     End If
                 End If
             End If
-            StepNum &= ",4"
 
 
             Err.Clear()
@@ -932,9 +927,9 @@ Namespace AlviNia
 
             ' The certificate that was used is cached for the next call and handed back to the
             ' caller through Usedx509.
-            If Not y509 Is Nothing Then _lastSignCert = CType(y509, X509Certificate2) Else _lastSignCert = Nothing
-            If Not y509 Is Nothing Then Usedx509 = CType(y509, X509Certificate2) Else Usedx509 = Nothing
-            If Not y509 Is Nothing Then uX509 = CType(y509, X509Certificate2) Else uX509 = Nothing
+            If Not y509 Is Nothing Then _lastSignCert = y509 Else _lastSignCert = Nothing
+            If Not y509 Is Nothing Then Usedx509 = y509 Else Usedx509 = Nothing
+            If Not y509 Is Nothing Then uX509 = y509 Else uX509 = Nothing
 
 
             If Result = False Then _lastSignCert = Nothing
@@ -1098,9 +1093,8 @@ Namespace AlviNia
 
                                 Err.Clear()
                                 If pdf.SignPDF(tmpFileName, _LicenseKey, CertificateSerialNumber, SignatureHashtype, SignReason, SignContact, SignLocation, newPDFName, SignatureImagePath, SignatureLeft, SignatureTop, SignatureWidth, SignatureHeight, SignPage, InputPDFPassword, DoOverWrite, TSAURL, signatureLength, SizeIsPercent, ForceSettingsGUI, StopIfCertNotFound, Sign_x509, LastSignError, DoCAdES, IncludeCRL, PIN, CertficateEMailAddress, RenderText, RenderOnImage, StichOnTopOfEachOther, Usedx509, _XMP, True, UseExistingSignatureField) = True Then
-                                    Dim Desc As String = Err.Description
-                                    If Not Usedx509 Is Nothing Then _lastSignCert = CType(Usedx509, X509Certificate2)
-                                    If Not Usedx509 Is Nothing Then uX509 = CType(Usedx509, X509Certificate2)
+                                    If Not Usedx509 Is Nothing Then _lastSignCert = Usedx509
+                                    If Not Usedx509 Is Nothing Then uX509 = Usedx509
                                     Result = True
                                     LastSignError = ""
                                 Else

@@ -265,7 +265,7 @@ Namespace AlviNia
 		End Sub
 
 		Public Sub PrepareAllowances(Optional ByRef _Items As String = "")
-			Dim AllowancesHeaderSplit As String() = New String(-1) {}
+			Dim AllowancesLines As String() = New String(-1) {}
 			Dim AllowancesDataSplit As String() = New String(-1) {}
 
 
@@ -290,11 +290,11 @@ Namespace AlviNia
 						' Text without any line break leaves the array empty, and indexing it
 						' below throws into the Catch, so nothing from that text is parsed.
 						If Items.Contains(vbCrLf) Then
-							AllowancesHeaderSplit = Split(Items, vbCrLf)
+							AllowancesLines = Split(Items, vbCrLf)
 						ElseIf Items.Contains(vbCr) Then
-							AllowancesHeaderSplit = Split(Items, vbCr)
+							AllowancesLines = Split(Items, vbCr)
 						ElseIf Items.Contains(vbLf) Then
-							AllowancesHeaderSplit = Split(Items, vbLf)
+							AllowancesLines = Split(Items, vbLf)
 						End If
 					End If
 				End If
@@ -303,12 +303,12 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If AllowancesHeaderSplit IsNot Nothing Then
-					If AllowancesHeaderSplit(0) IsNot Nothing Then
+				If AllowancesLines IsNot Nothing Then
+					If AllowancesLines(0) IsNot Nothing Then
 						' Decoding happens before splitting, so an entity that decodes to the
 						' separator or to a quote character takes part in field splitting.
-						AllowancesHeaderSplit(0) = System.Web.HttpUtility.HtmlDecode(AllowancesHeaderSplit(0))
-						AllowancesHeader = SplitCsvLine(AllowancesHeaderSplit(0), SeparatorChar)
+						AllowancesLines(0) = System.Web.HttpUtility.HtmlDecode(AllowancesLines(0))
+						AllowancesHeader = SplitCsvLine(AllowancesLines(0), SeparatorChar)
 
 						If AllowancesHeader IsNot Nothing Then
 							If AllowancesHeader.Length > 0 Then
@@ -329,11 +329,11 @@ Namespace AlviNia
 							End If
 						End If
 
-						If AllowancesHeaderSplit(1).Trim() <> "" Then
-							For j As Integer = 1 To AllowancesHeaderSplit.Length - 1
-								AllowancesHeaderSplit(j) = System.Web.HttpUtility.HtmlDecode(AllowancesHeaderSplit(j))
+						If AllowancesLines(1).Trim() <> "" Then
+							For j As Integer = 1 To AllowancesLines.Length - 1
+								AllowancesLines(j) = System.Web.HttpUtility.HtmlDecode(AllowancesLines(j))
 
-								AllowancesDataSplit = SplitCsvLine(AllowancesHeaderSplit(j), SeparatorChar)
+								AllowancesDataSplit = SplitCsvLine(AllowancesLines(j), SeparatorChar)
 								If AllowancesDataSplit IsNot Nothing Then
 									If AllowancesDataSplit.Length > 0 Then
 										Try
@@ -404,7 +404,7 @@ Namespace AlviNia
 		End Sub
 
 		Public Sub PrepareDeliverto(Optional ByRef _Deliverto As String = "")
-			Dim deliverOtherText() As String = New String(-1) {}
+			Dim delivertoLines() As String = New String(-1) {}
 
 			' Only the mapping is reset. If the new text has no data row, delivertoData keeps its
 			' previous values.
@@ -423,11 +423,11 @@ Namespace AlviNia
 				If deliverto IsNot Nothing Then
 					If deliverto.Trim() <> "" Then
 						If deliverto.Contains(vbCrLf) Then
-							deliverOtherText = Split(deliverto, vbCrLf)
+							delivertoLines = Split(deliverto, vbCrLf)
 						ElseIf deliverto.Contains(vbCr) Then
-							deliverOtherText = Split(deliverto, vbCr)
+							delivertoLines = Split(deliverto, vbCr)
 						ElseIf deliverto.Contains(vbLf) Then
-							deliverOtherText = Split(deliverto, vbLf)
+							delivertoLines = Split(deliverto, vbLf)
 						End If
 					End If
 				End If
@@ -436,11 +436,11 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If deliverOtherText IsNot Nothing Then
-					If deliverOtherText(0) IsNot Nothing Then
-						If deliverOtherText(0).Trim() <> "" Then
-							deliverOtherText(0) = System.Web.HttpUtility.HtmlDecode(deliverOtherText(0))
-							delivertoHeader = SplitCsvLine(deliverOtherText(0), SeparatorChar)
+				If delivertoLines IsNot Nothing Then
+					If delivertoLines(0) IsNot Nothing Then
+						If delivertoLines(0).Trim() <> "" Then
+							delivertoLines(0) = System.Web.HttpUtility.HtmlDecode(delivertoLines(0))
+							delivertoHeader = SplitCsvLine(delivertoLines(0), SeparatorChar)
 
 							If delivertoHeader IsNot Nothing Then
 								If delivertoHeader.Length > 0 Then
@@ -457,10 +457,10 @@ Namespace AlviNia
 							End If
 						End If
 
-						If deliverOtherText(1).Trim() <> "" Then
-							deliverOtherText(1) = System.Web.HttpUtility.HtmlDecode(deliverOtherText(1))
+						If delivertoLines(1).Trim() <> "" Then
+							delivertoLines(1) = System.Web.HttpUtility.HtmlDecode(delivertoLines(1))
 
-							delivertoData = SplitCsvLine(deliverOtherText(1), SeparatorChar)
+							delivertoData = SplitCsvLine(delivertoLines(1), SeparatorChar)
 						End If
 					End If
 				End If
@@ -493,7 +493,7 @@ Namespace AlviNia
 			End Try
 		End Sub
 		Public Sub PrepareDeliverfrom(Optional ByRef _Deliverfrom As String = "")
-			Dim deliverOtherText() As String = New String(-1) {}
+			Dim deliverfromLines() As String = New String(-1) {}
 
 			deliverfromMapping = New Dictionary(Of String, Integer)
 			Try
@@ -510,11 +510,11 @@ Namespace AlviNia
 				If deliverfrom IsNot Nothing Then
 					If deliverfrom.Trim() <> "" Then
 						If deliverfrom.Contains(vbCrLf) Then
-							deliverOtherText = Split(deliverfrom, vbCrLf)
+							deliverfromLines = Split(deliverfrom, vbCrLf)
 						ElseIf deliverfrom.Contains(vbCr) Then
-							deliverOtherText = Split(deliverfrom, vbCr)
+							deliverfromLines = Split(deliverfrom, vbCr)
 						ElseIf deliverfrom.Contains(vbLf) Then
-							deliverOtherText = Split(deliverfrom, vbLf)
+							deliverfromLines = Split(deliverfrom, vbLf)
 						End If
 					End If
 				End If
@@ -523,11 +523,11 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If deliverOtherText IsNot Nothing Then
-					If deliverOtherText(0) IsNot Nothing Then
-						If deliverOtherText(0).Trim() <> "" Then
-							deliverOtherText(0) = System.Web.HttpUtility.HtmlDecode(deliverOtherText(0))
-							deliverfromHeader = SplitCsvLine(deliverOtherText(0), SeparatorChar)
+				If deliverfromLines IsNot Nothing Then
+					If deliverfromLines(0) IsNot Nothing Then
+						If deliverfromLines(0).Trim() <> "" Then
+							deliverfromLines(0) = System.Web.HttpUtility.HtmlDecode(deliverfromLines(0))
+							deliverfromHeader = SplitCsvLine(deliverfromLines(0), SeparatorChar)
 
 							If deliverfromHeader IsNot Nothing Then
 								If deliverfromHeader.Length > 0 Then
@@ -544,10 +544,10 @@ Namespace AlviNia
 							End If
 						End If
 
-						If deliverOtherText(1).Trim() <> "" Then
-							deliverOtherText(1) = System.Web.HttpUtility.HtmlDecode(deliverOtherText(1))
+						If deliverfromLines(1).Trim() <> "" Then
+							deliverfromLines(1) = System.Web.HttpUtility.HtmlDecode(deliverfromLines(1))
 
-							deliverfromData = SplitCsvLine(deliverOtherText(1), SeparatorChar)
+							deliverfromData = SplitCsvLine(deliverfromLines(1), SeparatorChar)
 						End If
 					End If
 				End If
@@ -606,7 +606,7 @@ Namespace AlviNia
 
 
 		Public Sub PrepareTotals(Optional ByRef _Totals As String = "")
-			Dim TotalsOtherText() As String = New String(-1) {}
+			Dim TotalsLines() As String = New String(-1) {}
 
 			TotalsMapping = New Dictionary(Of String, Integer)
 			Try
@@ -623,11 +623,11 @@ Namespace AlviNia
 				If Totals IsNot Nothing Then
 					If Totals.Trim() <> "" Then
 						If Totals.Contains(vbCrLf) Then
-							TotalsOtherText = Split(Totals, vbCrLf)
+							TotalsLines = Split(Totals, vbCrLf)
 						ElseIf Totals.Contains(vbCr) Then
-							TotalsOtherText = Split(Totals, vbCr)
+							TotalsLines = Split(Totals, vbCr)
 						ElseIf Totals.Contains(vbLf) Then
-							TotalsOtherText = Split(Totals, vbLf)
+							TotalsLines = Split(Totals, vbLf)
 						End If
 					End If
 				End If
@@ -636,10 +636,10 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If TotalsOtherText IsNot Nothing Then
-					If TotalsOtherText(0) IsNot Nothing Then
-						TotalsOtherText(0) = System.Web.HttpUtility.HtmlDecode(TotalsOtherText(0))
-						TotalsHeader = SplitCsvLine(TotalsOtherText(0), SeparatorChar)
+				If TotalsLines IsNot Nothing Then
+					If TotalsLines(0) IsNot Nothing Then
+						TotalsLines(0) = System.Web.HttpUtility.HtmlDecode(TotalsLines(0))
+						TotalsHeader = SplitCsvLine(TotalsLines(0), SeparatorChar)
 
 						If TotalsHeader IsNot Nothing Then
 							If TotalsHeader.Length > 0 Then
@@ -656,9 +656,9 @@ Namespace AlviNia
 						End If
 					End If
 
-					If TotalsOtherText(1).Trim() <> "" Then
-						TotalsOtherText(1) = System.Web.HttpUtility.HtmlDecode(TotalsOtherText(1))
-						TotalsData = SplitCsvLine(TotalsOtherText(1), SeparatorChar)
+					If TotalsLines(1).Trim() <> "" Then
+						TotalsLines(1) = System.Web.HttpUtility.HtmlDecode(TotalsLines(1))
+						TotalsData = SplitCsvLine(TotalsLines(1), SeparatorChar)
 
 					End If
 				End If
@@ -708,7 +708,7 @@ Namespace AlviNia
 		End Function
 
 		Public Sub PrepareItems(Optional ByRef _Items As String = "")
-			Dim ItemsHeaderSplit As String() = New String(-1) {}
+			Dim ItemsLines As String() = New String(-1) {}
 			Dim ItemsDataSplit As String() = New String(-1) {}
 
 
@@ -728,11 +728,11 @@ Namespace AlviNia
 				If Items IsNot Nothing Then
 					If Items.Trim() <> "" Then
 						If Items.Contains(vbCrLf) Then
-							ItemsHeaderSplit = Split(Items, vbCrLf)
+							ItemsLines = Split(Items, vbCrLf)
 						ElseIf Items.Contains(vbCr) Then
-							ItemsHeaderSplit = Split(Items, vbCr)
+							ItemsLines = Split(Items, vbCr)
 						ElseIf Items.Contains(vbLf) Then
-							ItemsHeaderSplit = Split(Items, vbLf)
+							ItemsLines = Split(Items, vbLf)
 						End If
 					End If
 				End If
@@ -741,10 +741,10 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If ItemsHeaderSplit IsNot Nothing Then
-					If ItemsHeaderSplit(0) IsNot Nothing Then
-						ItemsHeaderSplit(0) = System.Web.HttpUtility.HtmlDecode(ItemsHeaderSplit(0))
-						ItemsHeader = SplitCsvLine(ItemsHeaderSplit(0), SeparatorChar)
+				If ItemsLines IsNot Nothing Then
+					If ItemsLines(0) IsNot Nothing Then
+						ItemsLines(0) = System.Web.HttpUtility.HtmlDecode(ItemsLines(0))
+						ItemsHeader = SplitCsvLine(ItemsLines(0), SeparatorChar)
 
 						If ItemsHeader IsNot Nothing Then
 							If ItemsHeader.Length > 0 Then
@@ -760,11 +760,11 @@ Namespace AlviNia
 							End If
 						End If
 
-						If ItemsHeaderSplit(1).Trim() <> "" Then
-							For j As Integer = 1 To ItemsHeaderSplit.Length - 1
-								If ItemsHeaderSplit(j).Trim() <> "" Then
-									ItemsHeaderSplit(j) = System.Web.HttpUtility.HtmlDecode(ItemsHeaderSplit(j))
-									ItemsDataSplit = SplitCsvLine(ItemsHeaderSplit(j), SeparatorChar)
+						If ItemsLines(1).Trim() <> "" Then
+							For j As Integer = 1 To ItemsLines.Length - 1
+								If ItemsLines(j).Trim() <> "" Then
+									ItemsLines(j) = System.Web.HttpUtility.HtmlDecode(ItemsLines(j))
+									ItemsDataSplit = SplitCsvLine(ItemsLines(j), SeparatorChar)
 									If ItemsDataSplit IsNot Nothing Then
 										If ItemsDataSplit.Length > 0 Then
 											Try
@@ -908,7 +908,7 @@ Namespace AlviNia
 		End Property
 
 		Public Sub PrepareBuyer(Optional ByRef _Buyer As String = "")
-			Dim BuyerOtherText() As String = New String(-1) {}
+			Dim BuyerLines() As String = New String(-1) {}
 
 
 			BuyerMapping = New Dictionary(Of String, Integer)
@@ -926,11 +926,11 @@ Namespace AlviNia
 				If Buyer IsNot Nothing Then
 					If Buyer.Trim() <> "" Then
 						If Buyer.Contains(vbCrLf) Then
-							BuyerOtherText = Split(Buyer, vbCrLf)
+							BuyerLines = Split(Buyer, vbCrLf)
 						ElseIf Buyer.Contains(vbCr) Then
-							BuyerOtherText = Split(Buyer, vbCr)
+							BuyerLines = Split(Buyer, vbCr)
 						ElseIf Buyer.Contains(vbLf) Then
-							BuyerOtherText = Split(Buyer, vbLf)
+							BuyerLines = Split(Buyer, vbLf)
 						End If
 					End If
 				End If
@@ -939,11 +939,11 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If BuyerOtherText IsNot Nothing Then
-					If BuyerOtherText(0) IsNot Nothing Then
-						If BuyerOtherText(0).Trim() <> "" Then
-							BuyerOtherText(0) = System.Web.HttpUtility.HtmlDecode(BuyerOtherText(0))
-							BuyerHeader = SplitCsvLine(BuyerOtherText(0), SeparatorChar)
+				If BuyerLines IsNot Nothing Then
+					If BuyerLines(0) IsNot Nothing Then
+						If BuyerLines(0).Trim() <> "" Then
+							BuyerLines(0) = System.Web.HttpUtility.HtmlDecode(BuyerLines(0))
+							BuyerHeader = SplitCsvLine(BuyerLines(0), SeparatorChar)
 
 							If BuyerHeader IsNot Nothing Then
 								If BuyerHeader.Length > 0 Then
@@ -960,10 +960,10 @@ Namespace AlviNia
 							End If
 						End If
 
-						If BuyerOtherText(1).Trim() <> "" Then
-							BuyerOtherText(1) = System.Web.HttpUtility.HtmlDecode(BuyerOtherText(1))
+						If BuyerLines(1).Trim() <> "" Then
+							BuyerLines(1) = System.Web.HttpUtility.HtmlDecode(BuyerLines(1))
 
-							BuyerData = SplitCsvLine(BuyerOtherText(1), SeparatorChar)
+							BuyerData = SplitCsvLine(BuyerLines(1), SeparatorChar)
 						End If
 					End If
 				End If
@@ -1280,7 +1280,7 @@ Namespace AlviNia
 		End Property
 
 		Public Sub PrepareSeller(Optional ByRef _Seller As String = "")
-			Dim SellerOtherText() As String = New String(-1) {}
+			Dim SellerLines() As String = New String(-1) {}
 
 			SellerMapping = New Dictionary(Of String, Integer)
 			Try
@@ -1297,11 +1297,11 @@ Namespace AlviNia
 				If _Seller IsNot Nothing Then
 					If _Seller.Trim() <> "" Then
 						If _Seller.Contains(vbCrLf) Then
-							SellerOtherText = Split(_Seller, vbCrLf)
+							SellerLines = Split(_Seller, vbCrLf)
 						ElseIf _Seller.Contains(vbCr) Then
-							SellerOtherText = Split(_Seller, vbCr)
+							SellerLines = Split(_Seller, vbCr)
 						ElseIf _Seller.Contains(vbLf) Then
-							SellerOtherText = Split(_Seller, vbLf)
+							SellerLines = Split(_Seller, vbLf)
 						End If
 					End If
 				End If
@@ -1310,18 +1310,18 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If SellerOtherText IsNot Nothing Then
-					If SellerOtherText(0) IsNot Nothing Then
-						If SellerOtherText(0).Trim() <> "" Then
-							SellerOtherText(0) = System.Web.HttpUtility.HtmlDecode(SellerOtherText(0))
-							SellerHeader = SplitCsvLine(SellerOtherText(0), SeparatorChar)
+				If SellerLines IsNot Nothing Then
+					If SellerLines(0) IsNot Nothing Then
+						If SellerLines(0).Trim() <> "" Then
+							SellerLines(0) = System.Web.HttpUtility.HtmlDecode(SellerLines(0))
+							SellerHeader = SplitCsvLine(SellerLines(0), SeparatorChar)
 
 						End If
 					End If
-					If SellerOtherText(1) IsNot Nothing Then
-						If SellerOtherText(1).Trim() <> "" Then
-							SellerOtherText(1) = System.Web.HttpUtility.HtmlDecode(SellerOtherText(1))
-							SellerData = SplitCsvLine(SellerOtherText(1), SeparatorChar)
+					If SellerLines(1) IsNot Nothing Then
+						If SellerLines(1).Trim() <> "" Then
+							SellerLines(1) = System.Web.HttpUtility.HtmlDecode(SellerLines(1))
+							SellerData = SplitCsvLine(SellerLines(1), SeparatorChar)
 
 						End If
 					End If

@@ -46,8 +46,8 @@ Partial Public Class XML
         Dim iTradeItemCount As Integer = 0
         ' Gross and net price each keep their own copy of the currency. Either copy falls back to
         ' the invoice currency when it is empty.
-        Dim BackupCurrencyID As String = CurrencyID
-        Dim BackupCurrencyID2 As String = CurrencyID
+        Dim grossCurrencyID As String = CurrencyID
+        Dim netCurrencyID As String = CurrencyID
         Dim MyQuantityUnit As String = QuantityUnit
 
         Dim MyTempCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.GetCultureInfo("en-US")
@@ -84,14 +84,14 @@ Partial Public Class XML
         If CurrencyID IsNot Nothing Then If CurrencyID <> "" Then If Trim(ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode) = "" Then ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode = UCase(Trim(CurrencyID))
         ' Computed after the line above, so an empty CurrencyID picks up the invoice currency,
         ' including one set by this very call.
-        If BackupCurrencyID Is Nothing Or BackupCurrencyID = "" Then BackupCurrencyID = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+        If grossCurrencyID Is Nothing Or grossCurrencyID = "" Then grossCurrencyID = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
         If GrossPrice <> "" Then
             ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.innerText = Trim(Replace(GrossPrice, ",", "."))
             NormalizeAmount(ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.innerText, 4, False)
             ' The currency is only attached when one is known from the argument or the invoice.
-            If BackupCurrencyID <> "" Then ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.CurrencyID = UCase(Trim(Replace(BackupCurrencyID, ",", ".")))
+            If grossCurrencyID <> "" Then ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.CurrencyID = UCase(Trim(Replace(grossCurrencyID, ",", ".")))
         End If
-        If BackupCurrencyID2 Is Nothing Or BackupCurrencyID2 = "" Then BackupCurrencyID2 = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+        If netCurrencyID Is Nothing Or netCurrencyID = "" Then netCurrencyID = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
         ' A net price is written only when both the price and its basis quantity are given. Either
         ' one alone leaves the net price empty.
         If NetPrice <> "" And NetPriceBasisQuantity <> "" Then
@@ -99,8 +99,8 @@ Partial Public Class XML
             NetPriceBasisQuantity = NetPriceBasisQuantity.Replace(",", ".")
             ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.innerText = Replace(Trim(NetPrice), ",", ".")
             NormalizeAmount(ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.innerText, 4, False)
-            If BackupCurrencyID2 <> "" Then
-                ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.CurrencyID = UCase(Replace(Trim(BackupCurrencyID2), ",", "."))
+            If netCurrencyID <> "" Then
+                ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.NetPriceProductTradePrice.ChargeAmount.CurrencyID = UCase(Replace(Trim(netCurrencyID), ",", "."))
             End If
             ZUGFeRDData.TradeItems(iTradeItemCount).TradeAgreement.NetPriceProductTradePrice.BasisQuantity.BasisQuantity = NetPriceBasisQuantity
             ' The net price basis takes the same unit as the billed quantity, used as passed in

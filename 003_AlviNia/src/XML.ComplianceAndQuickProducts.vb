@@ -170,7 +170,7 @@ Partial Public Class XML
             ' A blank Document_ID is filled from the current time via
             ' PlainHelper.Get_Date_SecondsSTR. Exceptions from here on are not caught, so a
             ' Nothing HeaderExchangedDocument reaches the caller.
-            If Trim(Trim(ZUGFeRDData.HeaderExchangedDocument.Document_ID)) = "" Then ZUGFeRDData.HeaderExchangedDocument.Document_ID = PlainHelper.Get_Date_SecondsSTR(Now)
+            If Trim(ZUGFeRDData.HeaderExchangedDocument.Document_ID) = "" Then ZUGFeRDData.HeaderExchangedDocument.Document_ID = PlainHelper.Get_Date_SecondsSTR(Now)
             If Trim(ZUGFeRDData.HeaderExchangedDocument.Document_ID) = "" Then ZUGFeRDData.HeaderExchangedDocument.Document_ID = Trim(ZUGFeRDData.HeaderExchangedDocument.Document_Name)
 
 

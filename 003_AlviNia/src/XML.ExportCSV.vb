@@ -514,15 +514,15 @@ Partial Public Class XML
         Dim _BasisQuantity As String = ""
         Dim _BasisQuantityUnit As String = ""
         Dim _ReasonCode As String = ""
-        Dim _BasisAmountCurrency As String = ""
-        Dim _ActualAmountCurrency As String = ""
+        Dim _Currency As String = ""
+        Dim _SequenceNumeric As String = ""
 
 
-        Dim _tax_CategoryCode As String = ""
-        Dim _tax_Percent As String = ""
-        Dim _tax_TypeCode As String = ""
-        Dim _tax_ActualAmount As String = ""
-        Dim _tax_CurrencyID As String = ""
+        Dim _tax_Rate As String = ""
+        Dim _tax_Type As String = ""
+        Dim _tax_Category As String = ""
+        Dim _tax_Reason As String = ""
+        Dim _tax_CalculatedAmount As String = ""
 
 
         Dim Anzahl_Tax_in_GLParams As Integer = 0
@@ -545,17 +545,17 @@ Partial Public Class XML
                 _ActualAmount = ""
                 _Reason = ""
                 _ReasonCode = ""
-                _BasisAmountCurrency = ""
-                _ActualAmountCurrency = ""
+                _Currency = ""
+                _SequenceNumeric = ""
                 Anzahl_Tax_in_GLParams = 0
-                _tax_CategoryCode = ""
-                _tax_TypeCode = ""
-                _tax_Percent = ""
-                _tax_ActualAmount = ""
-                _tax_CurrencyID = ""
+                _tax_Rate = ""
+                _tax_Category = ""
+                _tax_Type = ""
+                _tax_Reason = ""
+                _tax_CalculatedAmount = ""
 
 
-                GetTradeAllowanceCharge(n, _ChargeIndicator, _CalculationPercent, _BasisAmount, _BasisQuantity, _BasisQuantityUnit, _ActualAmount, _Reason, _ReasonCode, _ActualAmountCurrency, _BasisAmountCurrency, Anzahl_Tax_in_GLParams)
+                GetTradeAllowanceCharge(n, _ChargeIndicator, _CalculationPercent, _BasisAmount, _BasisQuantity, _BasisQuantityUnit, _ActualAmount, _Reason, _ReasonCode, _SequenceNumeric, _Currency, Anzahl_Tax_in_GLParams)
 
                 If n = 0 Then
                     TradeAllowanceChargesHeadline = "chargeindicator"
@@ -613,17 +613,17 @@ Partial Public Class XML
                 ' three empty columns keep the row aligned with the three tax header names.
                 If Anzahl_Tax_in_GLParams > 0 Then
 
-                    GetTradeAllowanceChargeTax(n, 0, _tax_CategoryCode, _tax_TypeCode, _tax_Percent, _tax_ActualAmount, _tax_CurrencyID)
+                    GetTradeAllowanceChargeTax(n, 0, _tax_Rate, _tax_Category, _tax_Type, _tax_Reason, _tax_CalculatedAmount)
 
-                    If _tax_CategoryCode Is Nothing Then _tax_CategoryCode = ""
-                    TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char & _tax_CategoryCode.Trim
+                    If _tax_Rate Is Nothing Then _tax_Rate = ""
+                    TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char & _tax_Rate.Trim
 
 
-                    If _tax_Percent Is Nothing Then _tax_Percent = ""
-                    TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char & _tax_Percent.Trim
+                    If _tax_Type Is Nothing Then _tax_Type = ""
+                    TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char & _tax_Type.Trim
 
-                    If _tax_TypeCode Is Nothing Then _tax_TypeCode = ""
-                    TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char & _tax_TypeCode.Trim
+                    If _tax_Category Is Nothing Then _tax_Category = ""
+                    TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char & _tax_Category.Trim
                 Else
                     TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char
                     TradeAllowanceCharge = TradeAllowanceCharge & Seperator_Char

@@ -217,20 +217,20 @@ Partial Public Class XML
             BuyerReference = Me.BuyerReference
             If BuyerReference Is Nothing Then BuyerReference = ""
             If BuyerReference.Trim() = "" Then
-                Dim a As String = ""
-                Dim b As String = ""
-                GetSpecifiedProcuringProject(a, b)
-                If a Is Nothing Then
-                    a = ""
+                Dim projectID As String = ""
+                Dim projectName As String = ""
+                GetSpecifiedProcuringProject(projectID, projectName)
+                If projectID Is Nothing Then
+                    projectID = ""
                 End If
-                If b Is Nothing Then
-                    b = ""
+                If projectName Is Nothing Then
+                    projectName = ""
                 End If
-                If a.Trim() <> "" Then
-                    Me.BuyerReference = a.Trim()
+                If projectID.Trim() <> "" Then
+                    Me.BuyerReference = projectID.Trim()
                 Else
-                    If b.Trim() <> "" Then
-                        Me.BuyerReference = b.Trim()
+                    If projectName.Trim() <> "" Then
+                        Me.BuyerReference = projectName.Trim()
                     End If
                 End If
 

@@ -21,7 +21,7 @@ Partial Public Class XML
 
         Dim can_be_added As Boolean
         Dim item_allowancecharge_reason As String
-        Dim item_allowancecharge_total As String
+        Dim item_allowancecharge_basisamount As String
         Dim item_allowancecharge_amount As String
         Dim item_allowancecharge_percent As String
         Dim item_allowancecharge_currency As String
@@ -97,7 +97,7 @@ Partial Public Class XML
                         item_tax_exemptionrason = importer("taxexcemptionreason", i)
 
                         item_allowancecharge_amount = importer("allowanceamount", i)
-                        item_allowancecharge_total = importer("allowancebasisamount", i)
+                        item_allowancecharge_basisamount = importer("allowancebasisamount", i)
                         item_allowancecharge_percent = importer("allowancepercent", i)
                         item_allowancecharge_currency = importer("allowancecurrency", i)
                         item_allowancecharge_reason = importer("allowancereason", i)
@@ -209,8 +209,8 @@ Partial Public Class XML
                             item_allowancecharge_amount = ""
                         End If
 
-                        If item_allowancecharge_total Is Nothing Then
-                            item_allowancecharge_total = ""
+                        If item_allowancecharge_basisamount Is Nothing Then
+                            item_allowancecharge_basisamount = ""
                         End If
 
                         If item_allowancecharge_percent Is Nothing Then
@@ -322,8 +322,8 @@ Partial Public Class XML
                                     AddItemAllowancePercent(tmpnumber, item_allowancecharge_percent)
                                 End If
 
-                                If item_allowancecharge_total.Trim <> "" Then
-                                    AddItemAllowanceBasisAmount(tmpnumber, item_allowancecharge_total)
+                                If item_allowancecharge_basisamount.Trim <> "" Then
+                                    AddItemAllowanceBasisAmount(tmpnumber, item_allowancecharge_basisamount)
                                 End If
 
                                 ItemBuyerID(tmpnumber) = item_buyerid

@@ -527,7 +527,7 @@ Partial Public Class XML
                     For Allowanceno = 1 To importer.AllowanceItemCount
 
 
-                        Dim isAllowance As Boolean = False
+                        Dim isCharge As Boolean = False
 
                         Dim calculationpercent As String = importer.AllowanceItem("calculationpercent", Allowanceno)
                         chargeindicator = importer.AllowanceItem("chargeindicator", Allowanceno)
@@ -554,15 +554,15 @@ Partial Public Class XML
                         ' Only a trimmed value of exactly "1" passes True as the first argument.
                         ' Any other value, blank included, passes False.
                         If chargeindicator.Trim = "1" Then
-                            isAllowance = True
+                            isCharge = True
                         Else
                             chargeindicator = "0"
-                            isAllowance = False
+                            isCharge = False
                         End If
 
                         ' A row without a reason is skipped entirely, even if it carries amounts.
                         If reason.Trim <> "" Then
-                            Me.AddTradeAllowanceCharge(isAllowance, basisamount.Trim, "", actualamount.Trim, "", taxtypecode.Trim, taxcategorycode.Trim, taxpercent.Trim, reason.Trim, calculationpercent.Trim, "", "")
+                            Me.AddTradeAllowanceCharge(isCharge, basisamount.Trim, "", actualamount.Trim, "", taxtypecode.Trim, taxcategorycode.Trim, taxpercent.Trim, reason.Trim, calculationpercent.Trim, "", "")
                         End If
 
 

@@ -22,12 +22,12 @@ Partial Public Class XML
 
         ' The attribute name "schemeID" is passed in. The last argument is read afterwards as the
         ' scheme found on the matching element.
-        Dim STradingSubstitute_schemeID As String = "schemeID"
-        Dim STradingSubstitute_schemeIDSchema As String = ""
-        Dim STradingSubstitute As String = Me.GetXMLValue("ram:ID", Node, _
+        Dim LegalIDSchemeAttribute As String = "schemeID"
+        Dim LegalIDScheme As String = ""
+        Dim LegalIDValue As String = Me.GetXMLValue("ram:ID", Node, _
                                                             "ram:SpecifiedLegalOrganization", _
-                                                            STradingSubstitute_schemeID, _
-                                                            STradingSubstitute_schemeIDSchema)
+                                                            LegalIDSchemeAttribute, _
+                                                            LegalIDScheme)
 
         Dim TradingBusinessName As String = Me.GetXMLValue("ram:TradingBusinessName", Node, _
                                                     "ram:SpecifiedLegalOrganization", _
@@ -68,7 +68,7 @@ Partial Public Class XML
         Dim GlobalID_schemeIDSchema As String = ""
 
         ' This holds the buyer party's own ID, which ends up in Buyer.ID.
-        Dim SellerID As String = Me.GetXMLValue("ram:ID", Node, _
+        Dim BuyerIDValue As String = Me.GetXMLValue("ram:ID", Node, _
                                                             "ram:BuyerTradeParty", _
                                                             "", _
                                                             "")
@@ -113,14 +113,14 @@ Partial Public Class XML
 
         ' These are set to "" so the Trim tests and the comparisons below work on strings. The
         ' address fields are not listed here; Trim turns Nothing into "" for them.
-        If STradingSubstitute Is Nothing Then STradingSubstitute = ""
+        If LegalIDValue Is Nothing Then LegalIDValue = ""
         If TradingBusinessName Is Nothing Then TradingBusinessName = ""
         If PersonName Is Nothing Then PersonName = ""
         If Department Is Nothing Then Department = ""
         If Telephone Is Nothing Then Telephone = ""
         If FAX Is Nothing Then FAX = ""
         If email Is Nothing Then email = ""
-        If SellerID Is Nothing Then SellerID = ""
+        If BuyerIDValue Is Nothing Then BuyerIDValue = ""
         If Name Is Nothing Then Name = ""
         If Description Is Nothing Then Description = ""
         If GlobalID Is Nothing Then GlobalID = ""
@@ -152,7 +152,7 @@ Partial Public Class XML
                                                               "", _
                                                               "")
 
-        If Trim(SellerID) = "" Then SellerID = Me.GetXMLValue("ID", Node, _
+        If Trim(BuyerIDValue) = "" Then BuyerIDValue = Me.GetXMLValue("ID", Node, _
                                                             "BuyerTradeParty", _
                                                             "", _
                                                             "")
@@ -203,10 +203,10 @@ Partial Public Class XML
                                                                  "PostalTradeAddress", _
                                                                  "", _
                                                                  "")
-        If Trim(STradingSubstitute) = "" Then STradingSubstitute = Me.GetXMLValue("ID", Node, _
+        If Trim(LegalIDValue) = "" Then LegalIDValue = Me.GetXMLValue("ID", Node, _
                                                             "SpecifiedLegalOrganization", _
-                                                            STradingSubstitute_schemeID, _
-                                                            STradingSubstitute_schemeIDSchema)
+                                                            LegalIDSchemeAttribute, _
+                                                            LegalIDScheme)
 
         If Trim(TradingBusinessName) = "" Then TradingBusinessName = Me.GetXMLValue("TradingBusinessName", Node, _
                                                     "SpecifiedLegalOrganization", _
@@ -225,7 +225,7 @@ Partial Public Class XML
                 Me.ZUGFeRDData.Buyer.GlobalID.Type = GlobalID_schemeIDSchema
             End If
         End If
-        If SellerID <> "" Then Me.ZUGFeRDData.Buyer.ID = SellerID
+        If BuyerIDValue <> "" Then Me.ZUGFeRDData.Buyer.ID = BuyerIDValue
         If email <> "" Then Me.ZUGFeRDData.Buyer.email = email
         If FAX <> "" Then Me.ZUGFeRDData.Buyer.FAX = FAX
         If Telephone <> "" Then Me.ZUGFeRDData.Buyer.Telephone = Telephone
@@ -252,12 +252,12 @@ Partial Public Class XML
 
         If TradingBusinessName Is Nothing Then TradingBusinessName = ""
         If TradingBusinessName <> "" Then Me.ZUGFeRDData.Buyer.TradingBusinessName = TradingBusinessName
-        If STradingSubstitute Is Nothing Then STradingSubstitute = ""
-        If STradingSubstitute <> "" Then
-            Me.ZUGFeRDData.Buyer.LegalID.Value = STradingSubstitute
+        If LegalIDValue Is Nothing Then LegalIDValue = ""
+        If LegalIDValue <> "" Then
+            Me.ZUGFeRDData.Buyer.LegalID.Value = LegalIDValue
             ' The scheme may come back as Nothing, so it is set to "" before the comparison.
-            If STradingSubstitute_schemeIDSchema Is Nothing Then STradingSubstitute_schemeIDSchema = ""
-            If STradingSubstitute_schemeIDSchema <> "" Then Me.ZUGFeRDData.Buyer.LegalID.Schema = STradingSubstitute_schemeIDSchema
+            If LegalIDScheme Is Nothing Then LegalIDScheme = ""
+            If LegalIDScheme <> "" Then Me.ZUGFeRDData.Buyer.LegalID.Schema = LegalIDScheme
         End If
 
         ' Copying the buyer node into its own document limits the tag searches below to this party

@@ -369,14 +369,14 @@ Partial Public Class XML
         On Error Resume Next
         Dim ChildNode As XmlNode = Nothing
         Dim TempNode As XmlNode = Nothing
-        Dim ttt As XmlAttribute = Nothing
+        Dim nodeAttribute As XmlAttribute = Nothing
         Dim NodeList As XmlNodeList = Nothing
         Dim NodeList2() As XmlNode = Nothing
         Dim XML_Doc As XmlDocument = New XmlDocument
         Dim ret As String = ""
 
         TempNode = Nothing
-        ttt = Nothing
+        nodeAttribute = Nothing
         Err.Clear()
         If Not Trim(Valuename) = "" Then
             If ElemetPrefilter = "" Then ElemetPrefilter = Trim(Valuename)
@@ -461,7 +461,7 @@ Partial Public Class XML
             If Not TempNode.Name = "" Then
                 If Err.Number = 0 Then
                     Dim _currentNodename As String
-                    Dim _currentNodename2 As String
+                    Dim foundAttributeValue As String
                     ' The located element itself is read when its name equals Valuename, bare or
                     ' with ram:, udt: or qdt:, compared without regard to case. Otherwise its
                     ' direct children are searched.
@@ -484,15 +484,15 @@ Partial Public Class XML
                                 If Not TempNode.Attributes Is Nothing Then
                                     If TempNode.Attributes.Count > 0 Then
                                         If Err.Number = 0 Then
-                                            For Each ttt In TempNode.Attributes
+                                            For Each nodeAttribute In TempNode.Attributes
                                                 Err.Clear()
                                                 ' den Text holen
-                                                If LCase(Trim(ttt.Name)) = LCase(Trim(AttributName)) Then
+                                                If LCase(Trim(nodeAttribute.Name)) = LCase(Trim(AttributName)) Then
                                                     ' AttributName is ByRef, so the caller gets back the
                                                     ' attribute name as written in the document, e.g.
                                                     ' "unitCode" when "UNITCODE" was asked for.
-                                                    AttributName = ttt.Name
-                                                    AttributValue = ttt.InnerText
+                                                    AttributName = nodeAttribute.Name
+                                                    AttributValue = nodeAttribute.InnerText
                                                 Else
                                                     If Not Err.Number = 0 Then Exit For
                                                 End If
@@ -533,12 +533,12 @@ Partial Public Class XML
                                             Err.Clear()
                                             If ChildNode.Attributes.Count > 0 Then
                                                 If Err.Number = 0 Then
-                                                    For Each ttt In ChildNode.Attributes
+                                                    For Each nodeAttribute In ChildNode.Attributes
                                                         Err.Clear()
                                                         ' den Text holen
-                                                        If LCase(Trim(ttt.Name)) = LCase(Trim(AttributName)) Then
-                                                            AttributName = ttt.Name
-                                                            AttributValue = ttt.InnerText
+                                                        If LCase(Trim(nodeAttribute.Name)) = LCase(Trim(AttributName)) Then
+                                                            AttributName = nodeAttribute.Name
+                                                            AttributValue = nodeAttribute.InnerText
                                                         Else
                                                             If Not Err.Number = 0 Then Exit For
                                                         End If
@@ -575,9 +575,9 @@ Partial Public Class XML
                                 If Not AttributName.Trim = "" Then
                                     If AttributValue Is Nothing Then AttributValue = ""
                                     If AttributValue.Trim = "" Then
-                                        _currentNodename2 = findAttribute(TempNode.OuterXml, AttributName)
-                                        If Not _currentNodename2 Is Nothing Then
-                                            If Not _currentNodename2.Trim = "" Then AttributValue = _currentNodename2
+                                        foundAttributeValue = findAttribute(TempNode.OuterXml, AttributName)
+                                        If Not foundAttributeValue Is Nothing Then
+                                            If Not foundAttributeValue.Trim = "" Then AttributValue = foundAttributeValue
                                         End If
                                     End If
                                 End If
@@ -609,19 +609,19 @@ Partial Public Class XML
                     Select Case reader.NodeType
                         Case XmlNodeType.Element
                             If reader.AttributeCount > 0 Then
-                                Dim atttributinalsname As String = ""
+                                Dim readerAttributeName As String = ""
                                 For r = 0 To reader.AttributeCount - 1
                                     reader.MoveToAttribute(r)
-                                    atttributinalsname = reader.Name
-                                    If atttributinalsname Is Nothing Then atttributinalsname = ""
-                                    If Not atttributinalsname.Trim = "" Then
-                                        If atttributinalsname.Trim.ToLower = attribname.Trim.ToLower Then
-                                            Dim txx As String = reader.Value
-                                            If Not txx Is Nothing Then
+                                    readerAttributeName = reader.Name
+                                    If readerAttributeName Is Nothing Then readerAttributeName = ""
+                                    If Not readerAttributeName.Trim = "" Then
+                                        If readerAttributeName.Trim.ToLower = attribname.Trim.ToLower Then
+                                            Dim readerAttributeValue As String = reader.Value
+                                            If Not readerAttributeValue Is Nothing Then
                                                 ' Blank values are skipped, so the search goes on to
                                                 ' later attributes and elements.
-                                                If Not txx.Trim = "" Then
-                                                    ret = txx.Trim
+                                                If Not readerAttributeValue.Trim = "" Then
+                                                    ret = readerAttributeValue.Trim
                                                 End If
                                             End If
                                         End If

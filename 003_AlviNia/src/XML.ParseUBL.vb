@@ -32,7 +32,7 @@ Partial Public Class XML
         Dim nodeName As String     'Lowercase-Name-Vergleich
         Dim lTradeItemIndex As Long 'Zähler der Produkte
         Dim lNotesNode, tmpLineID As Integer
-        Dim lPaymentMeansNode, lTaxNode As Integer
+        Dim lPaymentMeansNode, lPaymentTermsNode As Integer
         Dim tmpContentCode As String
         Dim udValue As String
         Dim tmpTaxDueDate As String = ""
@@ -40,7 +40,7 @@ Partial Public Class XML
 
         lPaymentMeansNode = 0
         lNotesNode = 0
-        lTaxNode = 0
+        lPaymentTermsNode = 0
         lTradeItemIndex = 0
         ' Reset at every call, so line IDs from an earlier parse are not carried into this one.
         LineIDCounter = 0
@@ -311,8 +311,8 @@ Partial Public Class XML
                             Dim tmpNote = GetUBLXMLValue("Note", cilNode, nodeName, "", "")
                             If tmpNote Is Nothing Then tmpNote = ""
                             If tmpNote <> "" Then
-                                Array.Resize(ZUGFeRDData.TradeSettlement.TradePaymentTerms, lTaxNode + 1)
-                                ZUGFeRDData.TradeSettlement.TradePaymentTerms(lTaxNode).Description = tmpNote
+                                Array.Resize(ZUGFeRDData.TradeSettlement.TradePaymentTerms, lPaymentTermsNode + 1)
+                                ZUGFeRDData.TradeSettlement.TradePaymentTerms(lPaymentTermsNode).Description = tmpNote
                             End If
 
 
@@ -575,18 +575,16 @@ Partial Public Class XML
                             lTradeItemIndex = lTradeItemIndex + 1
 
                         Case LCase("AccountingSupplierParty")
-                            ' Party role numbers are 0 for supplier, 1 for customer, 2 for tax
-                            ' representative and 3 for payee.
-                            Call ParseUBLParty(cilNode, 0)
+                            Call ParseUBLParty(cilNode, ZUGFeRD_PartyType.Supplier)
 
                         Case LCase("AccountingCustomerParty")
-                            Call ParseUBLParty(cilNode, 1)
+                            Call ParseUBLParty(cilNode, ZUGFeRD_PartyType.Buyer)
 
                         Case LCase("TaxRepresentativeParty")
-                            Call ParseUBLParty(cilNode, 2)
+                            Call ParseUBLParty(cilNode, ZUGFeRD_PartyType.Tax_representative)
 
                         Case LCase("PayeeParty")
-                            Call ParseUBLParty(cilNode, 3)
+                            Call ParseUBLParty(cilNode, ZUGFeRD_PartyType.Payee)
 
                         Case Else
                             udValue = ""

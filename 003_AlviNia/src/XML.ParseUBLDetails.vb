@@ -21,10 +21,10 @@ Partial Public Class XML
         If Node Is Nothing = False Then
 
             Dim tDeliveryDate As String = GetUBLXMLValue("ActualDeliveryDate", Node, "ActualDeliveryDate")
-            Dim tCustomerCompany As String = ""
-            Dim tCustomerRef As String = ""
-            Dim tCustomerPC As String = ""
-            Dim ta10 As String = ""
+            Dim tCityName As String = ""
+            Dim tCountryCode As String = ""
+            Dim tPostalZone As String = ""
+            Dim tStreetName As String = ""
 
             Dim tPartyName As String = GetUBLXMLValue("Name", Node, "PartyName")
 
@@ -56,11 +56,11 @@ Partial Public Class XML
 
                         Case LCase("DeliveryLocation")
 
-                            tCustomerCompany = GetUBLXMLValue("CityName", Node, "Address")
-                            tCustomerPC = GetUBLXMLValue("PostalZone", Node, "Address")
+                            tCityName = GetUBLXMLValue("CityName", Node, "Address")
+                            tPostalZone = GetUBLXMLValue("PostalZone", Node, "Address")
 
-                            tCustomerRef = GetUBLXMLValue("IdentificationCode", Node, "Country")
-                            ta10 = GetUBLXMLValue("StreetName", Node, "Address")
+                            tCountryCode = GetUBLXMLValue("IdentificationCode", Node, "Country")
+                            tStreetName = GetUBLXMLValue("StreetName", Node, "Address")
 
                             If tPartyName = "" Then
                                 tPartyName = GetUBLXMLValue("Name", Node, "Name")
@@ -77,17 +77,17 @@ Partial Public Class XML
             End While
 
             If tPartyName Is Nothing Then tPartyName = ""
-            If ta10 Is Nothing Then ta10 = ""
-            If tCustomerCompany Is Nothing Then tCustomerCompany = ""
-            If tCustomerPC Is Nothing Then tCustomerPC = ""
-            If tCustomerRef Is Nothing Then tCustomerRef = ""
+            If tStreetName Is Nothing Then tStreetName = ""
+            If tCityName Is Nothing Then tCityName = ""
+            If tPostalZone Is Nothing Then tPostalZone = ""
+            If tCountryCode Is Nothing Then tCountryCode = ""
 
 
             ' A ship-to party is written only if at least one of these fields holds text;
             ' otherwise the model gets no ship-to party at all.
-            If tPartyName <> "" Or ta10 <> "" Or tCustomerCompany <> "" Or tCustomerPC <> "" Or tCustomerRef <> "" Then
+            If tPartyName <> "" Or tStreetName <> "" Or tCityName <> "" Or tPostalZone <> "" Or tCountryCode <> "" Then
 
-                WriteShipToTradeParty(tPartyName, tCustomerPC, tCustomerCompany, ta10, "", tCustomerRef, "", "", "", "", "", "")
+                WriteShipToTradeParty(tPartyName, tPostalZone, tCityName, tStreetName, "", tCountryCode, "", "", "", "", "", "")
 
             End If
 
@@ -130,17 +130,17 @@ Partial Public Class XML
             Dim multiplyfactor As String = GetUBLXMLValue("MultiplierFactorNumeric", Node, "AllowanceCharge")
             If multiplyfactor Is Nothing Then multiplyfactor = ""
 
-            Dim amount As String = ""
-            ' tCurrencyID names the attribute whose text is read into amount alongside the element
+            Dim amountCurrencyID As String = ""
+            ' tCurrencyID names the attribute whose text is read into amountCurrencyID alongside the element
             ' value.
-            Dim proportion As String = GetUBLXMLValue("Amount", Node, "AllowanceCharge", tCurrencyID, amount)
-            If proportion Is Nothing Then proportion = ""
-            If amount Is Nothing Then amount = ""
+            Dim amountValue As String = GetUBLXMLValue("Amount", Node, "AllowanceCharge", tCurrencyID, amountCurrencyID)
+            If amountValue Is Nothing Then amountValue = ""
+            If amountCurrencyID Is Nothing Then amountCurrencyID = ""
 
-            Dim tbaseamount As String = ""
-            Dim tbasevalue As String = GetUBLXMLValue("BaseAmount", Node, "AllowanceCharge", tCurrencyID, tbaseamount)
-            If tbasevalue Is Nothing Then tbasevalue = ""
-            If tbaseamount Is Nothing Then tbaseamount = ""
+            Dim baseAmountCurrencyID As String = ""
+            Dim baseAmountValue As String = GetUBLXMLValue("BaseAmount", Node, "AllowanceCharge", tCurrencyID, baseAmountCurrencyID)
+            If baseAmountValue Is Nothing Then baseAmountValue = ""
+            If baseAmountCurrencyID Is Nothing Then baseAmountCurrencyID = ""
 
             Dim tax_categorycode As String = GetUBLXMLValue("ID", Node, "TaxCategory")
             If tax_categorycode Is Nothing Then tax_categorycode = ""
@@ -149,7 +149,7 @@ Partial Public Class XML
             Dim tax_type As String = GetUBLXMLValue("ID", Node, "TaxScheme")
             If tax_type Is Nothing Then tax_type = ""
 
-            AddTradeAllowanceCharge(tchargeIndicator, tbasevalue, tbaseamount, proportion, amount, tax_type, tax_categorycode, tax_rate, "", "", "", "")
+            AddTradeAllowanceCharge(tchargeIndicator, baseAmountValue, baseAmountCurrencyID, amountValue, amountCurrencyID, tax_type, tax_categorycode, tax_rate, "", "", "", "")
 
         End If
 
@@ -211,19 +211,19 @@ Partial Public Class XML
             Dim Note As String = GetUBLXMLValue("Note", Node, "InvoiceLine")
             If Note Is Nothing Then Note = ""
 
-            Dim CustomerOrderReferencedDocument As String = GetUBLXMLValue("ID", Node, "SellersItemIdentification")
-            If CustomerOrderReferencedDocument Is Nothing Then CustomerOrderReferencedDocument = ""
+            Dim SellerAssignedIDValue As String = GetUBLXMLValue("ID", Node, "SellersItemIdentification")
+            If SellerAssignedIDValue Is Nothing Then SellerAssignedIDValue = ""
 
-            Dim invoicequalifier_code As String = ""
-            Dim invoicedQuantity As String = GetUBLXMLValue("InvoicedQuantity", Node, "InvoiceLine", "unitCode", invoicequalifier_code)
+            Dim quantityUnitCode As String = ""
+            Dim invoicedQuantity As String = GetUBLXMLValue("InvoicedQuantity", Node, "InvoiceLine", "unitCode", quantityUnitCode)
 
             If invoicedQuantity Is Nothing Then invoicedQuantity = ""
-            If invoicequalifier_code Is Nothing Then invoicequalifier_code = ""
+            If quantityUnitCode Is Nothing Then quantityUnitCode = ""
 
-            Dim tlineamount As String = ""
-            Dim tlineextension As String = GetUBLXMLValue("LineExtensionAmount", Node, "InvoiceLine", "currencyID", tlineamount)
+            Dim lineCurrencyID As String = ""
+            Dim tlineextension As String = GetUBLXMLValue("LineExtensionAmount", Node, "InvoiceLine", "currencyID", lineCurrencyID)
             If tlineextension Is Nothing Then tlineextension = ""
-            If tlineamount Is Nothing Then tlineamount = ""
+            If lineCurrencyID Is Nothing Then lineCurrencyID = ""
 
             Dim billing_date_start As String = GetUBLXMLValue("StartDate", Node, "InvoicePeriod")
             Dim billing_date_end As String = GetUBLXMLValue("EndDate", Node, "InvoicePeriod")
@@ -253,16 +253,16 @@ Partial Public Class XML
             Dim tx_rate As String = GetUBLXMLValue("Percent", Node, "ClassifiedTaxCategory")
             If tx_rate Is Nothing Then tx_rate = ""
 
-            Dim tunitprice As String = ""
-            Dim tnetprice As String = GetUBLXMLValue("PriceAmount", Node, "Price", "currencyID", tunitprice)
+            Dim priceCurrencyID As String = ""
+            Dim tnetprice As String = GetUBLXMLValue("PriceAmount", Node, "Price", "currencyID", priceCurrencyID)
 
             If tnetprice Is Nothing Then tnetprice = ""
-            If tunitprice Is Nothing Then tunitprice = ""
+            If priceCurrencyID Is Nothing Then priceCurrencyID = ""
 
-            If tlineamount Is Nothing Then tlineamount = ""
+            If lineCurrencyID Is Nothing Then lineCurrencyID = ""
             ' With no currency on LineExtensionAmount, the currency from the price is used
             ' instead.
-            If tlineamount = "" Then tlineamount = tunitprice
+            If lineCurrencyID = "" Then lineCurrencyID = priceCurrencyID
 
             Dim alladvale_chargeindicator As String = ""
             Dim alladvale_chargeindicator_isactive As Boolean = False
@@ -277,39 +277,39 @@ Partial Public Class XML
             If alladvale_reason Is Nothing Then alladvale_reason = ""
 
             Dim alladvale_amount As String = ""
-            Dim alladvale_amount_basicamount As String = ""
-            alladvale_amount = GetUBLXMLValue("Amount", Node, "AllowanceCharge", "currencyID", alladvale_amount_basicamount)
+            Dim alladvale_currencyID As String = ""
+            alladvale_amount = GetUBLXMLValue("Amount", Node, "AllowanceCharge", "currencyID", alladvale_currencyID)
             If alladvale_amount Is Nothing Then alladvale_amount = ""
-            If alladvale_amount_basicamount Is Nothing Then alladvale_amount_basicamount = ""
+            If alladvale_currencyID Is Nothing Then alladvale_currencyID = ""
 
             ' With no currency on the line allowance or charge amount, the line currency is used.
-            If alladvale_amount_basicamount = "" Then alladvale_amount_basicamount = tlineamount
+            If alladvale_currencyID = "" Then alladvale_currencyID = lineCurrencyID
 
-            Dim uciitem As Integer = AddProduct_Comfort(ItemNumber, Note, CustomerOrderReferencedDocument, invoicedQuantity, invoicequalifier_code,
-                                                        Name, Description, "", tlineamount, "",
-                                                        "", alladvale_chargeindicator_isactive, alladvale_amount, alladvale_amount_basicamount, alladvale_reason, tnetprice,
-                                                        tlineamount, "", "",
+            Dim itemIndex As Integer = AddProduct_Comfort(ItemNumber, Note, SellerAssignedIDValue, invoicedQuantity, quantityUnitCode,
+                                                        Name, Description, "", lineCurrencyID, "",
+                                                        "", alladvale_chargeindicator_isactive, alladvale_amount, alladvale_currencyID, alladvale_reason, tnetprice,
+                                                        lineCurrencyID, "", "",
                                                         tx_type, tx_categorycode, tx_rate,
-                                                        "", tlineextension, tlineamount, "",
+                                                        "", tlineextension, lineCurrencyID, "",
                                                         "")
 
             ' A buyer-assigned ID is written only when present.
             If BuyerAssignedID = "" Then
                 'do nothing
             Else
-                set_TradeProductBuyerAssignedID(uciitem, BuyerAssignedID)
+                set_TradeProductBuyerAssignedID(itemIndex, BuyerAssignedID)
             End If
 
             ' A billing period is written only when both dates are present, using format code
             ' "102".
             If billing_date_end.Trim <> "" And billing_date_start.Trim <> "" Then
-                ItemWriteBillingPeriod(uciitem, billing_date_start, billing_date_end, "102")
+                ItemWriteBillingPeriod(itemIndex, billing_date_start, billing_date_end, "102")
             End If
 
 
             ' The order line reference is attached only when LineID holds more than spaces.
             If LineID.Trim <> "" Then
-                Add_ReferencedDocument(iXML.WhichReferencedDocument.BuyerOrderReferencedDocument, uciitem, "", LineID, "", "")
+                Add_ReferencedDocument(iXML.WhichReferencedDocument.BuyerOrderReferencedDocument, itemIndex, "", LineID, "", "")
             End If
 
         End If
@@ -325,7 +325,7 @@ Partial Public Class XML
     Private Sub ParseUBLTAX(ByVal Node As System.Xml.XmlNode, ByVal taxpointdate As String)
         On Error Resume Next
 
-        Dim ttaxrate As String = ""
+        Dim taxCurrencyID As String = ""
         Dim ttaxamount As String = ""
         Dim ttaxbasis As Double = 0.00
 
@@ -335,18 +335,18 @@ Partial Public Class XML
 
             Dim tCurrencyID As String = "currencyID"
 
-            Dim totaltaxamount As String = ""
-            Dim totaltax As String = GetUBLXMLValue("TaxAmount ", Node, "TaxTotal", tCurrencyID, totaltaxamount)
-            If totaltaxamount Is Nothing Then totaltaxamount = ""
+            Dim totalTaxCurrencyID As String = ""
+            Dim totaltax As String = GetUBLXMLValue("TaxAmount ", Node, "TaxTotal", tCurrencyID, totalTaxCurrencyID)
+            If totalTaxCurrencyID Is Nothing Then totalTaxCurrencyID = ""
             If totaltax Is Nothing Then totaltax = ""
 
             If totaltax <> "" Then
 
-                AddMonetarySummation(totaltax, iXML.SummationType.TaxTotalAmount, totaltaxamount)
+                AddMonetarySummation(totaltax, iXML.SummationType.TaxTotalAmount, totalTaxCurrencyID)
 
                 ' The invoice currency is taken from the tax total only if no currency was set
                 ' before; an existing value is kept.
-                If ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode.Trim = "" Then ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode = totaltaxamount.Trim
+                If ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode.Trim = "" Then ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode = totalTaxCurrencyID.Trim
 
             End If
 
@@ -361,19 +361,19 @@ Partial Public Class XML
                     If ttaxbasis_str Is Nothing Then ttaxbasis_str = ""
                     If tDocumentCurrencyCode_basis Is Nothing Then tDocumentCurrencyCode_basis = ""
 
-                    ' ttaxrate keeps the last non-empty currency seen across all subtotals. It
+                    ' taxCurrencyID keeps the last non-empty currency seen across all subtotals. It
                     ' fills in missing currencies below and is passed with the basis total.
-                    If tDocumentCurrencyCode_basis.Trim <> "" Then ttaxrate = tDocumentCurrencyCode_basis.Trim
+                    If tDocumentCurrencyCode_basis.Trim <> "" Then taxCurrencyID = tDocumentCurrencyCode_basis.Trim
 
                     Dim tCurrencyID1 As String = "currencyID"
-                    Dim ttaxamount_basis As String = ""
-                    Dim ttaxamount_str As String = GetUBLXMLValue("TaxAmount", nodemm, "TaxSubtotal", tCurrencyID1, ttaxamount_basis)
-                    If ttaxamount_basis Is Nothing Then ttaxamount_basis = ""
+                    Dim taxAmountCurrencyID As String = ""
+                    Dim ttaxamount_str As String = GetUBLXMLValue("TaxAmount", nodemm, "TaxSubtotal", tCurrencyID1, taxAmountCurrencyID)
+                    If taxAmountCurrencyID Is Nothing Then taxAmountCurrencyID = ""
                     If ttaxamount_str Is Nothing Then ttaxamount_str = ""
 
                     ' A tax amount without its own currency takes the currency carried in
-                    ' ttaxrate.
-                    If ttaxamount_basis.Trim = "" Then ttaxamount_basis = ttaxrate
+                    ' taxCurrencyID.
+                    If taxAmountCurrencyID.Trim = "" Then taxAmountCurrencyID = taxCurrencyID
 
                     Dim categorycode As String = GetUBLXMLValue("ID", nodemm, "TaxCategory")
                     If categorycode Is Nothing Then categorycode = ""
@@ -409,7 +409,7 @@ Partial Public Class XML
                     ' A time-of-supply format code is passed only together with a tax point date.
                     If taxpointdate.Trim = "" Then timeofsupplycode = ""
 
-                    AddTradeTax(ttaxamount_str, ttaxamount_basis, ttaxbasis_str, ttaxamount_basis, taxscheme_id, categorycode, percent, exemptionreason, taxpointdate, timeofsupplycode, "", "")
+                    AddTradeTax(ttaxamount_str, taxAmountCurrencyID, ttaxbasis_str, taxAmountCurrencyID, taxscheme_id, categorycode, percent, exemptionreason, taxpointdate, timeofsupplycode, "", "")
 
                 End If
 
@@ -421,7 +421,7 @@ Partial Public Class XML
         ' subtotal was skipped adds no entry.
         If ttaxbasis <> 0.0 Then
             Dim ttaxbasis_sum As String = PlainHelper.Double2Str(ttaxbasis, 4)
-            AddMonetarySummation(ttaxbasis_sum, iXML.SummationType.TaxBasisTotalAmount, ttaxrate)
+            AddMonetarySummation(ttaxbasis_sum, iXML.SummationType.TaxBasisTotalAmount, taxCurrencyID)
         End If
 
     End Sub

@@ -42,7 +42,7 @@ Partial Public Class XML
 
         Dim Items As Integer = 0
         Dim Counter As Integer = 0
-        Dim Ex As Boolean = False
+        Dim alreadyPresent As Boolean = False
 
         Err.Clear()
         If ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.TAX IsNot Nothing Then
@@ -57,7 +57,7 @@ Partial Public Class XML
                     If Err.Number = 0 Then '<- Previos Error Clear´d
                         If Trim(LCase(ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.TAX(Counter).TAXNumber)) = Trim(LCase(TAXNumber)) Then
                             If Err.Number = 0 Then
-                                Ex = True
+                                alreadyPresent = True
                             Else
                                 Exit For
                             End If
@@ -71,7 +71,7 @@ Partial Public Class XML
             Next
         End If
         Err.Clear()
-        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not Ex Then
+        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not alreadyPresent Then
             ReDim Preserve ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.TAX(Items)
             ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.TAX(Items).TAXNumber = TAXNumber
             ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.TAX(Items).TAXType = TAXType
@@ -86,7 +86,7 @@ Partial Public Class XML
 
         Dim Items As Integer = 0
         Dim Counter As Integer = 0
-        Dim Ex As Boolean = False
+        Dim alreadyPresent As Boolean = False
 
         Err.Clear()
         If ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX IsNot Nothing Then
@@ -101,7 +101,7 @@ Partial Public Class XML
                     If Err.Number = 0 Then '<- Previos Error Clear´d
                         If Trim(LCase(ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(Counter).TAXNumber)) = Trim(LCase(TAXNumber)) Then
                             If Err.Number = 0 Then
-                                Ex = True
+                                alreadyPresent = True
                             Else
                                 Exit For
                             End If
@@ -115,7 +115,7 @@ Partial Public Class XML
             Next
         End If
         Err.Clear()
-        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not Ex Then
+        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not alreadyPresent Then
             ZUGFeRD_Profile = iXML.ZUGFeRDProfile.extended 'pass #Change from comfort to extended 
             ReDim Preserve ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(Items)
             ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(Items).TAXNumber = TAXNumber
@@ -130,7 +130,7 @@ Partial Public Class XML
 
         Dim Items As Integer = 0
         Dim Counter As Integer = 0
-        Dim Ex As Boolean = False
+        Dim alreadyPresent As Boolean = False
 
         Err.Clear()
         If ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX IsNot Nothing Then
@@ -145,7 +145,7 @@ Partial Public Class XML
                     If Err.Number = 0 Then '<- Previos Error Clear´d
                         If Trim(LCase(ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(Counter).TAXNumber)) = Trim(LCase(TAXNumber)) Then
                             If Err.Number = 0 Then
-                                Ex = True
+                                alreadyPresent = True
                             Else
                                 Exit For
                             End If
@@ -159,7 +159,7 @@ Partial Public Class XML
             Next
         End If
         Err.Clear()
-        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not Ex Then
+        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not alreadyPresent Then
             ZUGFeRD_Profile = iXML.ZUGFeRDProfile.extended 'pass #Change from comfort to extended 
             ReDim Preserve ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(Items)
             ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(Items).TAXNumber = TAXNumber
@@ -174,7 +174,7 @@ Partial Public Class XML
 
         Dim Items As Integer = 0
         Dim Counter As Integer = 0
-        Dim Ex As Boolean = False
+        Dim alreadyPresent As Boolean = False
 
         If TAXNumber Is Nothing Then TAXNumber = ""
         If TAXType Is Nothing Then TAXType = ""
@@ -194,7 +194,7 @@ Partial Public Class XML
                         If Err.Number = 0 Then '<- Previos Error Clear´d
                             If Trim(LCase(ZUGFeRDData.Buyer.TAX(Counter).TAXNumber)) = Trim(LCase(TAXNumber)) Then
                                 If Err.Number = 0 Then
-                                    Ex = True
+                                    alreadyPresent = True
                                 Else
                                     Exit For
                                 End If
@@ -209,7 +209,7 @@ Partial Public Class XML
             End If
         End If
         Err.Clear()
-        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not Ex Then
+        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not alreadyPresent Then
 
             ReDim Preserve ZUGFeRDData.Buyer.TAX(Items)
             ZUGFeRDData.Buyer.TAX(Items).TAXNumber = TAXNumber
@@ -227,7 +227,7 @@ Partial Public Class XML
 
         Dim Items As Integer = 0
         Dim Counter As Integer = 0
-        Dim Ex As Boolean = False
+        Dim alreadyPresent As Boolean = False
 
         If TAXNumber Is Nothing Then TAXNumber = ""
         If TAXType Is Nothing Then TAXType = ""
@@ -247,7 +247,7 @@ Partial Public Class XML
                         If Err.Number = 0 Then '<- Previos Error Clear´d
                             If Trim(LCase(ZUGFeRDData.Seller.TAX(Counter).TAXNumber)) = Trim(LCase(TAXNumber)) Then
                                 If Err.Number = 0 Then
-                                    Ex = True
+                                    alreadyPresent = True
                                 Else
                                     Exit For
                                 End If
@@ -263,7 +263,7 @@ Partial Public Class XML
 
         End If
         Err.Clear()
-        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not Ex Then
+        If Not Trim(TAXNumber) = "" And Not Trim(TAXType) = "" And Not alreadyPresent Then
 
             ReDim Preserve ZUGFeRDData.Seller.TAX(Items)
             ZUGFeRDData.Seller.TAX(Items).TAXNumber = TAXNumber

@@ -32,8 +32,8 @@ Partial Public Class XML
         'tax_id
 
         On Error Resume Next
-        Dim vatRead As String = ""
-        Dim vatErr As Integer = 0
+        Dim vatPrefix As String = ""
+        Dim vatPrefixNumber As Integer = 0
         ' Spaces are stripped and letters uppercased, so "de 123 456 789" becomes "DE123456789".
         VAT_No = UCase(Trim(Replace(VAT_No, " ", "")))
         CountryCode_2Letter_ISO = UCase(Trim(Replace(CountryCode_2Letter_ISO, " ", "")))
@@ -61,17 +61,17 @@ Partial Public Class XML
         ' already written above, an explicit two-letter code always wins over the VAT prefix.
         If Trim(Replace(VAT_No, " ", "")) <> "" Then
             AddInvoiceeTradePartyTAX(Trim(Replace(VAT_No, " ", "")), "VA")
-            vatRead = Mid(Trim(Replace(VAT_No, " ", "")), 1, 2)
-            If vatRead <> "" Then
-                If Len(vatRead) = 2 Then
+            vatPrefix = Mid(Trim(Replace(VAT_No, " ", "")), 1, 2)
+            If vatPrefix <> "" Then
+                If Len(vatPrefix) = 2 Then
                     ' Clear any earlier error so the check below sees only the result of CInt.
                     Err.Clear()
                     ' A letter prefix makes CInt fail. Under Resume Next the assignment is then
-                    ' skipped and vatErr stays 0, so both tests below mean "not numeric". A purely
+                    ' skipped and vatPrefixNumber stays 0, so both tests below mean "not numeric". A purely
                     ' numeric prefix such as "12" is never taken as a country.
-                    vatErr = CInt(vatRead)
-                    If Err.Number <> 0 Or vatErr = 0 Then
-                        If ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.Country = "" Then ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.Country = UCase(vatRead)
+                    vatPrefixNumber = CInt(vatPrefix)
+                    If Err.Number <> 0 Or vatPrefixNumber = 0 Then
+                        If ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.Country = "" Then ZUGFeRDData.TradeSettlement.InvoiceeTradeParty.Country = UCase(vatPrefix)
                     End If
                     Err.Clear()
                 End If
@@ -99,8 +99,8 @@ Partial Public Class XML
         'tax_id
 
         On Error Resume Next
-        Dim vatRead As String = ""
-        Dim vatErr As Integer = 0
+        Dim vatPrefix As String = ""
+        Dim vatPrefixNumber As Integer = 0
         If CompanyName Is Nothing Then CompanyName = ""
         If PostCode Is Nothing Then PostCode = ""
         If City Is Nothing Then City = ""
@@ -124,15 +124,15 @@ Partial Public Class XML
 
         If Trim(Replace(VAT_No, " ", "")) <> "" Then
             AddBuyerTAX(Trim(Replace(VAT_No, " ", "")), "VA")
-            vatRead = Mid(Trim(Replace(VAT_No, " ", "")), 1, 2)
-            If vatRead <> "" Then
-                If Len(vatRead) = 2 Then
+            vatPrefix = Mid(Trim(Replace(VAT_No, " ", "")), 1, 2)
+            If vatPrefix <> "" Then
+                If Len(vatPrefix) = 2 Then
                     Err.Clear()
-                    ' Same prefix rule as for the invoicee: a failed conversion leaves vatErr at
+                    ' Same prefix rule as for the invoicee: a failed conversion leaves vatPrefixNumber at
                     ' 0, and only a non-numeric prefix fills an empty Country.
-                    vatErr = CInt(vatRead)
-                    If Err.Number <> 0 Or vatErr = 0 Then
-                        If ZUGFeRDData.Buyer.Country = "" Then ZUGFeRDData.Buyer.Country = UCase(vatRead)
+                    vatPrefixNumber = CInt(vatPrefix)
+                    If Err.Number <> 0 Or vatPrefixNumber = 0 Then
+                        If ZUGFeRDData.Buyer.Country = "" Then ZUGFeRDData.Buyer.Country = UCase(vatPrefix)
                     End If
                     Err.Clear()
                 End If
@@ -154,8 +154,8 @@ Partial Public Class XML
         'FC (Steuernr)
 
         On Error Resume Next
-        Dim vatRead As String = ""
-        Dim vatErr As Integer = 0
+        Dim vatPrefix As String = ""
+        Dim vatPrefixNumber As Integer = 0
         If CompanyName Is Nothing Then CompanyName = ""
         If PostCode Is Nothing Then PostCode = ""
         If City Is Nothing Then City = ""
@@ -175,15 +175,15 @@ Partial Public Class XML
 
         If Trim(Replace(VAT_No, " ", "")) <> "" Then
             AddSellerTAX(Trim(Replace(VAT_No, " ", "")), "VA")
-            vatRead = Mid(Trim(Replace(VAT_No, " ", "")), 1, 2)
-            If vatRead <> "" Then
-                If Len(vatRead) = 2 Then
+            vatPrefix = Mid(Trim(Replace(VAT_No, " ", "")), 1, 2)
+            If vatPrefix <> "" Then
+                If Len(vatPrefix) = 2 Then
                     Err.Clear()
-                    ' Same prefix rule as for the invoicee: a failed conversion leaves vatErr at
+                    ' Same prefix rule as for the invoicee: a failed conversion leaves vatPrefixNumber at
                     ' 0, and only a non-numeric prefix fills an empty Country.
-                    vatErr = CInt(vatRead)
-                    If Err.Number <> 0 Or vatErr = 0 Then
-                        If ZUGFeRDData.Seller.Country = "" Then ZUGFeRDData.Seller.Country = UCase(vatRead)
+                    vatPrefixNumber = CInt(vatPrefix)
+                    If Err.Number <> 0 Or vatPrefixNumber = 0 Then
+                        If ZUGFeRDData.Seller.Country = "" Then ZUGFeRDData.Seller.Country = UCase(vatPrefix)
                     End If
                     Err.Clear()
                 End If

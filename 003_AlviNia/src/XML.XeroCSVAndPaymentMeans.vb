@@ -31,19 +31,19 @@ Namespace AlviNia
 
                         '----------- Lines for Header Fields
 
-                        Dim BuyerGroup As String = ZUGFeRDData.Buyer.Name ' Trade Buyer
-                        If BuyerGroup Is Nothing Then BuyerGroup = ""
+                        Dim ContactName As String = ZUGFeRDData.Buyer.Name ' Trade Buyer
+                        If ContactName Is Nothing Then ContactName = ""
                         ' The contact name falls back from Name to TradingBusinessName to
                         ' PersonName.
-                        If BuyerGroup.Trim = "" Then BuyerGroup = ZUGFeRDData.Buyer.TradingBusinessName '"*ContactName,"
-                        If BuyerGroup Is Nothing Then BuyerGroup = ""
-                        If BuyerGroup.Trim = "" Then BuyerGroup = ZUGFeRDData.Buyer.PersonName '"*ContactName,"
+                        If ContactName.Trim = "" Then ContactName = ZUGFeRDData.Buyer.TradingBusinessName '"*ContactName,"
+                        If ContactName Is Nothing Then ContactName = ""
+                        If ContactName.Trim = "" Then ContactName = ZUGFeRDData.Buyer.PersonName '"*ContactName,"
 
-                        If BuyerGroup Is Nothing Then BuyerGroup = ""
+                        If ContactName Is Nothing Then ContactName = ""
                         ' Without any buyer name no row is built and nothing is written.
-                        If BuyerGroup.Trim <> "" Then
+                        If ContactName.Trim <> "" Then
 
-                            AddToArray(lines, BuyerGroup)
+                            AddToArray(lines, ContactName)
 
                             '"EmailAddress"
                             Dim EmailAddress As String = ZUGFeRDData.Buyer.email
@@ -57,49 +57,49 @@ Namespace AlviNia
                             AddToArray(lines, EmailAddress)
 
                             'AddressLine1,
-                            Dim ShortID As String = ZUGFeRDData.Buyer.AddressLine1
-                            If ShortID Is Nothing Then ShortID = ""
-                            AddToArray(lines, ShortID)
+                            Dim Street1 As String = ZUGFeRDData.Buyer.AddressLine1
+                            If Street1 Is Nothing Then Street1 = ""
+                            AddToArray(lines, Street1)
 
                             'AddressLine2,
-                            Dim Legalname As String = ZUGFeRDData.Buyer.AddressLine2
-                            If Legalname Is Nothing Then Legalname = ""
-                            AddToArray(lines, Legalname)
+                            Dim Street2 As String = ZUGFeRDData.Buyer.AddressLine2
+                            If Street2 Is Nothing Then Street2 = ""
+                            AddToArray(lines, Street2)
 
                             'AddressLine3,
-                            Dim Name As String = ZUGFeRDData.Buyer.AddressLine3
-                            If Name Is Nothing Then Name = ""
-                            AddToArray(lines, Name)
+                            Dim Street3 As String = ZUGFeRDData.Buyer.AddressLine3
+                            If Street3 Is Nothing Then Street3 = ""
+                            AddToArray(lines, Street3)
 
                             'AddressLine4,
-                            Dim person_name As String = ""
-                            If person_name Is Nothing Then person_name = ""
-                            AddToArray(lines, person_name)
+                            Dim Street4 As String = ""
+                            If Street4 Is Nothing Then Street4 = ""
+                            AddToArray(lines, Street4)
 
                             'City,
-                            Dim AddressLine1 As String = ZUGFeRDData.Buyer.City
-                            If AddressLine1 Is Nothing Then AddressLine1 = ""
-                            AddToArray(lines, AddressLine1)
+                            Dim CityName As String = ZUGFeRDData.Buyer.City
+                            If CityName Is Nothing Then CityName = ""
+                            AddToArray(lines, CityName)
 
                             'RegionCode,
-                            Dim City As String = ZUGFeRDData.Buyer.CountrySubDivisionName
-                            If City Is Nothing Then City = ""
-                            AddToArray(lines, City)
+                            Dim RegionName As String = ZUGFeRDData.Buyer.CountrySubDivisionName
+                            If RegionName Is Nothing Then RegionName = ""
+                            AddToArray(lines, RegionName)
 
                             'PostCode,
-                            Dim RegionCode As String = ZUGFeRDData.Buyer.PostCode
-                            If RegionCode Is Nothing Then RegionCode = ""
-                            AddToArray(lines, RegionCode)
+                            Dim PostCodeValue As String = ZUGFeRDData.Buyer.PostCode
+                            If PostCodeValue Is Nothing Then PostCodeValue = ""
+                            AddToArray(lines, PostCodeValue)
 
                             'Country
-                            Dim PostCode As String = ZUGFeRDData.Buyer.Country
-                            If PostCode Is Nothing Then PostCode = ""
-                            AddToArray(lines, PostCode)
+                            Dim CountryCode As String = ZUGFeRDData.Buyer.Country
+                            If CountryCode Is Nothing Then CountryCode = ""
+                            AddToArray(lines, CountryCode)
 
                             'HeaderDocumentID
-                            Dim Country As String = ZUGFeRDData.HeaderExchangedDocument.Document_ID
-                            If Country Is Nothing Then Country = ""
-                            AddToArray(lines, Country)
+                            Dim InvoiceNumber As String = ZUGFeRDData.HeaderExchangedDocument.Document_ID
+                            If InvoiceNumber Is Nothing Then InvoiceNumber = ""
+                            AddToArray(lines, InvoiceNumber)
 
                             'HeaderBuyerReference, "*InvoiceNumber,Reference,"
                             Dim OrderReference As String = ZUGFeRDData.Buyer.OrderReferencedDocument.IssuerAssignedID
@@ -192,8 +192,8 @@ Namespace AlviNia
 
 
                                 'AccountCode
-                                Dim ItemVATRate As String = "200"
-                                lines(CInt(iCounter)) &= "," & ItemVATRate.Replace(",", ".")
+                                Dim ItemAccountCode As String = "200"
+                                lines(CInt(iCounter)) &= "," & ItemAccountCode.Replace(",", ".")
 
                                 Dim TaxRateApplicablePercent As String = ""
                                 Dim TaxCalculatedAmount As String = ""

@@ -333,7 +333,6 @@ Partial Public Class XML
             On Error Resume Next
             Dim ContractReferencedDocumentNode As XmlElement = Nothing
             Dim IssuerAssignedIDNode As XmlElement = Nothing
-            Dim TypeCodeNode As XmlElement = Nothing
             Dim Document_DateNode As XmlElement = Nothing
 
             If ZUGFeRDData.TradeSettlement.ContractReferencedDocument.IssuerAssignedID Is Nothing Then ZUGFeRDData.TradeSettlement.ContractReferencedDocument.IssuerAssignedID = ""

@@ -234,7 +234,6 @@ Partial Public Class XML
     Private ReadOnly Property ApplicableProductCharacteristics(ByVal xmlDoc As XmlDocument, ByVal TradeItem As AlviNia.iXML.TradeItem, ByVal ProductCharacteristIndex As Integer) As XmlElement
         Get
             On Error Resume Next
-            Dim i As Integer = 0
             Dim ApplicableProductCharacteristic As XmlElement = Nothing
             Dim Description As XmlElement = Nothing
             Dim Value As XmlElement = Nothing
@@ -297,7 +296,6 @@ Partial Public Class XML
     Private ReadOnly Property DesignatedProductClassification(ByVal xmlDoc As XmlDocument, ByVal TradeItem As AlviNia.iXML.TradeItem, ByVal ProductCharacteristIndex As Integer) As XmlElement
         Get
             On Error Resume Next
-            Dim i As Integer = 0
             Dim DesignatedProductClassificationNode As XmlElement = Nothing
             Dim ClassCode As XmlElement = Nothing
             Dim ClassName As XmlElement = Nothing

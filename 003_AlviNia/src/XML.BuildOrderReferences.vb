@@ -27,10 +27,8 @@ Partial Public Class XML
         Get
             On Error Resume Next
             Dim ReferencedDocument As XmlElement = Nothing
-            Dim ReferencedDocumentPrefix As XmlElement = Nothing
             Dim ReferencedDocumentDate As XmlElement = Nothing
             Dim ReferencedDocumentDateString As XmlElement = Nothing
-            Dim ReferencedDocumentFormattedDate As XmlElement = Nothing
             Dim IssuerAssignedID As XmlElement = Nothing
             Dim URIID As XmlElement = Nothing
             Dim TypeCode As XmlElement = Nothing
@@ -156,7 +154,6 @@ Partial Public Class XML
             On Error Resume Next
             Dim ReferencedDocumentDate As XmlElement = Nothing
             Dim ReferencedDocumentDateString As XmlElement = Nothing
-            Dim ReferencedDocumentFormattedDate As XmlElement = Nothing
             Dim ReferencedDocument As XmlElement = Nothing
             Dim URIID As XmlElement = Nothing
             Dim IssuerAssignedID As XmlElement = Nothing
@@ -254,7 +251,6 @@ Partial Public Class XML
             On Error Resume Next
             Dim ReferencedDocumentDate As XmlElement = Nothing
             Dim ReferencedDocumentDateString As XmlElement = Nothing
-            Dim ReferencedDocumentFormattedDate As XmlElement = Nothing
             Dim ReferencedDocumentElement As XmlElement = Nothing
             Dim URIID As XmlElement = Nothing
             Dim IssuerAssignedID As XmlElement = Nothing

@@ -178,10 +178,7 @@ Partial Public Class XML
 
     Public Overloads Sub AddDeliveryNote(DocumentID As String, DocumentDate As String, DocumentDateFormat As String, Optional LineID As String = "") Implements iXML.AddDeliveryNote
         On Error Resume Next
-        Dim IsSet As Boolean = False
         Dim N1 As Integer = 0
-        Dim N2 As Integer = 0
-        IsSet = False
         If LineID Is Nothing Then LineID = ""
         If DocumentID Is Nothing Then DocumentID = ""
         If DocumentDate Is Nothing Then DocumentDate = ""

@@ -26,7 +26,6 @@ Partial Public Class XML
             Dim ContentElement As XmlElement = Nothing
             Dim ContentCodeElement As XmlElement = Nothing
             Dim SubjectCodeElement As XmlElement = Nothing
-            Dim sub4_result As XmlElement = Nothing
 
             ' The element exists only if there is a line ID or the first note's first content line
             ' has text. A note with only a subject or content code does not create it.

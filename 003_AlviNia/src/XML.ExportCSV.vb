@@ -662,7 +662,6 @@ Partial Public Class XML
 
         Dim success As Boolean = False
         Dim ausgabe As String
-        Dim ausgabeExceptionString As String = ""
 
         Dim SellerDictionary As New Dictionary(Of String, String)
 

@@ -25,7 +25,6 @@ Partial Public Class XML
         Dim item_allowancecharge_amount As String
         Dim item_allowancecharge_percent As String
         Dim item_allowancecharge_currency As String
-        Dim item_allowancecharge_reasoncode As String
         Dim i As Integer
         Dim item_lineitem_total As String
         Dim item_buyerid As String

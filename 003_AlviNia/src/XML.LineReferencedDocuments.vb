@@ -238,7 +238,6 @@ Partial Public Class XML
         Dim tmpDate As Date
 
         Dim FileNameWithExt As String
-        Dim Fileext As String
         ' Without an issue date, today's date is used as yyyyMMdd together with format code "102".
         ' Both are set together so the date and its format stay consistent.
         If IssueDateTime = "" Then

@@ -31,17 +31,12 @@ Partial Public Class XML
 
         Dim Temp As String
         Dim Temp2 As String
-        Dim act_node As System.Xml.XmlNode
-        Dim counter As Integer
         Dim act_value As String
         Dim Datestring As String
-        Dim TempDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument
 
         Temp2 = "format"
         Temp = ""
         act_value = ""
-        counter = 0
-        act_node = Nothing
 
         'Top-Level
         act_value = GetXMLValue("ram:IssuerAssignedID", Node, "ram:IssuerAssignedID", Temp2, Temp)
@@ -97,17 +92,12 @@ Partial Public Class XML
 
         Dim Temp As String
         Dim Temp2 As String
-        Dim act_node As System.Xml.XmlNode
-        Dim counter As Integer
         Dim act_value As String
         Dim Datestring As String
-        Dim TempDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument
 
         Temp2 = "format"
         Temp = ""
         act_value = ""
-        counter = 0
-        act_node = Nothing
 
         'Top-Level
         act_value = GetXMLValue("ram:IssuerAssignedID", Node, "ram:IssuerAssignedID", Temp2, Temp)
@@ -191,7 +181,6 @@ Partial Public Class XML
         Dim RoundingAmount As String
         Dim GrandTotalAmount As String
         Dim TotalPrepaidAmount As String
-        Dim TempDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument
         Dim CurrencyID As String
         Dim TempCurrencyID As String
 

@@ -8,18 +8,13 @@ Partial Public Class XML
 #Region "Parse - Teile"
     Private Sub Parse_ContractReferencedDocument(ByVal Node As XmlNode)
         On Error Resume Next
-        Dim xmlDOM As New XmlDocument
         Dim format As String
         Dim DateFormatCode As String
-        Dim RefNode As XmlNode
-        Dim SubNode As XmlNode
         Dim Document_Date As String
         Dim IssuerAssignedID As String
 
         format = "format"
         DateFormatCode = ""
-        RefNode = Nothing
-        SubNode = Nothing
 
         Document_Date = ""
         ' Date lookups go from the "ram:" prefixed name to the unprefixed one, and each runs only
@@ -63,12 +58,9 @@ Partial Public Class XML
     End Sub
     Private Sub Parse_SpecifiedProcuringProject(ByVal Node As XmlNode)
         On Error Resume Next
-        Dim xmlDOM As New XmlDocument
-        Dim IDNode As XmlNode
         Dim ID As String
         Dim Name As String
 
-        IDNode = Nothing
 
         ID = Me.GetXMLValue("ram:ID", Node, "ram:ID", "", "")
         Name = Me.GetXMLValue("ram:Name", Node, "ram:Name", "", "")
@@ -243,7 +235,6 @@ Partial Public Class XML
         ' A failing statement is skipped and execution goes on, so a missing element or an unset
         ' entry leaves that field unchanged instead of stopping the parse.
         On Error Resume Next
-        Dim xmlDOM As New XmlDocument
         Dim formatIN As String
         Dim AttributeValue As String
 
@@ -253,23 +244,17 @@ Partial Public Class XML
         Dim ID As String
         Dim FileName As String
         Dim AttachmentText As String
-        Dim DateString As String
         Dim RootNameFormat As String
-        Dim BuyerAssignedID As String
         Dim LineID As String
-        Dim RefNode As XmlNode
         Dim Document_Date As String
         Dim IssuerAssignedID As String
         Dim TypeCode As String
         Dim ReferenceTypeCode As String
         Dim Name As String
         ID = ""
-        DateString = ""
         AttachmentText = ""
         Dim SizeOfBuyerAdditionalReferencedDocument As Integer = 0
-        RefNode = Nothing
         LineID = ""
-        BuyerAssignedID = ""
         Document_Date = ""
         IssuerAssignedID = ""
         TypeCode = ""

@@ -17,11 +17,7 @@ Partial Public Class XML
         ' still parsed. One bad element never stops the rest of the party from being read.
         On Error Resume Next
 
-        Dim xmlAddRef As System.Xml.XmlDocument = New System.Xml.XmlDocument
         Dim schemeID, SchemeValue, sTemp, Format, ID, DepartmentName, PersonName, PostCode, AddressLine1, AddressLine2, AddressLine3, City, Country, TelephoneUniversalCommunication, FAX As String
-        Dim iTemp As Integer = 0
-        Dim NodeList As System.Xml.XmlNodeList
-        Dim Tempnode As System.Xml.XmlNode = Nothing
         Dim Name As String
 
         schemeID = "schemeID"
@@ -124,8 +120,6 @@ Partial Public Class XML
         Dim xmlAddRef As System.Xml.XmlDocument = New System.Xml.XmlDocument
         Dim schemeID, SchemeValue, Name, sTemp, PersonName, PostCode, CountrySubDivisionName, AddressLine3, DepartmentName, PayeeTradePartyID As String
         Dim ID, AddressLine2, AddressLine1, City, Country, TelephoneUniversalCommunication, FAX, email, RoleCode As String
-        Dim iTemp As Integer = 0
-        Dim Tempnode As System.Xml.XmlNode = Nothing
         Dim NodeList As System.Xml.XmlNodeList = Nothing
 
         schemeID = "schemeID"
@@ -256,16 +250,12 @@ Partial Public Class XML
     Private Sub Parse_DeliveryNoteReferencedDocument(ByVal Node As System.Xml.XmlNode)
         On Error Resume Next
 
-        Dim xmlAddRef As System.Xml.XmlDocument = New System.Xml.XmlDocument
         ' The "format" attribute is requested on every lookup in this method. Format is not reset
         ' between lookups.
         Dim FormatAttribute As String = "format"
         Dim Format As String = ""
         Dim ID As String = ""
         Dim IssuerAssignedID As String = ""
-        Dim iTemp As Integer = 0
-        Dim Tempnode As System.Xml.XmlNode = Nothing
-        Dim NodeList As System.Xml.XmlNodeList = Nothing
 
         IssuerAssignedID = GetXMLValue("ram:IssuerAssignedID", Node, "ram:IssuerAssignedID", FormatAttribute, Format)
         If IssuerAssignedID Is Nothing Then IssuerAssignedID = ""

@@ -38,7 +38,6 @@ Partial Public Class XML
         Dim Nodes As XmlNodeList = Nothing
         Dim xNode As XmlNode = Nothing
         Dim xCount As Integer = 0
-        Dim xValue As String = ""
         Dim xType As iXML.Payment_Means = iXML.Payment_Means.NotDefined
         Dim ClassName As String = ""
 

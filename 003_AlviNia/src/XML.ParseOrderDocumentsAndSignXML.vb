@@ -38,7 +38,6 @@ Partial Public Class XML
         ' Err.Clear at the end means the caller never sees the error.
         On Error Resume Next
 
-        Dim ZUGFeRD10Xml As New XmlDocument
         Dim FormatString As String
         Dim DateFormat As String
         Dim AttachmentFormatString As String
@@ -58,7 +57,6 @@ Partial Public Class XML
         FormatString = "format"
         DateFormat = ""
         ReferencedDocumentURIID = ""
-        Dim Index2 As Integer = 0
         ImageNode = Nothing
 
         ReferencedDocumentDate = ""
@@ -243,7 +241,6 @@ Partial Public Class XML
     Private Sub Parse_SellerOrderReferencedDocuments(Node As XmlNode)
         On Error Resume Next
 
-        Dim ZUGFeRD10Xml As New XmlDocument
         Dim FormatString As String
         Dim DateFormat As String
         Dim ImageNode As XmlNode
@@ -257,7 +254,6 @@ Partial Public Class XML
         FormatString = "format"
         DateFormat = ""
         ReferencedDocumentURIID = ""
-        Dim Index2 As Integer = 0
         ImageNode = Nothing
 
         ReferencedDocumentTypeCode = ""

@@ -352,9 +352,6 @@ Partial Public Class XML
         Dim XmlAttributeName As String
         Dim XmlAttributeValue As String
         Dim ReferencedDocument As String
-        Dim OrderReferencedDocumentIndex As Integer
-        Dim OrderReferencedDocumentNode As XmlNode
-        Dim xmlFullBody2 As New XmlDocument
         Dim Document_Date As String = ""
         Dim Document_ID As String
         Dim Document_LineID As String = ""
@@ -368,8 +365,6 @@ Partial Public Class XML
         XmlAttributeValue = ""
 
         ReferencedDocument = ""
-        OrderReferencedDocumentIndex = 0
-        OrderReferencedDocumentNode = Nothing
 
 
         ' Date sources in priority order: FormattedIssueDateTime/DateTimeString, first prefixed

@@ -330,7 +330,6 @@ Namespace AlviNia
             Dim DirectDeptMandate As String
             Dim CalculationPercent As String
             Dim BasisPeriod_UnitCode As String
-            Dim dom As New XmlDocument
             Dim AttributeName As String
             Dim DateFormatCode As String
 
@@ -425,9 +424,7 @@ Namespace AlviNia
             Dim Attribute_Name As String
             Dim f As Integer
             Dim InnerNode As XmlNode
-            Dim Document As System.Xml.XmlDocument
 
-            Document = New System.Xml.XmlDocument()
             DateFormatCode = ""
             Attribute_Name = "format"
             f = 0

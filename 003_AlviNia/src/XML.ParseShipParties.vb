@@ -28,8 +28,6 @@ Partial Public Class XML
         Dim TradePartyTAXNodes As XmlNodeList = Nothing
         Dim TradePartySchemeID As String = "schemeID"
         Dim TradePartySchemeNAME As String = ""
-        Dim z As Integer = 0
-        Dim ShipToTradePartyNode As XmlNode = Nothing
 
         TradePartySchemeID = "schemeID"
         'Hole TradeParty GlobalID-Type
@@ -183,8 +181,6 @@ Partial Public Class XML
         Dim TradePartyTAXNodes As XmlNodeList = Nothing
         Dim TradePartySchemeID As String = "schemeID"
         Dim TradePartySchemeNAME As String = ""
-        Dim z As Integer = 0
-        Dim ShipToTradePartyNode As XmlNode = Nothing
 
         TradePartySchemeID = "schemeID"
         'Hole TradeParty GlobalID-Type

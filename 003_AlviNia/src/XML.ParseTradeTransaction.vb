@@ -371,7 +371,6 @@ Partial Public Class XML
         Dim TempNode As XmlNode = Nothing
         Dim nodeAttribute As XmlAttribute = Nothing
         Dim NodeList As XmlNodeList = Nothing
-        Dim NodeList2() As XmlNode = Nothing
         Dim XML_Doc As XmlDocument = New XmlDocument
         Dim ret As String = ""
 

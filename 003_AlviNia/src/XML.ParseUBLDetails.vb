@@ -165,8 +165,6 @@ Partial Public Class XML
     Private Sub ParseUBLTradeItem(ByVal Node As System.Xml.XmlNode, ByVal ItemNumber As Integer)
         On Error Resume Next
 
-        Dim tcc As String = ""
-        Dim tastamount As String = ""
 
         If Node Is Nothing = False Then
 
@@ -326,7 +324,6 @@ Partial Public Class XML
         On Error Resume Next
 
         Dim taxCurrencyID As String = ""
-        Dim ttaxamount As String = ""
         Dim ttaxbasis As Double = 0.00
 
         If taxpointdate Is Nothing Then taxpointdate = ""

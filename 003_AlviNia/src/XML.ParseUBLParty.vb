@@ -400,7 +400,6 @@ Namespace AlviNia
             Dim nde As System.Xml.XmlAttribute
             Dim childNode As System.Xml.XmlNode
             Dim xl As System.Xml.XmlNodeList = Nothing
-            Dim nodee() As System.Xml.XmlNode = Nothing
             Dim workNode As System.Xml.XmlNode = Nothing
             Dim tmpVal As String
             Dim doc As New System.Xml.XmlDocument

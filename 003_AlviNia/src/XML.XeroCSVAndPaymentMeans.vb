@@ -294,7 +294,6 @@ Namespace AlviNia
                             Dim empty As String = ""
                             Dim TrackingName1 As String = ""
                             Dim TrackingOption1 As String = ""
-                            Dim TrackingName2 As String = ""
 
                             AddToArray(lines, empty)
                             AddToArray(lines, empty)

@@ -35,6 +35,7 @@ Public Class Form1
     ''' attempt whether the other succeeded or not.
     ''' </summary>
     Private Sub SignPDF(ByRef InputPath As String)
+        On Error Resume Next
         Dim InputFile As String = InputPath
         ' Outputs sit next to the input with a suffix appended, e.g. "C:\a.pdf" gives
         ' "C:\a.pdf.1.pdf" and "C:\a.pdf.2.pdf".
@@ -112,6 +113,7 @@ Public Class Form1
             End If
             MsgBox(ErrMessage, MsgBoxStyle.OkOnly)
         End If
+        Err.Clear()
 
         ' Reads InputFile, not the first output, so the second copy carries a single signature of
         ' its own and does not use ObjZUGFeRD.

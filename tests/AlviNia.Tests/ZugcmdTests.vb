@@ -121,9 +121,9 @@ Public Class ZugcmdTests
         Assert.Equal(4, Run(True, "-x", W("missing.xml"), "-i", W("in.pdf"), "-o", W("out2.pdf")))
         Assert.Contains("Filename wrong", Output)
         Assert.False(File.Exists(R("out2.pdf")))
-        ' A switch without a value at the end stops the run before any work.
-        Assert.Equal(100, Run(True, "-i", W("in.pdf"), "-o", W("out3.pdf"), "-x"))
-        Assert.False(File.Exists(R("out3.pdf")))
+        ' A switch without a value at the end, such as -silent, is dropped and the work is done.
+        Assert.Equal(0, Run(True, "-x", W("invoice.xml"), "-i", W("in.pdf"), "-o", W("out3.pdf"), "-silent"))
+        Assert.True(HasAttachment(R("out3.pdf")))
     End Sub
 
     <Fact>

@@ -127,6 +127,7 @@ Module converter
                                 para.Add(para_name, para_val)
                             End If
                         End If
+                        Err.Clear()
                     End If
                 End If
             Next
@@ -136,9 +137,9 @@ Module converter
         If para.Count > 0 Then
 
 
-            ' Err still holds whatever the handling of the last switch on the command line raised.
-            ' For example, a trailing switch with no value ends the run with 100 instead of doing
-            ' any work.
+            ' Err still holds whatever reading the command line raised and did not clear. The
+            ' handling of each switch clears it, so a trailing switch with no value does not end
+            ' the run with 100.
             If Err.Number = 0 Then
                 If Not WorkSilent Then
                     Console.WriteLine(vbCrLf + "Do Work")
@@ -1323,7 +1324,8 @@ Module converter
 
                         ' When both are given, -w takes precedence over -i.
                         If Not inputxml = "" Then
-                            If Aloaha.CreateDocFromXML(outputxml, outputpdf, inputxml, sversion, True, "", False) Then
+                            Dim DocDone As Boolean = Aloaha.CreateDocFromXML(outputxml, outputpdf, inputxml, sversion, True, "", False)
+                            If DocDone Then
                                 LastError = ""
                                 ErrorCode = 0
                             Else
@@ -1331,7 +1333,8 @@ Module converter
                                 ErrorCode = 12345
                             End If
                         ElseIf Not inputpdf = "" Then
-                            If Aloaha.MergeXMLIntoPDF(outputxml, inputpdf, outputpdf, True, "", sversion, "", "", "", "") Then
+                            Dim MergeDone As Boolean = Aloaha.MergeXMLIntoPDF(outputxml, inputpdf, outputpdf, True, "", sversion, "", "", "", "")
+                            If MergeDone Then
                                 LastError = ""
                                 ErrorCode = 0
                             Else

@@ -85,6 +85,10 @@ Friend Module Number18Normalizer
             End If
         End If
 
+        If intPart.Length = 0 AndAlso fracPart.Length = 0 Then
+            Throw New FormatException("No digits in number.")
+        End If
+
         ' 5) Validate remaining parts: only 0-9
         If Not IsAllDigits(intPart) Then
             Throw New FormatException("Invalid characters in integer part.")

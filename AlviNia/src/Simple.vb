@@ -33,9 +33,8 @@ Namespace AlviNia
 
 			End Get
 			Set(value As String)
-				' Failed writes are swallowed, and Err.Clear leaves no error behind for the
-				' caller.
-				On Error Resume Next
+				' Failed writes raise their error to the caller.
+				On Error GoTo 0
 				AlviNia.SelravioSettings.Settings(Setting) = value
 				Err.Clear()
 			End Set

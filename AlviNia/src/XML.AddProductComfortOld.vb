@@ -95,6 +95,8 @@ Partial Public Class XML
 
         ' AddProduct_Basic appends the item and returns its index, and every later write goes to
         ' that entry.
+        If Trim(QuantityUnit) = "" Then QuantityUnit = NetPriceBasisQauntityUnit
+        If Trim(QuantityUnit) = "" Then QuantityUnit = BasisQuantityUnitCode
         index = Me.AddProduct_Basic(BilledQuantity, QuantityUnit, ProductName, ProductDescription, "", "", "", "")
 
         ' This method writes comfort-level fields, so a basic document is raised to comfort.

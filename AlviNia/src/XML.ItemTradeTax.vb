@@ -59,8 +59,10 @@ Partial Public Class XML
             If AllowanceAmount.Replace("0", "").Replace(".", "").Replace(",", "") = "" Then AllowanceAmount = ""
         End If
 
-        ' AddProduct_Basic gets the caller's QuantityUnit. The unit fallbacks further down only
-        ' change the local copy used for the basis-quantity units.
+        ' A blank quantity unit is taken from the net basis unit first, then from the gross basis
+        ' unit, before AddProduct_Basic stores it on the item.
+        If Microsoft.VisualBasic.Trim(QuantityUnit) = "" Then QuantityUnit = NetPriceBasisQauntityUnit
+        If Microsoft.VisualBasic.Trim(QuantityUnit) = "" Then QuantityUnit = BasisQuantityUnitCode
         myItem = AddProduct_Basic(BilledQuantity, QuantityUnit, ProductName, ProductDescription, "", "", "", "")
 
         ' -1 asks for automatic numbering, so item index 0 gets line ID 1.

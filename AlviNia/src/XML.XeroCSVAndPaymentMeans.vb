@@ -284,6 +284,8 @@ Namespace AlviNia
 
                                     End Try
                                 End If
+                            ElseIf File.Exists(OutputCSV) Then
+                                Return False
                             End If
 
                             ' These five trailing fields have to be added after the item loop,
@@ -308,9 +310,9 @@ Namespace AlviNia
 
 
                             Dim encoding As Encoding = Encoding.UTF8
-                            ' With append set to False the writer replaces any existing file
-                            ' whether or not DoOverwrite is set. Encoding.UTF8 writes a byte order
-                            ' mark first.
+                            ' With append set to False the writer replaces any existing file,
+                            ' which is only reached when DoOverwrite is set. Encoding.UTF8 writes a
+                            ' byte order mark first.
                             Using writer As StreamWriter = New StreamWriter(OutputCSV, False, encoding)
                                 writer.Write(header & vbCrLf & CSVText)
                                 writer.Flush()

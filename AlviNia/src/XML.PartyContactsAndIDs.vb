@@ -365,11 +365,12 @@ Partial Public Class XML
 		' Out values are reset first, so a failing read returns "" and not the caller's old input.
 		IssuerAssignedID = ""
 		DocumentDate = ""
+		DocumentDateFormat = ""
 
 		Try
 			If ZUGFeRDData.TradeSettlement.ContractReferencedDocument.IssuerAssignedID IsNot Nothing Then IssuerAssignedID = ZUGFeRDData.TradeSettlement.ContractReferencedDocument.IssuerAssignedID
 			If ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_Date IsNot Nothing Then DocumentDate = ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_Date
-			If ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_Date IsNot Nothing Then DocumentDateFormat = ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat
+			If ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat IsNot Nothing Then DocumentDateFormat = ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat
 		Catch ex As Exception
 
 		End Try

@@ -559,9 +559,9 @@ Partial Public Class XML
                 If Index > -1 And Index < Me.InvoiceReferencedDocuments Then
 
                     TypeCode = ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).TypeCode
-                    InvoiceReferencedDocument = ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).ID.Trim
-                    InvoiceReferencedDocumentDate = ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).IssueDateTime.Trim
-                    InvoiceReferencedDocumentDateFormat = ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).IssueDateTimeFormat.Trim
+                    InvoiceReferencedDocument = Trim(ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).ID)
+                    InvoiceReferencedDocumentDate = Trim(ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).IssueDateTime)
+                    InvoiceReferencedDocumentDateFormat = Trim(ZUGFeRDData.TradeSettlement.InvoiceReferencedDocument(Index).IssueDateTimeFormat)
 
                     If InvoiceReferencedDocument Is Nothing Then InvoiceReferencedDocument = ""
                     If InvoiceReferencedDocumentDate Is Nothing Then InvoiceReferencedDocumentDate = ""

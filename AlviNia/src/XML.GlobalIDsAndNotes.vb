@@ -558,7 +558,7 @@ Namespace AlviNia
                         ' The match ignores case and surrounding spaces, so " VA " and "Vat" both
                         ' count. "Or" evaluates both sides, so TAXType is lowered and trimmed
                         ' twice.
-                        If d.TAXType.ToLower.Trim = "va" Or d.TAXType.ToLower.Trim = "vat" Then
+                        If d.TAXType IsNot Nothing AndAlso (d.TAXType.ToLower.Trim = "va" Or d.TAXType.ToLower.Trim = "vat") Then
                             VAT = d.TAXNumber
                             ' The first matching entry wins, and any later VAT entry is ignored.
                             Exit For

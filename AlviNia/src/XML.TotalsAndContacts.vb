@@ -292,8 +292,8 @@ Partial Public Class XML
             If ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX.Length > 0 Then
                 For iTax As Integer = 0 To ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX.Length - 1
 
-                    ID = ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(iTax).TAXNumber.Trim()
-                    IDType = ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(iTax).TAXType.Trim()
+                    ID = Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(iTax).TAXNumber)
+                    IDType = Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(iTax).TAXType)
 
                     ' The first tax entry whose type is "VA" in any letter case supplies the VAT
                     ' number and ends the search.
@@ -362,8 +362,8 @@ Partial Public Class XML
             If ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX.Length > 0 Then
                 For iTax As Integer = 0 To ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX.Length - 1
 
-                    ID = ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(iTax).TAXNumber.Trim()
-                    IDType = ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(iTax).TAXType.Trim()
+                    ID = Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(iTax).TAXNumber)
+                    IDType = Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.TAX(iTax).TAXType)
 
                     ' As for ship-to, the first "VA" entry wins. A VAT_No that already holds text
                     ' on entry stops the search at the first entry that is not "VA".

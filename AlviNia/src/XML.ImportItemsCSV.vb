@@ -407,7 +407,7 @@ Partial Public Class XML
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -496,6 +496,7 @@ Partial Public Class XML
 
                     tmpDirectDebitID = ZUGFeRDData.TradeSettlement.PaymentMeans(ipm).DirectDebitID
 
+                    paymentdescription = ""
                     paymentdescription = ZUGFeRDData.TradeSettlement.PaymentMeans(ipm).Information(0)
 
                     If iban.Trim <> "" Then
@@ -555,6 +556,7 @@ Partial Public Class XML
                 For ipm = 0 To Me.InvoicePaymentMeansCount - 1
                     tmpXPaymentMeans = Me.InvoicePaymentMeans(ipm)
 
+                    paymentdescription = ""
                     paymentdescription = ZUGFeRDData.TradeSettlement.PaymentMeans(ipm).Information(0)
 
                     iban = Me.InvoicePaymentMeansIBAN(ipm, True)

@@ -217,7 +217,7 @@ Partial Public Class XML
 
             End If
         Catch ex As Exception
-
+            IRET = False
         End Try
         Try
             Me.ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice

@@ -116,7 +116,7 @@ Partial Public Class XML
                             ZUGFeRDData.Buyer.URIUniversalCommunication.URIID = s
                             ZUGFeRDData.Buyer.URIUniversalCommunication.schemeID = ElectronicAddressSchemeToString(iXML.ElectronicAddressSchemes.MaltaVatNumber)
                             If ZUGFeRDData.Buyer.Country.Trim() = "" Then
-                                ZUGFeRDData.Buyer.Country = "ME"
+                                ZUGFeRDData.Buyer.Country = "MT"
                             End If
                         End If
                     End If

@@ -25,6 +25,8 @@ Partial Public Class XML
         Dim fs As IO.StreamWriter = Nothing
         Dim IsLicensed As Boolean = _Licensed
         Dim success = False
+        Dim NodeError As String = ""
+        Dim OldLatencyMode As System.Runtime.GCLatencyMode = System.Runtime.GCSettings.LatencyMode
 
         Try
             System.Runtime.GCSettings.LatencyMode = Runtime.GCLatencyMode.LowLatency
@@ -393,6 +395,7 @@ Partial Public Class XML
                         If Last_Error.Trim = "" Then
                             Last_Error = "HeaderExchangedDocument: " & ex.Message
                         End If
+                        NodeError = Last_Error
                     End Try
 
                     If DoSaveDebug Then SaveDebugStr &= vbNewLine & "Going to create: SpecifiedSupplyChainTradeTransaction"
@@ -403,6 +406,7 @@ Partial Public Class XML
                         If Last_Error.Trim = "" Then
                             Last_Error = "SpecifiedSupplyChainTradeTransaction: " & ex.Message
                         End If
+                        If NodeError = "" Then NodeError = Last_Error
                     End Try
 
                     Try
@@ -612,6 +616,7 @@ Partial Public Class XML
                         Catch ex As Exception
                             If Last_Error Is Nothing Then Last_Error = ""
                             If Last_Error.Trim = "" Then Last_Error = "Problem saving with BOM: " & ex.Message
+                            success = False
                         End Try
                     End If
                 End If
@@ -642,6 +647,10 @@ Partial Public Class XML
         Catch ex As Exception
 
         End Try
+        If NodeError <> "" Then
+            success = False
+            Last_Error = NodeError
+        End If
         Try
             ' CreateXero is called only after a successful save.
             If success Then CreateXero(XMLPath)
@@ -649,6 +658,7 @@ Partial Public Class XML
 
         End Try
         Try
+            System.Runtime.GCSettings.LatencyMode = OldLatencyMode
             System.GC.Collect()
         Catch ex As Exception
 

@@ -108,7 +108,12 @@ Partial Public Class XML
             End If
             ' Fallback for files Load rejects: decode the raw bytes as UTF-8, rewrite umlauts and
             ' ß as ASCII pairs, and parse from the string.
-            Dim bytes() As Byte = File.ReadAllBytes(XMLPath)
+            Dim bytes() As Byte
+            Try
+                bytes = File.ReadAllBytes(XMLPath)
+            Catch ex_r As Exception
+                Return ret
+            End Try
             Dim encodedString As String = Encoding.UTF8.GetString( _
                   bytes)
             Try
@@ -139,7 +144,7 @@ Partial Public Class XML
                         xtrace(0, _
                                "XML.LoadXML_2_Final", _
                                Nothing, _
-                               "Error loading XMLFile: " & err)
+                               "Error loading XMLFile: " & err_2)
                     End If
                 End Try
             End Try

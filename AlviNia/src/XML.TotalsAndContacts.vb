@@ -136,12 +136,12 @@ Partial Public Class XML
         NormalizeAmount(DuePayable_, 2, False)
         NormalizeAmount(RoundingAmount_, 2, False)
 
-        ' A zero total counts as "not given" and is rebuilt as net minus allowances plus tax, e.g.
-        ' 100.00 - 10.00 + 17.10 = 107.10. A caller cannot store a real zero here.
+        ' A zero total counts as "not given" and is rebuilt as net minus allowances plus charges
+        ' plus tax, e.g. 100.00 - 10.00 + 0.00 + 17.10 = 107.10. A caller cannot store a real zero here.
         If Total = 0 Then
 
             ' Invoice net + sales tax at 1 tax rate only
-            Total = NettoTotal - DiscountTotal + TaxTotal
+            Total = NettoTotal - DiscountTotal + ChargeTotal + TaxTotal
 
         End If
 

@@ -33,11 +33,13 @@ Partial Public Class XML
             For Each Node In Nodes
                 If Node IsNot Nothing Then
                     NodeName = LCase(Trim(Node.Name))
-                    ' Only prefixed names reach the Select, and an element without a prefix is
-                    ' skipped. After the split, NodeName holds just the lower-cased part after the
-                    ' first colon.
+                    ' A prefix, if present, is removed before the Select, so prefixed and
+                    ' unprefixed names both reach it. After the split, NodeName holds just the
+                    ' lower-cased part after the first colon.
                     If InStr(NodeName, ":") > 0 Then
                         NodeName = Split(NodeName, ":")(1)
+                    End If
+                    If NodeName <> "" Then
 
                         Select Case NodeName
                             Case LCase("SpecifiedExchangedDocumentContext") 'MUST
@@ -161,9 +163,9 @@ NoTestIndicatorNode:
             TestIndicatorSTR = LCase(Trim(TestIndicatorNode.InnerText))
         End If
 
-        ' Any text that contains "true" after lower-casing counts. So " True " sets the flag,
-        ' while "1" or a missing indicator clears it.
-        If InStr(TestIndicatorSTR, "true") > 0 Then
+        ' Any text that contains "true" after lower-casing counts, as does "1". So " True " sets
+        ' the flag, while a missing indicator clears it.
+        If InStr(TestIndicatorSTR, "true") > 0 Or TestIndicatorSTR = "1" Then
             Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.TestIndicator = True
         Else
             Me.ZUGFeRDData.SpecifiedExchangedDocumentContext.TestIndicator = False
@@ -288,7 +290,7 @@ NoTestIndicatorNode:
                     ' Strips the profile segment and its colon, then reads the new last segment as
                     ' the version. For the example above the base becomes
                     ' "urn:ferd:CrossIndustryDocument:invoice:1p0" and Version becomes "1p0".
-                    GuidelineSpecifiedDocumentContextParameterSTR = Left(GuidelineSpecifiedDocumentContextParameterSTR, Len(GuidelineSpecifiedDocumentContextParameterSTR) - Len(DocType_Profile) - 1)
+                    GuidelineSpecifiedDocumentContextParameterSTR = Left(GuidelineSpecifiedDocumentContextParameterSTR, InStrRev(GuidelineSpecifiedDocumentContextParameterSTR, ":") - 1)
                     Version = Trim(LCase(Split(GuidelineSpecifiedDocumentContextParameterSTR, ":")(UBound(Split(GuidelineSpecifiedDocumentContextParameterSTR, ":")))))
                     ' When the version segment is blank, nothing is stored and
                     ' SpecifiedDocumentContextParameterSTR keeps its earlier value.

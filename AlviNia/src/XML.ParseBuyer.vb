@@ -58,8 +58,8 @@ Partial Public Class XML
                                                          "ram:PostalTradeAddress", _
                                                          "", _
                                                          "")
-        Dim CountrySubDivisionName As String = Me.GetXMLValue("ram:CountryID", Node, _
-                                                                 "ram:CountrySubDivisionName", _
+        Dim CountrySubDivisionName As String = Me.GetXMLValue("ram:CountrySubDivisionName", Node, _
+                                                                 "ram:PostalTradeAddress", _
                                                                  "", _
                                                                  "")
 
@@ -287,6 +287,10 @@ Partial Public Class XML
                                                                     URI_schemeID, _
                                                                     URI_schemeIDSchema)
 
+                If Trim(URIID) = "" Then URIID = Me.GetXMLValue("URIID", Node, _
+                                                                    "URIUniversalCommunication", _
+                                                                    URI_schemeID, _
+                                                                    URI_schemeIDSchema)
                 If URI_schemeIDSchema Is Nothing Then URI_schemeIDSchema = ""
                 If URIID <> "" Then
                     Me.ZUGFeRDData.Buyer.URIUniversalCommunication.URIID = URIID

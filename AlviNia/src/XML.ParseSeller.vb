@@ -79,7 +79,7 @@ Partial Public Class XML
         XmlAttributeValue = ""
 
         GlobalID = GetXMLValue("ram:GlobalID", Node, "ram:SellerTradeParty", GlobalIDAttributeName, XmlAttributeValue)
-        StateCountry = GetXMLValue("ram:CountrySubDivisionName", Node, "ram:SellerTradeParty", GlobalIDAttributeName, XmlAttributeValue)
+        StateCountry = GetXMLValue("ram:CountrySubDivisionName", Node, "ram:PostalTradeAddress", GlobalIDAttributeName, XmlAttributeValue)
         If StateCountry Is Nothing Then StateCountry = ""
 
         If ContactPerson Is Nothing Then ContactPerson = ""
@@ -114,7 +114,7 @@ Partial Public Class XML
         If Trim(ID) = "" Then ID = GetXMLValue("ID", Node, "SellerTradeParty", "", "")
 
         If Trim(GlobalID) = "" Then GlobalID = GetXMLValue("GlobalID", Node, "SellerTradeParty", GlobalIDAttributeName, XmlAttributeValue)
-        If Trim(StateCountry) = "" Then StateCountry = GetXMLValue("CountrySubDivisionName", Node, "SellerTradeParty", GlobalIDAttributeName, XmlAttributeValue)
+        If Trim(StateCountry) = "" Then StateCountry = GetXMLValue("CountrySubDivisionName", Node, "PostalTradeAddress", GlobalIDAttributeName, XmlAttributeValue)
         If Trim(LEID) = "" Then LEID = GetXMLValue("ID", Node, "SpecifiedLegalOrganization", XmlAttributeName, LEIDScheme)
 
         If Trim(TradingBusinessName) = "" Then TradingBusinessName = GetXMLValue("TradingBusinessName", Node, "SpecifiedLegalOrganization", "", "")

@@ -186,9 +186,10 @@ Partial Public Class XML
                 XmlAttributeName = "schemeID"
                 XmlAttributeValue = ""
 
-                ' The list only decides whether to look. The value is read from Node under the
-                ' prefixed names only.
+                ' The list only decides whether to look. The value is read from Node, first under
+                ' the prefixed names and then under the unprefixed ones.
                 EMAIL2 = GetXMLValue("ram:URIID", Node, "ram:URIUniversalCommunication", XmlAttributeName, XmlAttributeValue)
+                If Trim(EMAIL2) = "" Then EMAIL2 = GetXMLValue("URIID", Node, "URIUniversalCommunication", XmlAttributeName, XmlAttributeValue)
 
                 If XmlAttributeValue Is Nothing Then XmlAttributeValue = ""
                 If Not EMAIL2 = "" Then

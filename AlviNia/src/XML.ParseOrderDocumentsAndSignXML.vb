@@ -512,7 +512,7 @@ Partial Public Class XML
         ' GetElementsByTagName matches the qualified name as written, prefix included. Only the
         ' first match of each element is parsed.
         DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ram:DeliveryNoteReferencedDocument")
-        If DeliveryDateNodeList Is Nothing Then
+        If DeliveryDateNodeList.Count = 0 Then
             DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("DeliveryNoteReferencedDocument")
         End If
 
@@ -527,7 +527,7 @@ Partial Public Class XML
 
         DeliveryDateNodeList = Nothing
         DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ram:DespatchAdviceReferencedDocument")
-        If DeliveryDateNodeList Is Nothing Then
+        If DeliveryDateNodeList.Count = 0 Then
             DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("DespatchAdviceReferencedDocument")
         End If
 
@@ -540,7 +540,7 @@ Partial Public Class XML
 
         DeliveryDateNodeList = Nothing
         DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ram:ReceivingAdviceReferencedDocument")
-        If DeliveryDateNodeList Is Nothing Then
+        If DeliveryDateNodeList.Count = 0 Then
             DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ReceivingAdviceReferencedDocument")
         End If
 
@@ -553,7 +553,7 @@ Partial Public Class XML
 
         DeliveryDateNodeList = Nothing
         DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ram:ShipToTradeParty")
-        If DeliveryDateNodeList Is Nothing Then
+        If DeliveryDateNodeList.Count = 0 Then
             DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ShipToTradeParty")
         End If
 
@@ -567,7 +567,7 @@ Partial Public Class XML
 
         DeliveryDateNodeList = Nothing
         DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ram:ShipFromTradeParty")
-        If DeliveryDateNodeList Is Nothing Then
+        If DeliveryDateNodeList.Count = 0 Then
             DeliveryDateNodeList = ZUGFeRD10Xml.GetElementsByTagName("ShipFromTradeParty")
         End If
 

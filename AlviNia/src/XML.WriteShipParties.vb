@@ -128,6 +128,16 @@ Partial Public Class XML
     ''' </summary>
     Sub WriteShipToTradePartyItem(ByVal ItemID As String, ByVal CompanyName As String, ByVal PostCode As String, ByVal City As String, ByVal Streetline1 As String, Optional ByVal Streetline2 As String = "", Optional ByVal CountryCode_2Letter_ISO As String = "", Optional ByVal CustomerNo As String = "", Optional ByVal VAT_No As String = "", Optional ByVal Leitweg_ID As String = "", Optional ByVal Streetline3 As String = "", Optional ByVal GlobalID As String = "", Optional ByVal GlobalIDSchemeID As String = "") Implements iXML.WriteShipToTradePartyItem
         On Error Resume Next
+        ' An ItemID that matches no trade item writes nothing, leaves the profile as it is and
+        ' says so in Last_Error.
+        Dim oTradeItem As iXML.TradeItem
+        Err.Clear()
+        oTradeItem = ZUGFeRDData.TradeItems(ItemID)
+        If Err.Number <> 0 Then
+            Err.Clear()
+            Last_Error = "No trade item matches the given ItemID."
+            Exit Sub
+        End If
         Dim sVat As String = ""
         Dim lngVAT As Integer = 0
 

@@ -173,6 +173,7 @@ Partial Public Class XML
                     If ReasonCode Is Nothing Then ReasonCode = ""
                     If Trim(ReasonCode) = "" Then ReasonCode = GetXMLValue("ExemptionReasonCode", CType(n, XmlNode), "ExemptionReasonCode", "", "")
                     If ReasonCode Is Nothing Then ReasonCode = ""
+                    ZUGFeRDData.TradeSettlement.SpecifiedAdvancePayment(ID).IncludedTradeTax(p).ExemptionReasonCode = ReasonCode
 
                     ' Steuersatz
                     Dim Rate As String

@@ -73,7 +73,7 @@ Partial Public Class XML
         If ClassName.Trim <> "" Then
             ZUGFeRDData.TradeSettlement.PaymentMeans(ID).DirectDebitID = ClassName
             If AgencyScheme.Trim <> "" Then
-                ZUGFeRDData.TradeSettlement.PaymentMeans(ID).DirectDebitAgencyID = ClassName
+                ZUGFeRDData.TradeSettlement.PaymentMeans(ID).DirectDebitAgencyID = AgencyScheme
             End If
         End If
 

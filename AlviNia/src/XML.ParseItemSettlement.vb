@@ -430,7 +430,7 @@ Partial Public Class XML
                     Dim TypeCode2 As String = GetXMLValue("ram:TypeCode", aAdditionalReferencedDocument, "ram:AdditionalReferencedDocument")
                     If TypeCode2 Is Nothing Then TypeCode2 = ""
                     If TypeCode2 = "" Then
-                        TypeCode2 = GetXMLValue("TypeCode", Node, "AdditionalReferencedDocument")
+                        TypeCode2 = GetXMLValue("TypeCode", aAdditionalReferencedDocument, "AdditionalReferencedDocument")
                         If TypeCode2 Is Nothing Then TypeCode2 = ""
                     End If
                     ZUGFeRDData.TradeItems(ID).TradeSettlement.AdditionalReferencedDocuments(i).TypeCode = TypeCode2
@@ -438,7 +438,7 @@ Partial Public Class XML
                     Dim ReferenceTypeCode As String = GetXMLValue("ram:ReferenceTypeCode", aAdditionalReferencedDocument, "ram:AdditionalReferencedDocument")
                     If ReferenceTypeCode Is Nothing Then ReferenceTypeCode = ""
                     If ReferenceTypeCode = "" Then
-                        ReferenceTypeCode = GetXMLValue("ReferenceTypeCode", Node, "AdditionalReferencedDocument")
+                        ReferenceTypeCode = GetXMLValue("ReferenceTypeCode", aAdditionalReferencedDocument, "AdditionalReferencedDocument")
                         If ReferenceTypeCode Is Nothing Then ReferenceTypeCode = ""
                     End If
                     ZUGFeRDData.TradeItems(ID).TradeSettlement.AdditionalReferencedDocuments(i).ReferenceTypeCode = ReferenceTypeCode
@@ -481,7 +481,7 @@ Partial Public Class XML
                     Dim ReceivableSpecifiedTradeAccountingAccounts_TypeCode As String = GetXMLValue("ram:TypeCode", aReceivableSpecifiedTradeAccountingAccount, "ram:ReceivableSpecifiedTradeAccountingAccount")
                     If ReceivableSpecifiedTradeAccountingAccounts_TypeCode Is Nothing Then ReceivableSpecifiedTradeAccountingAccounts_TypeCode = ""
                     If ReceivableSpecifiedTradeAccountingAccounts_TypeCode = "" Then
-                        ReceivableSpecifiedTradeAccountingAccounts_TypeCode = GetXMLValue("TypeCode", Node, "ReceivableSpecifiedTradeAccountingAccount")
+                        ReceivableSpecifiedTradeAccountingAccounts_TypeCode = GetXMLValue("TypeCode", aReceivableSpecifiedTradeAccountingAccount, "ReceivableSpecifiedTradeAccountingAccount")
                         If ReceivableSpecifiedTradeAccountingAccounts_TypeCode Is Nothing Then ReceivableSpecifiedTradeAccountingAccounts_TypeCode = ""
                     End If
                     ZUGFeRDData.TradeItems(ID).TradeSettlement.ReceivableSpecifiedTradeAccountingAccount(i).TypeCode = ReceivableSpecifiedTradeAccountingAccounts_TypeCode

@@ -90,7 +90,7 @@ Partial Public Class XML
             ' that error, so the previous indicator stays.
             ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ChargeIndicator = CType(tmp, Boolean)
         Else
-            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ChargeIndicator = CType("", Boolean)
+            ZUGFeRDData.TradeItems(ID).TradeAgreement.GrossPriceProductTradePrice.AppliedTradeAllowanceCharge(lcount).ChargeIndicator = False
 
         End If
         tmp = GetXMLValue("ram:Reason", Node, "ram:AppliedTradeAllowanceCharge", xmlAttrName, xmlAttrValue)

@@ -311,9 +311,9 @@ Partial Public Class XML
             If Me.ZUGFeRDData.HeaderExchangedDocument.Document_DateFormat Is Nothing Then
                 Me.ZUGFeRDData.HeaderExchangedDocument.Document_DateFormat = ""
             End If
-            ' A blank format defaults to "102" before the date is checked, so the DateFormat call
-            ' further down only runs if something clears it in between.
-            If Trim(Me.ZUGFeRDData.HeaderExchangedDocument.Document_DateFormat) = "" Then
+            ' A blank format defaults to "102" only when no date is given. With a date, a blank
+            ' format is derived by the DateFormat call further down.
+            If Trim(Me.ZUGFeRDData.HeaderExchangedDocument.Document_DateFormat) = "" And Trim(Me.ZUGFeRDData.HeaderExchangedDocument.Document_Date) = "" Then
                 Me.ZUGFeRDData.HeaderExchangedDocument.Document_DateFormat = "102"
             End If
 
@@ -451,7 +451,7 @@ Partial Public Class XML
                 Me.ZUGFeRDData.HeaderExchangedDocument.Complete_Date = ""
             End If
             If Trim(Me.ZUGFeRDData.HeaderExchangedDocument.Complete_Date) <> "" Then
-                CompleteDate = xmlDoc.CreateElement(PrefixRAM, "EffectiveSpecifedPeriod", PrefixRAMURI)
+                CompleteDate = xmlDoc.CreateElement(PrefixRAM, "EffectiveSpecifiedPeriod", PrefixRAMURI)
                 CompleteDateTime = xmlDoc.CreateElement(PrefixRAM, "CompleteDateTime", PrefixRAMURI)
                 CompleteDateTimeString = xmlDoc.CreateElement(PrefixUDT, "DateTimeString", PrefixUDTURI)
 
@@ -530,6 +530,7 @@ Partial Public Class XML
             Dim ApplicableSupplyChainTradeDelivery As XmlElement
             Dim ApplicableSupplyChainTradeSettlement As XmlElement
             Dim IncludedSupplyChainTradeLineItems As XmlElement = Nothing
+            Dim FirstLineItem As XmlNode = Nothing
 
             If ZUGFeRD_Version = iXML.ZUGFeRDVersion.xInvoice Then
                 SpecifiedSupplyChainTradeTransaction = xmlDoc.CreateElement(Prefix, "SupplyChainTradeTransaction", PrefixURI)
@@ -577,6 +578,9 @@ Partial Public Class XML
                                 If IncludedSupplyChainTradeLineItems.InnerXml <> "" Then
                                     If Err.Number = 0 Then
                                         SpecifiedSupplyChainTradeTransaction.AppendChild(IncludedSupplyChainTradeLineItems)
+                                        If FirstLineItem Is Nothing And ZUGFeRD_Version <> iXML.ZUGFeRDVersion.xInvoice Then
+                                            FirstLineItem = IncludedSupplyChainTradeLineItems
+                                        End If
                                     End If
                                 End If
                             End If
@@ -587,21 +591,22 @@ Partial Public Class XML
                 End If
             End If
 
-            ' The children are appended in this order: line items, agreement, delivery,
-            ' settlement. Moving these blocks changes the output element sequence.
+            ' For xInvoice the children come in this order: line items, agreement, delivery,
+            ' settlement. For other versions agreement, delivery and settlement are inserted
+            ' before the line items. Moving these blocks changes the output element sequence.
             ApplicableSupplyChainTradeAgreement = Me.ApplicableSupplyChainTradeAgreement(xmlDoc)
             If Not ApplicableSupplyChainTradeAgreement Is Nothing Then
-                SpecifiedSupplyChainTradeTransaction.AppendChild(ApplicableSupplyChainTradeAgreement)
+                SpecifiedSupplyChainTradeTransaction.InsertBefore(ApplicableSupplyChainTradeAgreement, FirstLineItem)
             End If
 
             ApplicableSupplyChainTradeDelivery = Me.ApplicableSupplyChainTradeDelivery(xmlDoc)
             If Not ApplicableSupplyChainTradeDelivery Is Nothing Then
-                SpecifiedSupplyChainTradeTransaction.AppendChild(ApplicableSupplyChainTradeDelivery)
+                SpecifiedSupplyChainTradeTransaction.InsertBefore(ApplicableSupplyChainTradeDelivery, FirstLineItem)
             End If
 
             ApplicableSupplyChainTradeSettlement = Me.ApplicableSupplyChainTradeSettlement(xmlDoc)
             If Not ApplicableSupplyChainTradeSettlement Is Nothing Then
-                SpecifiedSupplyChainTradeTransaction.AppendChild(ApplicableSupplyChainTradeSettlement)
+                SpecifiedSupplyChainTradeTransaction.InsertBefore(ApplicableSupplyChainTradeSettlement, FirstLineItem)
             End If
 
             If Me.DoSaveDebug = True Then

@@ -272,9 +272,8 @@ Partial Public Class XML
             If Not Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX Is Nothing Then
                 If Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX.Length > 0 Then
                     If Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(0).TAXNumber Is Nothing Then Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(0).TAXNumber = ""
-                    ' Tax registrations are written only when the first entry has a number. If
-                    ' entry 0 is empty, later entries are ignored even when they are filled.
-                    If Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX(0).TAXNumber) <> "" Then
+                    ' Tax registrations are written when any entry has a number.
+                    If Array.Exists(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.TAX, Function(t As iXML.TAX) Trim(t.TAXNumber) <> "") Then
                         If Err.Number = 0 Then
 
 

@@ -404,7 +404,7 @@ Partial Public Class XML
             taxAdded = False
             If ZUGFeRDData.Seller.TAX IsNot Nothing Then
                 If ZUGFeRDData.Seller.TAX.Length > 0 Then
-                    If Trim(ZUGFeRDData.Seller.TAX(0).TAXNumber) <> "" Then
+                    If Array.Exists(ZUGFeRDData.Seller.TAX, Function(t As iXML.TAX) Trim(t.TAXNumber) <> "") Then
                         If Err.Number = 0 Then
                             Dim taxID As XmlElement
                             For Each tax As iXML.TAX In ZUGFeRDData.Seller.TAX

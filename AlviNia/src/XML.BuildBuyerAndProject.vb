@@ -117,7 +117,7 @@ Partial Public Class XML
             If ZUGFeRDData.Buyer.email Is Nothing Then ZUGFeRDData.Buyer.email = ""
             If ZUGFeRDData.Buyer.Telephone Is Nothing Then ZUGFeRDData.Buyer.Telephone = ""
             If ZUGFeRDData.Buyer.FAX Is Nothing Then ZUGFeRDData.Buyer.FAX = ""
-            If Trim(ZUGFeRDData.Buyer.email) <> "" Or Trim(ZUGFeRDData.Buyer.Telephone) <> "" Or Trim(ZUGFeRDData.Buyer.FAX) <> "" Or Trim(ZUGFeRDData.Buyer.PersonName) <> "" Then
+            If Trim(ZUGFeRDData.Buyer.email) <> "" Or Trim(ZUGFeRDData.Buyer.Telephone) <> "" Or Trim(ZUGFeRDData.Buyer.FAX) <> "" Or Trim(ZUGFeRDData.Buyer.PersonName) <> "" Or Trim(ZUGFeRDData.Buyer.Department) <> "" Then
                 DefinedTradeContactNode = xmlDoc.CreateElement(PrefixRAM, "DefinedTradeContact", PrefixRAMURI)
                 If Trim(ZUGFeRDData.Buyer.PersonName) <> "" Then
                     PersonNameNode = xmlDoc.CreateElement(PrefixRAM, "PersonName", PrefixRAMURI)
@@ -178,7 +178,9 @@ Partial Public Class XML
             If Trim(ZUGFeRDData.Buyer.PostCode) <> "" Or
                 Trim(ZUGFeRDData.Buyer.AddressLine1) <> "" Or
                 Trim(ZUGFeRDData.Buyer.AddressLine2) <> "" Or
+                Trim(ZUGFeRDData.Buyer.AddressLine3) <> "" Or
                 Trim(ZUGFeRDData.Buyer.City) <> "" Or
+                Trim(ZUGFeRDData.Buyer.CountrySubDivisionName) <> "" Or
                 Trim(ZUGFeRDData.Buyer.Country) <> "" Then
 
                 PostalTradeAddressNode = xmlDoc.CreateElement(PrefixRAM, "PostalTradeAddress", PrefixRAMURI)
@@ -254,7 +256,7 @@ Partial Public Class XML
             found = False
             If ZUGFeRDData.Buyer.TAX IsNot Nothing Then
                 If ZUGFeRDData.Buyer.TAX.Length > 0 Then
-                    If Trim(ZUGFeRDData.Buyer.TAX(0).TAXNumber) <> "" Then
+                    If Array.Exists(ZUGFeRDData.Buyer.TAX, Function(t) Trim(t.TAXNumber) <> "") Then
                         If Err.Number = 0 Then
                             For Each u In ZUGFeRDData.Buyer.TAX
                                 Err.Clear()
@@ -365,7 +367,7 @@ Partial Public Class XML
                         Document_DateNode = xmlDoc.CreateElement(PrefixRAM, "FormattedIssueDateTime", PrefixRAMURI)
                         Dim Document_DateValueNode As XmlElement = xmlDoc.CreateElement(PrefixQDT, "DateTimeString", "urn:un:unece:uncefact:data:standard:QualifiedDataType:100")
 
-                        If Trim(ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat) = "" Then ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat = get_DateFormat(ZUGFeRDData.HeaderExchangedDocument.Document_Date, "102")
+                        If Trim(ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat) = "" Then ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat = get_DateFormat(ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_Date, "102")
 
                         If Trim(ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat) <> "" Then Document_DateValueNode.SetAttribute("format", Trim(ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_DateFormat))
                         Document_DateValueNode.InnerText = Trim(ZUGFeRDData.TradeSettlement.ContractReferencedDocument.Document_Date)

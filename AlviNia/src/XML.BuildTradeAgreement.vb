@@ -273,7 +273,7 @@ Partial Public Class XML
             If ZUGFeRDData.Seller.FAX Is Nothing Then
                 ZUGFeRDData.Seller.FAX = ""
             End If
-            If Not Trim(ZUGFeRDData.Seller.email) = "" Or Not Trim(ZUGFeRDData.Seller.Telephone) = "" Or Not Trim(ZUGFeRDData.Seller.FAX) = "" Or Not Trim(ZUGFeRDData.Seller.PersonName) = "" Then
+            If Not Trim(ZUGFeRDData.Seller.email) = "" Or Not Trim(ZUGFeRDData.Seller.Telephone) = "" Or Not Trim(ZUGFeRDData.Seller.FAX) = "" Or Not Trim(ZUGFeRDData.Seller.PersonName) = "" Or Not Trim(ZUGFeRDData.Seller.Department) = "" Then
                 tradeContact = xmlDoc.CreateElement(PrefixRAM, "DefinedTradeContact", PrefixRAMURI)
                 If Trim(ZUGFeRDData.Seller.PersonName) <> "" Then
                     personName = xmlDoc.CreateElement(PrefixRAM, "PersonName", PrefixRAMURI)
@@ -325,7 +325,7 @@ Partial Public Class XML
             If ZUGFeRDData.Seller.AddressLine3 Is Nothing Then
                 ZUGFeRDData.Seller.AddressLine3 = ""
             End If
-            If Not Trim(ZUGFeRDData.Seller.PostCode) = "" Or Not Trim(ZUGFeRDData.Seller.AddressLine1) = "" Or Not Trim(ZUGFeRDData.Seller.AddressLine2) = "" Or Not Trim(ZUGFeRDData.Seller.City) = "" Or Not Trim(ZUGFeRDData.Seller.Country) = "" Then
+            If Not Trim(ZUGFeRDData.Seller.PostCode) = "" Or Not Trim(ZUGFeRDData.Seller.AddressLine1) = "" Or Not Trim(ZUGFeRDData.Seller.AddressLine2) = "" Or Not Trim(ZUGFeRDData.Seller.AddressLine3) = "" Or Not Trim(ZUGFeRDData.Seller.City) = "" Or Not Trim(ZUGFeRDData.Seller.CountrySubDivisionName) = "" Or Not Trim(ZUGFeRDData.Seller.Country) = "" Then
                 postalAddress = xmlDoc.CreateElement(PrefixRAM, "PostalTradeAddress", PrefixRAMURI)
                 If Trim(ZUGFeRDData.Seller.PostCode) <> "" Then
                     postcode = xmlDoc.CreateElement(PrefixRAM, "PostcodeCode", PrefixRAMURI)

@@ -127,7 +127,7 @@ Partial Public Class XML
                             ' The format found here is written back into
                             ' Buyer.OrderReferencedDocument, so later calls reuse it instead of
                             ' deriving it again.
-                            ZUGFeRDData.Buyer.OrderReferencedDocument.Document_DateFormat = Me.DateFormat(ZUGFeRDData.HeaderExchangedDocument.Document_Date, "102")
+                            ZUGFeRDData.Buyer.OrderReferencedDocument.Document_DateFormat = Me.DateFormat(ZUGFeRDData.Buyer.OrderReferencedDocument.Document_Date, "102")
                         End If
                         If Not Trim(ZUGFeRDData.Buyer.OrderReferencedDocument.Document_DateFormat) = "" Then ReferencedDocumentDateString.SetAttribute("format", Trim(ZUGFeRDData.Buyer.OrderReferencedDocument.Document_DateFormat))
                         ReferencedDocumentDateString.InnerText = Trim(ZUGFeRDData.Buyer.OrderReferencedDocument.Document_Date)
@@ -221,7 +221,7 @@ Partial Public Class XML
                         If Trim(ZUGFeRDData.Seller.OrderReferencedDocument.Document_DateFormat) = "" Then
                             ' The format found here is written back into
                             ' Seller.OrderReferencedDocument and reused by later calls.
-                            ZUGFeRDData.Seller.OrderReferencedDocument.Document_DateFormat = Me.DateFormat(ZUGFeRDData.HeaderExchangedDocument.Document_Date, "102")
+                            ZUGFeRDData.Seller.OrderReferencedDocument.Document_DateFormat = Me.DateFormat(ZUGFeRDData.Seller.OrderReferencedDocument.Document_Date, "102")
                         End If
                         If Not Trim(ZUGFeRDData.Seller.OrderReferencedDocument.Document_DateFormat) = "" Then ReferencedDocumentDateString.SetAttribute("format", Trim(ZUGFeRDData.Seller.OrderReferencedDocument.Document_DateFormat))
                         ReferencedDocumentDateString.InnerText = Trim(ZUGFeRDData.Seller.OrderReferencedDocument.Document_Date)
@@ -434,7 +434,7 @@ Partial Public Class XML
             Case Is = 14
                 RefType = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument
         End Select
-        Return Add_ReferencedFile(RefType, PositionNO, FilePath, IssuerAssignedID, URIID, LineID, TypeCode, Name, ReferenceTypeCode, IssueDateTime, Document_DateFormat, "")
+        Return Add_ReferencedFile(RefType, PositionNO, FilePath, IssuerAssignedID, URIID, LineID, TypeCode, Name, ReferenceTypeCode, IssueDateTime, Document_DateFormat, MimeType)
     End Function
 #End Region
 

@@ -655,10 +655,9 @@ ErgPayment_Free_Text:
                             xmlApplicableTradeTax_TaxPointDate = xmlDoc.CreateElement(PrefixRAM, "TaxPointDate", PrefixRAMURI)
                             xmlApplicableTradeTax_TaxPointDateDT = xmlDoc.CreateElement(PrefixUDT, "DateString", PrefixUDTURI)
 
-                            ' When no TaxPointDateFormat is given, it is derived from the header
-                            ' document date, not from the tax point date itself, by calling
-                            ' DateFormat with "102" as the second argument.
-                            If Trim(tmpTradeTAX0.TaxPointDateFormat) = "" Then tmpTradeTAX0.TaxPointDateFormat = DateFormat(ZUGFeRDData.HeaderExchangedDocument.Document_Date, "102")
+                            ' When no TaxPointDateFormat is given, it is derived from the tax point
+                            ' date itself by calling DateFormat with "102" as the second argument.
+                            If Trim(tmpTradeTAX0.TaxPointDateFormat) = "" Then tmpTradeTAX0.TaxPointDateFormat = DateFormat(tmpTradeTAX0.TaxPointDate, "102")
                             If Trim(tmpTradeTAX0.TaxPointDateFormat) <> "" Then xmlApplicableTradeTax_TaxPointDateDT.SetAttribute("format", Trim(tmpTradeTAX0.TaxPointDateFormat))
                             xmlApplicableTradeTax_TaxPointDateDT.InnerText = Trim(tmpTradeTAX0.TaxPointDate)
                             xmlApplicableTradeTax_TaxPointDate.AppendChild(xmlApplicableTradeTax_TaxPointDateDT)

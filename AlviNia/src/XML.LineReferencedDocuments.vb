@@ -247,7 +247,7 @@ Partial Public Class XML
             Document_DateFormat = "102"
         End If
 
-        tmpAttachment.FormattedIssueDateTime.Document_Date = Document_Date
+        tmpAttachment.FormattedIssueDateTime.Document_Date = IssueDateTime
         tmpAttachment.FormattedIssueDateTime.Document_DateFormat = Document_DateFormat
 
         If FilePath Is Nothing = False Then

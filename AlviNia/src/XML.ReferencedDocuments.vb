@@ -119,13 +119,13 @@ Namespace AlviNia
                     ' Clears Err so the check below sees only failures from reading
                     ' TradeItems(PosNo).
                     Err.Clear()
-                    If ZUGFeRDData.TradeItems.Length > 0 Then
-                        If ZUGFeRDData.TradeItems(PosNo).PositionNumber_LineID IsNot Nothing Then
-                            If ZUGFeRDData.TradeItems(PosNo).PositionNumber_LineID <> "" Then
+                    If ZUGFeRDData.TradeItems.Length > 0 Or Doctype = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
+                        If ZUGFeRDData.TradeItems(PosNo).PositionNumber_LineID IsNot Nothing Or Doctype = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
+                            If ZUGFeRDData.TradeItems(PosNo).PositionNumber_LineID <> "" Or Doctype = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
                                 ' Under On Error Resume Next, a failing index in the two
                                 ' conditions above falls into their bodies. This check is what
-                                ' stops the write when PosNo is outside TradeItems.
-                                If Err.Number = 0 Then
+                                ' stops a line-item write when PosNo is outside TradeItems.
+                                If Err.Number = 0 Or Doctype = iXML.WhichReferencedDocument.GLOBAL_UltimateCustomerOrderReferencedDocument Then
                                     If IssueDateTime = "" Then
                                     End If
                                     If IssueDateTime IsNot Nothing Then
@@ -231,7 +231,7 @@ Namespace AlviNia
                             URIID = ReDocRef.ID
                             TypeCode = ReDocRef.TypeCode
                             Name = ReDocRef.Name
-                            If ReDocRef.AttachmentBinaryObject.mimeCode IsNot Nothing Then MimeCode = ReDocRef.AttachmentBinaryObject.MimeType
+                            If ReDocRef.AttachmentBinaryObject.mimeCode IsNot Nothing Then MimeCode = ReDocRef.AttachmentBinaryObject.mimeCode
                             ' Attachment fields are copied only when set, so a document without an
                             ' attachment leaves these outputs as passed.
                             If ReDocRef.AttachmentBinaryObject.FileName IsNot Nothing Then FileName = ReDocRef.AttachmentBinaryObject.FileName
@@ -367,7 +367,7 @@ Namespace AlviNia
             anz = 0
             anz = ZUGFeRDData.Buyer.AdditionalReferencedDocument.Length
             If ZUGFeRDData.Buyer.AdditionalReferencedDocument Is Nothing Then anz = 0
-            If ID IsNot Nothing And ReferenceTypeCode IsNot Nothing Then
+            If ID IsNot Nothing AndAlso ReferenceTypeCode IsNot Nothing AndAlso ID.Trim <> "" AndAlso ReferenceTypeCode.Trim <> "" Then
                 ' The list grows only when both ID and ReferenceTypeCode are non-blank.
                 If ID.Trim <> "" And ReferenceTypeCode.Trim <> "" Then
                     ReDim Preserve ZUGFeRDData.Buyer.AdditionalReferencedDocument(anz)

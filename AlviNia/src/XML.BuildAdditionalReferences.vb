@@ -148,14 +148,15 @@ On Error Resume Next
                             xmlDateTimeString = xmlDoc.CreateElement(PrefixQDT, "DateTimeString", "urn:un:unece:uncefact:data:standard:QualifiedDataType:100")
 
                             If ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat Is Nothing Then ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat = ""
-                            ' An empty format is filled from DateFormat with the header's
-                            ' Document_Date and "102", and stored back on the entry. If that is
+                            ' An empty format is filled from DateFormat with this entry's own
+                            ' Document_Date and "102". If that is
                             ' also blank, DateTimeString is written without a format attribute.
-                            If Trim(ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat) = "" Then
-                                ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat = DateFormat(ZUGFeRDData.HeaderExchangedDocument.Document_Date, "102")
+                            Dim EntryDateFormat As String = ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat
+                            If Trim(EntryDateFormat) = "" Then
+                                EntryDateFormat = DateFormat(ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_Date, "102")
                             End If
-                            If Not Trim(ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat) = "" Then
-                                xmlDateTimeString.SetAttribute("format", Trim(ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_DateFormat))
+                            If Not Trim(EntryDateFormat) = "" Then
+                                xmlDateTimeString.SetAttribute("format", Trim(EntryDateFormat))
                             End If
                             ' The date text is written trimmed but otherwise as given.
                             xmlDateTimeString.InnerText = Trim(ZUGFeRDData.Buyer.AdditionalReferencedDocument(Index).Document_Date)

@@ -218,11 +218,11 @@ Partial Public Class XML
             If Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine2 Is Nothing Then Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine2 = ""
             If Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine3 Is Nothing Then Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine3 = ""
 
-            ' AddressLine3 is not part of this test. LineThree is written only when postcode, line
-            ' one, line two, city or country is also set.
+            ' The address block is created when postcode, any address line, city or country is set.
             If Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.PostCode) <> "" Or _
                 Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine1) <> "" Or _
                 Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine2) <> "" Or _
+                Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.AddressLine3) <> "" Or _
                 Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.City) <> "" Or _
                 Trim(Me.ZUGFeRDData.SupplyChain.ShipToTradeParty.Country) <> "" Then
                 ShipToTradePartyPostalTradeAddress = xmlDoc.CreateElement(PrefixRAM, "PostalTradeAddress", PrefixRAMURI)

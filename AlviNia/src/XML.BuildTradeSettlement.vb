@@ -932,6 +932,7 @@ ErgPayment_Free_Text:
                 xmlLogisticsServiceCharge_AppliedAmount = xmlDoc.CreateElement(PrefixRAM, "AppliedAmount", PrefixRAMURI)
                 If ZUGfeRDStandard = iXML.ZUGFeRDVersion.ZUGFeRD Then
                     If Trim(tmpLogisticsServiceCharge.AppliedAmount.CurrencyID) = "" Then tmpLogisticsServiceCharge.AppliedAmount.CurrencyID = ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode
+                    If Trim(tmpLogisticsServiceCharge.AppliedAmount.CurrencyID) <> "" Then xmlLogisticsServiceCharge_AppliedAmount.SetAttribute("currencyID", Trim(tmpLogisticsServiceCharge.AppliedAmount.CurrencyID))
                 End If
                 xmlLogisticsServiceCharge_AppliedAmount.InnerText = Trim(tmpLogisticsServiceCharge.AppliedAmount.Amount.Replace(",", "."))
                 xmlLogisticsServiceCharge.AppendChild(xmlLogisticsServiceCharge_AppliedAmount)

@@ -109,9 +109,10 @@ Partial Public Class XML
             End If
 
             Dim PackageQuantity As XmlElement = Nothing
+            Err.Clear()
             If (Trim(TradeItem.TradeDelivery.PackageQuantity.BasisQuantity) <> "") Then
-                ' Err is not cleared after the billed quantity section, so an error left from
-                ' there also skips the package quantity.
+                ' Err is cleared after the billed quantity section, so an error left from
+                ' there does not skip the package quantity.
                 If Err.Number = 0 Then
                     If (SpecifiedSupplyChainTradeDelivery Is Nothing) Then
                         If (ZUGfeRDStandard = iXML.ZUGFeRDVersion.xInvoice) Then

@@ -96,7 +96,7 @@ Partial Public Class XML
                 End If
                 If Not Trim(TradeItem.TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.f) = "" Then
                     AddDoubleAfterdigits(TradeItem.TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.f)
-                    NormalizeAmount(TradeItem.TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.f.Trim, 4)
+                    NormalizeAmount(TradeItem.TradeAgreement.GrossPriceProductTradePrice.ChargeAmount.f, 4)
                     xmlGrossPriceProductTradePrice = xmlDoc.CreateElement(PrefixRAM, "GrossPriceProductTradePrice", PrefixRAMURI)
                     xmlGrossPriceChargeAmount = xmlDoc.CreateElement(PrefixRAM, "ChargeAmount", PrefixRAMURI)
 
@@ -269,10 +269,10 @@ Partial Public Class XML
                                 Next
                             End If
                         End If
-                        If foundPrice Then
-                            If Not xmlGrossPriceProductTradePrice.InnerXml = "" Then
-                                xmlSpecifiedLineTradeAgreement.AppendChild(xmlGrossPriceProductTradePrice)
-                            End If
+                    End If
+                    If foundPrice Then
+                        If Not xmlGrossPriceProductTradePrice.InnerXml = "" Then
+                            xmlSpecifiedLineTradeAgreement.AppendChild(xmlGrossPriceProductTradePrice)
                         End If
                     End If
 

@@ -146,6 +146,7 @@ Namespace AlviNia
                         If Not IsZUGFeRD_XML_Found Then
                             For Each OneFileAttachment In FileAttachments
                                 If OneFileAttachment.FileBytes.Length > 0 Then
+                                    If OneFileAttachment.FileName Is Nothing Then OneFileAttachment.FileName = ""
                                     If OneFileAttachment.FileName.ToLower().Contains("zugferd") Or OneFileAttachment.FileName.ToLower().Contains("factur") Or OneFileAttachment.FileName.ToLower().Contains("xrechnung") Then
                                         tmpBytes = OneFileAttachment.FileBytes
                                         IsZUGFeRD_XML_Found = True
@@ -393,7 +394,7 @@ CleanUpAndExit:
                             tmpPDF = New JalroMex.NET.PDF(False, "")
                             If tmpPDF.Licensed(Me.LicenseString) Then
 
-                                Array.Resize(AttachFiles, 1)
+                                Array.Resize(AttachFiles, 0)
 
                                 'zero based array !!!
                                 i = 0

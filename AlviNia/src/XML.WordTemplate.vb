@@ -29,6 +29,7 @@ Partial Public Class XML
         If PDFOutputPath.Trim = "" Then PDFOutputPath = PDFInputPath
 
         Last_Error = ""
+        Last_Error_Code = 0
 
         MergeXMLIntoPDF_old = False
 

@@ -143,8 +143,7 @@ Namespace AlviNia
                             Dim tmpI As Integer
                             ' Entries 1 onward of TradeTAX fill the numbered placeholders
                             ' [VatRate1] upward; entry 0 already filled [VatRate]. This block runs
-                            ' only when [VatRate] got a value and there is more than one tax
-                            ' entry.
+                            ' only when [VatRate] got a value.
                             If ZUGFeRDImportData.TradeSettlement.TradeTAX.Length > 1 Then
                                 For tmpI = 1 To ZUGFeRDImportData.TradeSettlement.TradeTAX.Length - 1
                                     Tmp = ""
@@ -161,14 +160,14 @@ Namespace AlviNia
                                     ' written.
                                     If Tmp.Trim = "" Then Exit For
                                 Next
-                                ' Blanks whatever numbered placeholders are still in the template,
-                                ' up to [VatRate10]. Example: with three tax entries, [VatRate1]
-                                ' and [VatRate2] are filled above, and [VatRate3] to [VatRate10]
-                                ' are removed here.
-                                For tmpI = 1 To 10
-                                    doc.ReplaceText("[VatRate" & tmpI & "]", "")
-                                Next
                             End If
+                            ' Blanks whatever numbered placeholders are still in the template,
+                            ' up to [VatRate10]. Example: with three tax entries, [VatRate1]
+                            ' and [VatRate2] are filled above, and [VatRate3] to [VatRate10]
+                            ' are removed here.
+                            For tmpI = 1 To 10
+                                doc.ReplaceText("[VatRate" & tmpI & "]", "")
+                            Next
                         End If
 
                     Case 7
@@ -177,6 +176,7 @@ Namespace AlviNia
                         NormalizeAmount(ReplacementString, 2, False)
                         If ReplacementString Is Nothing Then ReplacementString = ""
                         If ReplacementString.Trim = "" Then ReplacementString = ""
+                        ReplacementString = Me.ConvertDot2Comma(ReplacementString, ConverDecimalDot2Comma)
                         doc.ReplaceText("[BasisAmount]", ReplacementString)
 
                         'NEU APRIL 2010: Hier kommt wenn Inudstriestandard 2005 oder höher die Möglichkeit mehrere Basisbeträge anzugeben !!!!
@@ -195,10 +195,10 @@ Namespace AlviNia
                                     doc.ReplaceText("[BasisAmount" & tmpI & "]", Tmp)
                                     If Tmp.Trim = "" Then Exit For
                                 Next
-                                For tmpI = 1 To 10
-                                    doc.ReplaceText("[BasisAmount" & tmpI & "]", "")
-                                Next
                             End If
+                            For tmpI = 1 To 10
+                                doc.ReplaceText("[BasisAmount" & tmpI & "]", "")
+                            Next
                         End If
 
                     Case 8
@@ -207,6 +207,7 @@ Namespace AlviNia
                         NormalizeAmount(ReplacementString, 2, False)
                         If ReplacementString Is Nothing Then ReplacementString = ""
                         If ReplacementString.Trim = "" Then ReplacementString = ""
+                        ReplacementString = Me.ConvertDot2Comma(ReplacementString, ConverDecimalDot2Comma)
                         doc.ReplaceText("[LineTotalBasisAmount]", ReplacementString)
 
                         'NEU APRIL 2010: Hier kommt wenn Inudstriestandard 2005 oder höher die Möglichkeit mehrere Basisbeträge anzugeben !!!!
@@ -226,10 +227,10 @@ Namespace AlviNia
                                     doc.ReplaceText("[LineTotalBasisAmount" & tmpI & "]", Tmp)
                                     If Tmp.Trim = "" Then Exit For
                                 Next
-                                For tmpI = 1 To 10
-                                    doc.ReplaceText("[LineTotalBasisAmount" & tmpI & "]", "")
-                                Next
                             End If
+                            For tmpI = 1 To 10
+                                doc.ReplaceText("[LineTotalBasisAmount" & tmpI & "]", "")
+                            Next
                         End If
 
                     Case 9
@@ -238,6 +239,7 @@ Namespace AlviNia
                         NormalizeAmount(ReplacementString, 2, False)
                         If ReplacementString Is Nothing Then ReplacementString = ""
                         If ReplacementString.Trim = "" Then ReplacementString = ""
+                        ReplacementString = Me.ConvertDot2Comma(ReplacementString, ConverDecimalDot2Comma)
                         doc.ReplaceText("[CalculatedAmount]", ReplacementString)
 
                         'NEU APRIL 2010: Hier kommt wenn Inudstriestandard 2005 oder höher die Möglichkeit mehrere Basisbeträge anzugeben !!!!
@@ -257,10 +259,10 @@ Namespace AlviNia
                                     doc.ReplaceText("[CalculatedAmount" & tmpI & "]", Tmp)
                                     If Tmp.Trim = "" Then Exit For
                                 Next
-                                For tmpI = 1 To 10
-                                    doc.ReplaceText("[CalculatedAmount" & tmpI & "]", "")
-                                Next
                             End If
+                            For tmpI = 1 To 10
+                                doc.ReplaceText("[CalculatedAmount" & tmpI & "]", "")
+                            Next
                         End If
 
                     Case 10

@@ -823,8 +823,9 @@ ErrorHandler:
                                 InsideTargetFolder = TargetPath.StartsWith(BaseFolder, StringComparison.OrdinalIgnoreCase) AndAlso TargetPath.Length > BaseFolder.Length
                             End If
 
-                            If InsideTargetFolder Then
-                                ' With DoOverWrite an existing file is deleted first.
+                            If InsideTargetFolder And (DoOverWrite Or Not IO.File.Exists(TargetPath)) Then
+                                ' With DoOverWrite an existing file is deleted first. Without it an
+                                ' existing file is kept and nothing is written.
                                 If DoOverWrite = True Then
                                     If IO.File.Exists(TargetPath) Then
                                         IO.File.Delete(TargetPath)

@@ -684,6 +684,9 @@ ByVal Licensekey As String, _
 
                         If DoOverWrite Then
                             If System.IO.File.Exists(TargetPath) Then System.IO.File.Delete(TargetPath)
+                        ElseIf System.IO.File.Exists(TargetPath) Then
+                            Err.Clear()
+                            Exit Function
                         End If
 
                         System.IO.File.WriteAllBytes(TargetPath, AttachmentBytes(Index))

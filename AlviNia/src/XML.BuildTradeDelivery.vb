@@ -62,18 +62,16 @@ Partial Public Class XML
         '///////////////////////////////////////////////////////////////////////
 
         NeedNodeShipToData = False
-        ' Only the delivery date and the Name and ID of either party open this block. GlobalID,
-        ' City and PostCode alone do not. For example, a ship-to party with only a post code set
-        ' produces no ship-to element. Trim returns "" for Nothing, so unset fields count as
+        ' The delivery date and the Name, ID, GlobalID, City or PostCode of either party open
+        ' this block. Trim returns "" for Nothing, so unset fields count as
         ' empty.
         If Trim(ZUGFeRDData.SupplyChain.ActualDeliveryDate.Document_Date) <> "" Then NeedNodeShipToData = True
         If Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.Name) <> "" Then NeedNodeShipToData = True
-        If Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.ID) <> "" Then NeedNodeShipToData = True
+        If Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.ID) <> "" Or Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.GlobalID.Value) <> "" Or Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.City) <> "" Or Trim(ZUGFeRDData.SupplyChain.ShipFromTradeParty.PostCode) <> "" Then NeedNodeShipToData = True
         If Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.Name) <> "" Then NeedNodeShipToData = True
-        If Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.ID) <> "" Then NeedNodeShipToData = True
+        If Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.ID) <> "" Or Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.GlobalID.Value) <> "" Or Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.City) <> "" Or Trim(ZUGFeRDData.SupplyChain.ShipToTradeParty.PostCode) <> "" Then NeedNodeShipToData = True
 
-        ' Once this block runs, ActualDeliverySupplyChainEvent is always appended, even when the
-        ' delivery date is empty. In that case it holds an empty DateTimeString.
+        ' ActualDeliverySupplyChainEvent is appended only when the delivery date is not empty.
         If NeedNodeShipToData = True Then
 
 
@@ -116,6 +114,7 @@ Partial Public Class XML
                 NodeSend = True
             End If
 
+            If Trim(ZUGFeRDData.SupplyChain.ActualDeliveryDate.Document_Date) <> "" Then
             '"ram:ActualDeliverySupplyChainEvent"
             SupplyChainEventNode = xmlDoc.CreateElement(PrefixRAM, "ActualDeliverySupplyChainEvent", PrefixRAMURI)
 
@@ -135,6 +134,7 @@ Partial Public Class XML
 
             SupplyChainTradeDeliveryNode.AppendChild(SupplyChainEventNode)
             NodeSend = True
+            End If
         End If
         ' This clears any error raised while building the parties and the event, so it cannot
         ' affect the Err.Number check for the delivery note.

@@ -57,6 +57,10 @@ Public Class InvoiceXmlTests
             Assert.Equal("Seller GmbH", doc.SelectSingleNode("//ram:SellerTradeParty/ram:Name", ns).InnerText)
             Assert.Equal("Buyer AG", doc.SelectSingleNode("//ram:BuyerTradeParty/ram:Name", ns).InnerText)
             Assert.Equal("Widget", doc.SelectSingleNode("//ram:SpecifiedTradeProduct/ram:Name", ns).InnerText)
+            Assert.NotNull(doc.SelectSingleNode("//ram:GrossPriceProductTradePrice/ram:ChargeAmount", ns))
+            ' 1.0 puts agreement, delivery and settlement before the line items; the later versions put the items first.
+            Dim trade As XmlNodeList = doc.SelectSingleNode("/*/*[3]").ChildNodes
+            Assert.Equal("IncludedSupplyChainTradeLineItem", trade(If(c.Item1 = iXML.ZUGFeRDVersion.xInvoice, 0, trade.Count - 1)).LocalName)
             Assert.Equal("119.00", doc.SelectSingleNode("//ram:GrandTotalAmount", ns).InnerText)
             Assert.Equal("19.00", doc.SelectSingleNode("//ram:ApplicableTradeTax/ram:CalculatedAmount", ns).InnerText)
             ' one rate element per tax, under the name of the version
@@ -289,6 +293,9 @@ Public Class InvoiceXmlTests
         Assert.Equal("2", col("*Quantity"))
         Assert.Equal("VAT19", col("*TaxType"))
         Assert.Equal("EUR", col("Currency"))
+        ' without DoOverwrite an existing file is kept
+        Assert.False(x.SaveAsXeroCSV(d & "o.csv"))
+        Assert.Equal(2, File.ReadAllLines(d & "o.csv").Length)
         ' the name must end in lower-case .csv or .txt
         Assert.False(x.SaveAsXeroCSV(d & "o2.CSV", True))
         Assert.False(File.Exists(d & "o2.CSV"))

@@ -98,6 +98,10 @@ Public Class XmlModelTests
         x.AddTradeAllowanceCharge(False, "100", "EUR", "5", "EUR", "VAT", "S", "19", "Rabatt")
         x.AddMonetarySummation("119", iXML.SummationType.GrandTotalAmount)
         Assert.Equal("119.00", x.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
+        ' a zero grand total is worked out from net, allowances, charges and tax
+        x.WriteTotals(100.0, 0.0, 0.0, 100.0, 19.0, 10.0, 0.0, 0.0, 5.0)
+        Assert.Equal("114.00", x.GetMonetarySummation(iXML.SummationType.GrandTotalAmount))
+        Assert.Equal("114.00", x.GetMonetarySummation(iXML.SummationType.DuePayableAmount))
         Assert.Equal(1, x.TradeTaxes)
         Assert.Equal("S", x.TradeTaxCategory(0))
         Assert.Equal(1, x.TradeAllowanceCharges)
@@ -127,6 +131,12 @@ Public Class XmlModelTests
         Assert.True(x.Add_AdditionalReferencedFile(file, "DOC-1", "", "916", "", "", "", "", "text/plain"))
         Assert.Equal("PO-7", x.OrderNumber(True))
         Assert.Equal(1, x.AdditionalReferencedFileCount)
+        ' a document without ID or type code is not added and overwrites none
+        x.AddAdditionalReferencedDocument("", "", "20240101", "102")
+        Assert.Equal(1, x.AdditionalReferencedDocumentCount())
+        Dim docId As String = "", docUri As String = ""
+        x.ReadAdditionalReferencedDocument(0, docId, docUri)
+        Assert.Equal("DOC-1", docId)
         ' an item's file reads back as soon as it is added
         x.AddProduct_Basic("1", "H87", "Widget", "", "1.00", "1.00", "1", "EUR")
         Assert.True(x.Add_ReferencedFile(iXML.WhichReferencedFile.LineItem_AdditionalReferencedDocument, 0, file, "L-1", "", "", "916", MimeType:="text/plain"))

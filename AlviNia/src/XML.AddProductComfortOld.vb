@@ -94,7 +94,8 @@ Partial Public Class XML
         End If
 
         ' AddProduct_Basic appends the item and returns its index, and every later write goes to
-        ' that entry.
+        ' that entry. A blank quantity unit is taken from the net basis unit first, then from the
+        ' gross basis unit, before the item is stored.
         If Trim(QuantityUnit) = "" Then QuantityUnit = NetPriceBasisQauntityUnit
         If Trim(QuantityUnit) = "" Then QuantityUnit = BasisQuantityUnitCode
         index = Me.AddProduct_Basic(BilledQuantity, QuantityUnit, ProductName, ProductDescription, "", "", "", "")
@@ -129,10 +130,8 @@ Partial Public Class XML
         If Trim(TotalAmountCurrencyID) = "" Then TotalAmountCurrencyID = UCase(Trim(GrossPriceCurrency))
         If Trim(TotalAmountCurrencyID) = "" Then TotalAmountCurrencyID = UCase(Trim(ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode))
 
-        ' Units fill each other in a fixed order: the quantity unit is taken from the net basis
-        ' unit first, then from the gross basis unit.
-        If Trim(QuantityUnit) = "" Then QuantityUnit = NetPriceBasisQauntityUnit
-        If Trim(QuantityUnit) = "" Then QuantityUnit = BasisQuantityUnitCode
+        ' The basis units fill each other in a fixed order, after the quantity unit was filled
+        ' above: the net basis unit from the quantity unit first, then from the gross basis unit.
         If Trim(NetPriceBasisQauntityUnit) = "" Then NetPriceBasisQauntityUnit = QuantityUnit
         If Trim(NetPriceBasisQauntityUnit) = "" Then NetPriceBasisQauntityUnit = BasisQuantityUnitCode
         If Trim(BasisQuantityUnitCode) = "" Then BasisQuantityUnitCode = NetPriceBasisQauntityUnit

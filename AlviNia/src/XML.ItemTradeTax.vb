@@ -97,10 +97,8 @@ Partial Public Class XML
         If Microsoft.VisualBasic.Trim(TotalAmountCurrencyID) = "" Then TotalAmountCurrencyID = UCase(Microsoft.VisualBasic.Trim(GrossPriceCurrency))
         If Microsoft.VisualBasic.Trim(TotalAmountCurrencyID) = "" Then TotalAmountCurrencyID = UCase(Microsoft.VisualBasic.Trim(ZUGFeRDData.TradeSettlement.InvoiceCurrencyCode))
 
-        ' Unit codes are copied as given, not upper-cased like the currencies.
-        If Microsoft.VisualBasic.Trim(QuantityUnit) = "" Then QuantityUnit = NetPriceBasisQauntityUnit
-        If Microsoft.VisualBasic.Trim(QuantityUnit) = "" Then QuantityUnit = BasisQuantityUnitCode
-
+        ' Unit codes are copied as given, not upper-cased like the currencies. The quantity unit
+        ' was filled before the item was stored.
         If Microsoft.VisualBasic.Trim(NetPriceBasisQauntityUnit) = "" Then NetPriceBasisQauntityUnit = QuantityUnit
         If Microsoft.VisualBasic.Trim(NetPriceBasisQauntityUnit) = "" Then NetPriceBasisQauntityUnit = BasisQuantityUnitCode
 

@@ -367,17 +367,16 @@ Namespace AlviNia
             anz = 0
             anz = ZUGFeRDData.Buyer.AdditionalReferencedDocument.Length
             If ZUGFeRDData.Buyer.AdditionalReferencedDocument Is Nothing Then anz = 0
+            ' The list grows, and an entry is written, only when both ID and ReferenceTypeCode are
+            ' non-blank.
             If ID IsNot Nothing AndAlso ReferenceTypeCode IsNot Nothing AndAlso ID.Trim <> "" AndAlso ReferenceTypeCode.Trim <> "" Then
-                ' The list grows only when both ID and ReferenceTypeCode are non-blank.
-                If ID.Trim <> "" And ReferenceTypeCode.Trim <> "" Then
-                    ReDim Preserve ZUGFeRDData.Buyer.AdditionalReferencedDocument(anz)
-                    ReDocRef.ID = ID
-                    ReDocRef.TypeCode = ReferenceTypeCode
-                    If IssueDateTime IsNot Nothing Then
-                        If IssueDateTime.Trim <> "" Then
-                            ReDocRef.Document_Date = IssueDateTime
-                            ReDocRef.Document_DateFormat = Document_DateFormat
-                        End If
+                ReDim Preserve ZUGFeRDData.Buyer.AdditionalReferencedDocument(anz)
+                ReDocRef.ID = ID
+                ReDocRef.TypeCode = ReferenceTypeCode
+                If IssueDateTime IsNot Nothing Then
+                    If IssueDateTime.Trim <> "" Then
+                        ReDocRef.Document_Date = IssueDateTime
+                        ReDocRef.Document_DateFormat = Document_DateFormat
                     End If
                 End If
                 ' LineID is taken as given, without trimming.

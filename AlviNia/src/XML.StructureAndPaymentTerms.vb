@@ -535,7 +535,7 @@ Partial Public Class XML
     ''' For Finnish values 0% the correct TypeCode is LOC and the correct CategoryCode is Z. EXT and BOD are not valid type codes in this context, but they are according to the UNTDID 5153.
     ''' ZUGFeRD 2.04: VAT rate / MwSt.-Satz (H055a2/BT-119) Value added tax rate as a percentage in decimal format. For Finnish values 0% the correct TypeCode is LOC and the correct CategoryCode is Z. EXT and BOD are not valid type codes in this context, but they are according to the UNTDID 5153.</param>
     ''' <remarks></remarks>
-    Public Sub GetLogisticsServiceCharge(ByVal Index As Integer, ByRef Description As String, ByRef AppliedAmount As String, ByRef AppliedAmountCurrencyID As String, ByVal TypeCode As String, ByRef CategoryCode As String, ByRef ApplicablePercent As String) Implements iXML.GetLogisticsServiceCharge
+    Public Sub GetLogisticsServiceCharge(ByVal Index As Integer, ByRef Description As String, ByRef AppliedAmount As String, ByRef AppliedAmountCurrencyID As String, ByRef TypeCode As String, ByRef CategoryCode As String, ByRef ApplicablePercent As String) Implements iXML.GetLogisticsServiceCharge
         Try
             ' A negative or too-large index, or a failure inside, leaves the ByRef outputs as the
             ' caller passed them. If a failure happens partway through, the earlier outputs are

@@ -327,7 +327,7 @@ Public Interface iXML
     '''   ZUGFeRD20: Description/Bezeichnung(BG-DEX-11/BT-DEX-014)
     ''' '''   ZUGFeRD 2.04: Description/Bezeichnung (H033/BT-110)
     ''' </summary>
-    Sub GetLogisticsServiceCharge(ByVal Index As Integer, ByRef Description As String, ByRef AppliedAmount As String, ByRef AppliedAmountCurrencyID As String, ByVal TypeCode As String, ByRef CategoryCode As String, ByRef ApplicablePercent As String)
+    Sub GetLogisticsServiceCharge(ByVal Index As Integer, ByRef Description As String, ByRef AppliedAmount As String, ByRef AppliedAmountCurrencyID As String, ByRef TypeCode As String, ByRef CategoryCode As String, ByRef ApplicablePercent As String)
 
     ''' <summary>
     ''' Appends one shipping or service charge with exactly one tax entry. Errors are suppressed, so

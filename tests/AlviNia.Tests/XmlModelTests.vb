@@ -106,6 +106,11 @@ Public Class XmlModelTests
         Assert.Equal("S", x.TradeTaxCategory(0))
         Assert.Equal(1, x.TradeAllowanceCharges)
         Assert.Equal("Rabatt", x.TradeAllowanceChargeItem(0).Reason)
+        ' a logistics charge hands back its tax type with the other values
+        x.AddLogisticsServiceCharge("Fracht", "10", "EUR", "VAT", "S", "19")
+        Dim typeCode As String = ""
+        x.GetLogisticsServiceCharge(0, "", "", "", typeCode, "", "")
+        Assert.Equal("VAT", typeCode)
     End Sub
 
     <Fact>

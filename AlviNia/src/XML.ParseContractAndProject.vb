@@ -26,7 +26,7 @@ Partial Public Class XML
             Document_Date = GetXMLValue("DateTimeString", Node, "FormattedIssueDateTime", format, DateFormatCode)
         End If
         If Document_Date.Trim = "" Then
-            Call GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", format, DateFormatCode)
+            Document_Date = GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", format, DateFormatCode)
         End If
         IssuerAssignedID = Me.GetXMLValue("ram:IssueDateTime", Node, "ram:IssuerAssignedID", "", "")
 

@@ -98,6 +98,23 @@ Public Class InvoiceXmlTests
             Assert.False(x.is_UBL)
         Next
 
+        ' a contract document with a plain issue date keeps that date
+        Dim cii As String = d & "contract.xml"
+        Dim doc As New XmlDocument()
+        doc.Load(d & iXML.ZUGFeRDVersion.xInvoice.ToString() & ".xml")
+        Dim ram As String = "urn:un:unece:uncefact:data:standard:ReusableAggregateBusinessInformationEntity:100"
+        Dim contract As XmlElement = doc.CreateElement("ram", "ContractReferencedDocument", ram)
+        contract.AppendChild(doc.CreateElement("ram", "IssuerAssignedID", ram)).InnerText = "V-5"
+        contract.AppendChild(doc.CreateElement("ram", "IssueDateTime", ram)).InnerText = "20231201"
+        doc.GetElementsByTagName("ram:ApplicableHeaderTradeAgreement")(0).AppendChild(contract)
+        doc.Save(cii)
+        Dim c As XML = Licensed(New XML())
+        Assert.True(c.FillZUGFeRD_Structure(cii), c.LastError)
+        Dim contractID As String = "", contractDate As String = ""
+        c.GetContractReferencedDocument(contractID, contractDate)
+        Assert.Equal("V-5", contractID)
+        Assert.Equal("20231201", contractDate)
+
         Dim ubl As String = d & "ubl.xml"
         File.WriteAllText(ubl, "<Invoice xmlns=""urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"" " &
             "xmlns:cac=""urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"" " &

@@ -264,7 +264,7 @@ Namespace AlviNia
 			End Try
 		End Sub
 
-		Public Sub PrepareAllowances(Optional ByRef _Items As String = "")
+		Public Sub PrepareAllowances(Optional ByRef _Allowances As String = "")
 			Dim AllowancesLines As String() = New String(-1) {}
 			Dim AllowancesDataSplit As String() = New String(-1) {}
 
@@ -274,9 +274,9 @@ Namespace AlviNia
 			AllowancesMapping = New Dictionary(Of String, Integer)
 			AllowancesData = New Dictionary(Of Integer, String())
 			Try
-				If _Items IsNot Nothing Then
-					If _Items.Trim() <> "" Then
-						Items = _Items
+				If _Allowances IsNot Nothing Then
+					If _Allowances.Trim() <> "" Then
+						Allowances = _Allowances
 					End If
 				End If
 			Catch ex As Exception
@@ -284,17 +284,17 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If Items IsNot Nothing Then
-					If Items.Trim() <> "" Then
+				If Allowances IsNot Nothing Then
+					If Allowances.Trim() <> "" Then
 						' CR LF is tested first so that Windows line endings are not split twice.
 						' Text without any line break leaves the array empty, and indexing it
 						' below throws into the Catch, so nothing from that text is parsed.
-						If Items.Contains(vbCrLf) Then
-							AllowancesLines = Split(Items, vbCrLf)
-						ElseIf Items.Contains(vbCr) Then
-							AllowancesLines = Split(Items, vbCr)
-						ElseIf Items.Contains(vbLf) Then
-							AllowancesLines = Split(Items, vbLf)
+						If Allowances.Contains(vbCrLf) Then
+							AllowancesLines = Split(Allowances, vbCrLf)
+						ElseIf Allowances.Contains(vbCr) Then
+							AllowancesLines = Split(Allowances, vbCr)
+						ElseIf Allowances.Contains(vbLf) Then
+							AllowancesLines = Split(Allowances, vbLf)
 						End If
 					End If
 				End If
@@ -1294,14 +1294,14 @@ Namespace AlviNia
 			End Try
 
 			Try
-				If _Seller IsNot Nothing Then
-					If _Seller.Trim() <> "" Then
-						If _Seller.Contains(vbCrLf) Then
-							SellerLines = Split(_Seller, vbCrLf)
-						ElseIf _Seller.Contains(vbCr) Then
-							SellerLines = Split(_Seller, vbCr)
-						ElseIf _Seller.Contains(vbLf) Then
-							SellerLines = Split(_Seller, vbLf)
+				If Seller IsNot Nothing Then
+					If Seller.Trim() <> "" Then
+						If Seller.Contains(vbCrLf) Then
+							SellerLines = Split(Seller, vbCrLf)
+						ElseIf Seller.Contains(vbCr) Then
+							SellerLines = Split(Seller, vbCr)
+						ElseIf Seller.Contains(vbLf) Then
+							SellerLines = Split(Seller, vbLf)
 						End If
 					End If
 				End If

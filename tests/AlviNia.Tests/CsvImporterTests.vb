@@ -31,6 +31,14 @@ Public Class CsvImporterTests
         ' a tab separator is kept
         Dim tabbed As New csvimporter(WinPath("s.csv", "Name" & vbTab & "City" & vbCrLf & "Acme GmbH" & vbTab & "Berlin"), none, none, none, none, vbTab)
         Assert.Equal("Berlin", tabbed.SellerItem("city"))
+        ' preparing again without text parses the stored texts: items keep their own rows beside
+        ' an allowances file, and the seller text is split once more
+        Dim both As New csvimporter(seller, none, items, none, WinPath("allowances.csv", "Reason;Amount" & vbCrLf & "Rabatt;5" & vbCrLf), ";")
+        both.PrepareItems()
+        both.PrepareSeller()
+        Assert.Equal("Bolt", both("ItemName", 1))
+        Assert.Equal("Rabatt", both.AllowanceItem("Reason", 1))
+        Assert.Equal("Acme GmbH", both.SellerItem("name"))
 
         ' totals use their own separator: the comma of the parameterless route
         Dim t As New csvimporter()

@@ -505,21 +505,21 @@ Partial Public Class XML
 
 
                         Try
-                            ' When decoded as ASCII, every non-ASCII byte becomes '?', so a BOM
-                            ' turns into three '?' characters in front of '<'. The text before the
-                            ' first '<' is then cut away. With a BOM, '<' is at position 4 and
-                            ' Right keeps Len - 3 characters.
+                            ' The text before the first '<' is cut away, which drops a BOM, and
+                            ' every non-ASCII character becomes a character reference (U+00FC gives
+                            ' &#252;), so the file is ASCII and holds the same data.
                             If UseASIIOnSave Then
                                 Dim CI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.GetCultureInfo("de-DE")
                                 Dim OldCultureInfo As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
                                 System.Threading.Thread.CurrentThread.CurrentCulture = CI
 
-                                XMLUTF8_String = System.Text.Encoding.ASCII.GetString(ByteArray)
+                                XMLUTF8_String = System.Text.Encoding.UTF8.GetString(ByteArray)
                                 XMLUTF8_String = XMLUTF8_String.Trim
                                 Dim ABC = InStr(XMLUTF8_String, "<", CompareMethod.Binary)
                                 If ABC > 0 Then
                                     XMLUTF8_String = Right(XMLUTF8_String, Len(XMLUTF8_String) - ABC + 1).Trim
                                 End If
+                                XMLUTF8_String = System.Text.RegularExpressions.Regex.Replace(XMLUTF8_String, "[\uD800-\uDBFF][\uDC00-\uDFFF]|[^\x00-\x7F]", Function(m) "&#" & Char.ConvertToUtf32(m.Value, 0) & ";")
 
                                 System.Threading.Thread.CurrentThread.CurrentCulture = OldCultureInfo
                             Else

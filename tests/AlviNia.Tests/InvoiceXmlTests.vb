@@ -66,6 +66,16 @@ Public Class InvoiceXmlTests
             ' one rate element per tax, under the name of the version
             Assert.Empty(doc.SelectNodes(If(c.Item1 = iXML.ZUGFeRDVersion.xInvoice, "//ram:ApplicablePercent", "//ram:RateApplicablePercent"), ns))
         Next
+        ' ASCII on save keeps a non-ASCII name, as a character reference
+        Dim name As String = "M" & ChrW(252) & "ller GmbH"
+        Dim a As XML = Invoice(iXML.ZUGFeRDVersion.xInvoice, iXML.ZUGFeRDProfile.comfort)
+        a.WriteSeller(name, "10115", "Berlin", "Hauptstr. 1", "", "DE", "DE123456789")
+        a.UseASIIOnSave = True
+        Assert.True(a.SaveXML(d & "ascii.xml", ""), a.LastError)
+        Assert.All(File.ReadAllBytes(d & "ascii.xml"), Sub(b) Assert.True(b < 128))
+        Dim ascii As New XmlDocument()
+        ascii.Load(d & "ascii.xml")
+        Assert.Contains(name, ascii.DocumentElement.InnerText)
     End Sub
 
     ' Unlicensed, SaveXML refuses and writes nothing.

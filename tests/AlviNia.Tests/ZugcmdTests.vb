@@ -162,6 +162,9 @@ Public Class ZugcmdTests
             Assert.Contains("R-1001", doc.MainDocumentPart.Document.Body.InnerText)
         End Using
         Assert.True(HasAttachment(R("out.pdf")))
+        ' without an input PDF the PDF step is skipped and the XML alone is a success
+        Assert.Equal(0, Run(True, "-s", W("Seller.csv"), "-b", W("Buyer.csv"), "-p", W("Items.csv"), "-t", W("Totals.csv"), "-x", W("plain.xml")))
+        Assert.Contains("R-1001", File.ReadAllText(R("plain.xml")))
     End Sub
 
     <Fact>

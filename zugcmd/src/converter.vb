@@ -1037,9 +1037,9 @@ Module converter
                                             If Not WorkSilent Then
                                                 Console.WriteLine(vbCrLf + "Output XML: " + outputxml)
                                             End If
-                                            ' ErrorCode was set to 0 above. When the input PDF is
-                                            ' missing or not a .pdf, 57 or 58 replaces it, even
-                                            ' though the XML was written.
+                                            ' ErrorCode was set to 0 above. Without an input PDF the
+                                            ' PDF step is skipped and 0 stays; a named input PDF that
+                                            ' is missing or not a .pdf gives 57 or 58.
                                             If inputpdf.ToLower.EndsWith(".pdf") Then
                                                 If IO.File.Exists(inputpdf) Then
                                                     If IO.File.Exists(outputpdf) Then
@@ -1076,7 +1076,7 @@ Module converter
                                                         Console.WriteLine(vbCrLf + "Input PDF not found: " + inputpdf + vbCrLf)
                                                     End If
                                                 End If
-                                            Else
+                                            ElseIf Not inputpdf = "" Then
                                                 ErrorCode = 58
                                                 LastError = ""
                                                 If Not WorkSilent Then

@@ -28,7 +28,7 @@ Partial Public Class XML
         If Document_Date.Trim = "" Then
             Document_Date = GetXMLValue("ram:IssueDateTime", Node, "ram:IssueDateTime", format, DateFormatCode)
         End If
-        IssuerAssignedID = Me.GetXMLValue("ram:IssueDateTime", Node, "ram:IssuerAssignedID", "", "")
+        IssuerAssignedID = Me.GetXMLValue("ram:IssuerAssignedID", Node, "ram:IssuerAssignedID", "", "")
 
         If Trim(Document_Date) = "" Then
             Document_Date = GetXMLValue("FormattedIssueDateTime", Node, "FormattedIssueDateTime", format, DateFormatCode)
